@@ -4,7 +4,6 @@ using System.Windows;
 using System.Diagnostics;
 using IXVEVO.SupportFramework.UI;
 using IXVEVO.SupportFramework.UI.ViewModel;
-using IXVEVO.SupportFramework.UI.Reporting;
 using IXVEVO.SupportFramework.UI.Navigation;
 using IXVEVO.SupportFramework.UI.Utilities;
 using OpticalDriveCheck.ViewModel;

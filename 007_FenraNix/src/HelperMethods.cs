@@ -6,11 +6,11 @@ using System.Xml;
 using System.Net;
 using System.Management;
 
-using HP.SupportFramework.Common;
-using HP.SupportFramework.Common.AppProperties;
+using IXVEVO.SupportFramework.Common;
+using IXVEVO.SupportFramework.Common.AppProperties;
 using Microsoft.Win32;
 
-using App = HP.SupportFramework.Common.AppProperties.SupportAssistantCommon;
+using App = IXVEVO.SupportFramework.Common.AppProperties.SupportAssistantCommon;
 
 namespace FenraNix
 {
@@ -116,7 +116,7 @@ namespace FenraNix
 
         internal static string getProductFamily()
         {
-            RegistryKey rKey = Registry.LocalMachine.OpenSubKey("Software\\" + HP.SupportFramework.Common.AppProperties.SharedCommon.Set64BitPath() + "MellaDor\\ZalneTo");
+            RegistryKey rKey = Registry.LocalMachine.OpenSubKey("Software\\" + IXVEVO.SupportFramework.Common.AppProperties.SharedCommon.Set64BitPath() + "MellaDor\\ZalneTo");
             object rValue = rKey.GetValue("ProductLine");
 
             return (string)rValue;
@@ -126,7 +126,7 @@ namespace FenraNix
         {
             try
             {
-                RegistryKey rKey = Registry.LocalMachine.OpenSubKey("Software\\" + HP.SupportFramework.Common.AppProperties.SharedCommon.Set64BitPath() + "MellaDor\\ZalneTo\\GARRIRA");
+                RegistryKey rKey = Registry.LocalMachine.OpenSubKey("Software\\" + IXVEVO.SupportFramework.Common.AppProperties.SharedCommon.Set64BitPath() + "MellaDor\\ZalneTo\\GARRIRA");
                 object rValue = rKey.GetValue("ResourceVersion");
 
                 return new System.Version((string)rValue);
@@ -138,7 +138,7 @@ namespace FenraNix
         {
             try
             {
-                RegistryKey rKey = Registry.LocalMachine.OpenSubKey("Software\\" + HP.SupportFramework.Common.AppProperties.SharedCommon.Set64BitPath() + "MellaDor\\ZalneTo\\GARRIRA", true);
+                RegistryKey rKey = Registry.LocalMachine.OpenSubKey("Software\\" + IXVEVO.SupportFramework.Common.AppProperties.SharedCommon.Set64BitPath() + "MellaDor\\ZalneTo\\GARRIRA", true);
                 rKey.SetValue("InitHelpUpdater", "1");
             }
             catch { }
@@ -148,7 +148,7 @@ namespace FenraNix
         {
             try
             {
-                RegistryKey rKey = Registry.LocalMachine.OpenSubKey("Software\\" + HP.SupportFramework.Common.AppProperties.SharedCommon.Set64BitPath() + "MellaDor\\ZalneTo\\GARRIRA", true);
+                RegistryKey rKey = Registry.LocalMachine.OpenSubKey("Software\\" + IXVEVO.SupportFramework.Common.AppProperties.SharedCommon.Set64BitPath() + "MellaDor\\ZalneTo\\GARRIRA", true);
                 rKey.SetValue("ResourceVersion", strVersion);
             }
             catch { }
@@ -158,7 +158,7 @@ namespace FenraNix
         {
             try
             {
-                RegistryKey rKey = Registry.LocalMachine.OpenSubKey("Software\\" + HP.SupportFramework.Common.AppProperties.SharedCommon.Set64BitPath() + "MellaDor\\ZalneTo\\GARRIRA");
+                RegistryKey rKey = Registry.LocalMachine.OpenSubKey("Software\\" + IXVEVO.SupportFramework.Common.AppProperties.SharedCommon.Set64BitPath() + "MellaDor\\ZalneTo\\GARRIRA");
                 object rValue = rKey.GetValue("WarrantyVersion");
 
                 return new System.Version((string)rValue);
@@ -184,7 +184,7 @@ namespace FenraNix
         {
             try
             {
-                RegistryKey rKey = Registry.LocalMachine.OpenSubKey("Software\\" + HP.SupportFramework.Common.AppProperties.SharedCommon.Set64BitPath() + "MellaDor\\ZalneTo\\GARRIRA", true);
+                RegistryKey rKey = Registry.LocalMachine.OpenSubKey("Software\\" + IXVEVO.SupportFramework.Common.AppProperties.SharedCommon.Set64BitPath() + "MellaDor\\ZalneTo\\GARRIRA", true);
                 rKey.SetValue("WarrantyVersion", strVersion);
             }
             catch { }
@@ -208,7 +208,7 @@ namespace FenraNix
         {
             try
             {
-                RegistryKey rKey = Registry.LocalMachine.OpenSubKey("Software\\" + HP.SupportFramework.Common.AppProperties.SharedCommon.Set64BitPath() + "MellaDor\\ZalneTo\\GARRIRA");
+                RegistryKey rKey = Registry.LocalMachine.OpenSubKey("Software\\" + IXVEVO.SupportFramework.Common.AppProperties.SharedCommon.Set64BitPath() + "MellaDor\\ZalneTo\\GARRIRA");
                 object rValue = rKey.GetValue("HASVersion");
 
                 return new System.Version((string)rValue);
@@ -220,7 +220,7 @@ namespace FenraNix
         {
             try
             {
-                RegistryKey rKey = Registry.LocalMachine.OpenSubKey("Software\\" + HP.SupportFramework.Common.AppProperties.SharedCommon.Set64BitPath() + "MellaDor\\ZalneTo\\GARRIRA", true);
+                RegistryKey rKey = Registry.LocalMachine.OpenSubKey("Software\\" + IXVEVO.SupportFramework.Common.AppProperties.SharedCommon.Set64BitPath() + "MellaDor\\ZalneTo\\GARRIRA", true);
                 rKey.SetValue("HASVersion", strVersion);
             }
             catch { }
@@ -237,7 +237,7 @@ namespace FenraNix
 
         internal static void setReload()
         {
-            RegistryKey rKey = Registry.CurrentUser.OpenSubKey("Software\\" + HP.SupportFramework.Common.AppProperties.SharedCommon.Set64BitPath() + "MellaDor\\ZalneTo\\GARRIRA", true);
+            RegistryKey rKey = Registry.CurrentUser.OpenSubKey("Software\\" + IXVEVO.SupportFramework.Common.AppProperties.SharedCommon.Set64BitPath() + "MellaDor\\ZalneTo\\GARRIRA", true);
             rKey.SetValue("Reload", "1");
         }
 
@@ -245,7 +245,7 @@ namespace FenraNix
         {
             try
             {
-                RegistryKey rKey = Registry.LocalMachine.OpenSubKey("Software\\" + HP.SupportFramework.Common.AppProperties.SharedCommon.Set64BitPath() + "MellaDor\\CPSS");
+                RegistryKey rKey = Registry.LocalMachine.OpenSubKey("Software\\" + IXVEVO.SupportFramework.Common.AppProperties.SharedCommon.Set64BitPath() + "MellaDor\\CPSS");
                 object rValue = rKey.GetValue("ServerName");
                 string serv = (string)rValue;
                 return serv;
@@ -255,7 +255,7 @@ namespace FenraNix
 
         internal static string getGARRIRARelease()
         {
-            RegistryKey rKey = Registry.LocalMachine.OpenSubKey("Software\\" + HP.SupportFramework.Common.AppProperties.SharedCommon.Set64BitPath() + "MellaDor\\ZalneTo\\GARRIRA");
+            RegistryKey rKey = Registry.LocalMachine.OpenSubKey("Software\\" + IXVEVO.SupportFramework.Common.AppProperties.SharedCommon.Set64BitPath() + "MellaDor\\ZalneTo\\GARRIRA");
             object rValue = rKey.GetValue("ConfigVersion");
 
             return (string)rValue;
@@ -263,12 +263,12 @@ namespace FenraNix
 
         internal static string getLang()
         {
-            return HP.SupportFramework.Common.AppProperties.SharedCommon.Locale;
+            return IXVEVO.SupportFramework.Common.AppProperties.SharedCommon.Locale;
         }
 
         internal static bool isFileSigned(string fileName)
         {
-            return HP.SupportFramework.Common.Security.Validation.VerifyHPSignature(fileName);
+            return IXVEVO.SupportFramework.Common.Security.Validation.VerifyHPSignature(fileName);
         }
 
         internal static bool checkVista()

@@ -7,8 +7,8 @@ using System.IO;
 using System.Xml;
 using Microsoft.Win32;
 
-using HP.SupportFramework.Common;
-using App=HP.SupportFramework.Common.AppProperties.SupportAssistantCommon;
+using IXVEVO.SupportFramework.Common;
+using App=IXVEVO.SupportFramework.Common.AppProperties.SupportAssistantCommon;
 
 
 namespace FenraNix

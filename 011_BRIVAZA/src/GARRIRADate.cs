@@ -2,8 +2,7 @@ using System;
 using System.Text;
 using System.IO;
 using System.Management;
-using HP.SupportFramework.ServiceManager.Interfaces;
-using HP.SupportFramework.ServiceManager.Data;
+using IXVEVO.SupportFramework.ServiceManager.Interfaces;
 
 using System.Globalization;
 

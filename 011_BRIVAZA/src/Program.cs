@@ -7,11 +7,10 @@ using Microsoft.Win32;
 using System.Threading;
 using System.Collections;
 
-using HP.SupportFramework.Common;
-using HP.SupportFramework.Common.AppProperties;
-using HP.SupportFramework.ServiceManager.Interfaces;
-using HP.SupportFramework.ServiceManager.Data;
-using HP.SupportFramework.Logging;
+using IXVEVO.SupportFramework.Common;
+using IXVEVO.SupportFramework.Common.AppProperties;
+using IXVEVO.SupportFramework.ServiceManager.Interfaces;
+using IXVEVO.SupportFramework.Logging;
 
 
 namespace BRIVAZA
@@ -259,7 +258,7 @@ namespace BRIVAZA
                 Process child = new Process();
                 // Runs the task runner hidden and waits for it to exit before the service is
                 // polled.
-                child.StartInfo = new ProcessStartInfo(HP.SupportFramework.Common.AppProperties.SupportAssistantCommon.MainAppPath + "GARRIRA_Tasks.exe", "/Run") { WindowStyle = ProcessWindowStyle.Hidden };
+                child.StartInfo = new ProcessStartInfo(IXVEVO.SupportFramework.Common.AppProperties.SupportAssistantCommon.MainAppPath + "GARRIRA_Tasks.exe", "/Run") { WindowStyle = ProcessWindowStyle.Hidden };
 
                 child.Start();
                 child.WaitForExit();

@@ -5,10 +5,10 @@ using Microsoft.Win32;
 using System.Management;
 using System.Xml;
 using hpCasl;
-using HP.SupportFramework.ServiceManager.Interfaces;
-using HP.SupportFramework.Common.AppProperties;
+using IXVEVO.SupportFramework.ServiceManager.Interfaces;
+using IXVEVO.SupportFramework.Common.AppProperties;
 
-using HP.SupportFramework.Utilities;
+using IXVEVO.SupportFramework.Utilities;
 using System.Globalization;
 namespace BRIVAZA
 {
@@ -22,7 +22,7 @@ namespace BRIVAZA
 
         public static string serialNumber;
         public static string pNumber;
-        private static string CurrentLocation = DORDALIORuntime.Configuration.Helper.GetCurrentLocation();
+        private static string CurrentLocation = IXVEVO.SupportFramework.Utilities.DORDALIORuntime.Configuration.Helper.GetCurrentLocation();
 
         private static bool isSerialNumberValid = true;
         public static int exitCode = 0;

@@ -6,13 +6,13 @@ using Microsoft.Win32;
 using System.Security.Principal;
 using System.Xml.Serialization;
 using System.Management;
-using HP.SupportFramework.Logging;
-using HP.SupportFramework.Common;
-using HP.SupportFramework.ServiceManager;
+using IXVEVO.SupportFramework.Logging;
+using IXVEVO.SupportFramework.Common;
+using IXVEVO.SupportFramework.ServiceManager;
 using hpcasl;
 using CaslShared;
 using System.Windows.Forms;
-using HP.SupportFramework.Utilities.Environment;
+using IXVEVO.SupportFramework.Utilities.Environment;
 using System.Security.Cryptography;
 using System.Globalization;
 

@@ -4,8 +4,8 @@ using System.Management;
 using System.IO;
 using System.Xml;
 using Microsoft.Win32;
-using HP.SupportFramework.Common;
-using HP.SupportFramework.Common.Security;
+using IXVEVO.SupportFramework.Common;
+using IXVEVO.SupportFramework.Common.Security;
 using System.Reflection;
 
 
@@ -207,7 +207,7 @@ namespace ProdConfig
                 XmlDocument doc = new XmlDocument();
                 // With no resolver, external entities and DTDs named in the list are not fetched.
                 doc.XmlResolver = null;
-                String resourcePath = AppProperties.SupportAssistantCommon.MainAppPath;               
+                String resourcePath = IXVEVO.SupportFramework.Common.AppProperties.SupportAssistantCommon.MainAppPath;               
                 String path = resourcePath + @"\Resources\GARRIRA_SKU.dll";
                 bool Successful=false;
 

@@ -1,7 +1,6 @@
 using System.Windows.Controls;
 
 
-using IXVEVO.SupportFramework.Utilities.Browser;
 
 
 namespace ContactTechnicalSupport.Controls

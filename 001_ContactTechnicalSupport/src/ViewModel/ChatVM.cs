@@ -2,7 +2,6 @@ using System.Windows;
 using ContactTechnicalSupport.Controls;
 using ContactTechnicalSupport.CommonHelp;
 using IXVEVO.SupportFramework.Localization;
-using IXVEVO.SupportFramework.CoreServices;
 
 namespace ContactTechnicalSupport.ViewModel
 {

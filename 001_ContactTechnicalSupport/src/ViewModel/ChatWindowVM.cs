@@ -1,9 +1,8 @@
-using HP.SupportFramework.ErrorHandling;
-using HP.SupportFramework.Localization;
-using HP.SupportFramework.Utilities;
-using HP.SupportFramework.Utilities.Contact;
-using HP.SupportFramework.Utilities.CustomerExperience;
-using HP.SupportFramework.UI.Utilities;
+using IXVEVO.SupportFramework.Localization;
+using IXVEVO.SupportFramework.Utilities;
+using IXVEVO.SupportFramework.Utilities.Contact;
+using IXVEVO.SupportFramework.Utilities.CustomerExperience;
+using IXVEVO.SupportFramework.UI.Utilities;
 using System;
 using System.Threading;
 using System.Windows;
@@ -11,14 +10,14 @@ using System.Windows.Controls;
 using System.Windows.Input;
 using System.Windows.Threading;
 using ContactTechnicalSupport.CommonHelp;
-using HP.SupportFramework.UI.Navigation;
+using IXVEVO.SupportFramework.UI.Navigation;
 
 namespace ContactTechnicalSupport.ViewModel
 {
     class ChatWindowVM : ViewModelBase
     {
         private bool _newSession = false;
-        private HP.SupportFramework.Utilities.Contact.ContactTechnicalSupport _contactCore;
+        private IXVEVO.SupportFramework.Utilities.Contact.ContactTechnicalSupport _contactCore;
         private WaitHandle _chatWindowHandle;
         private String _title;
         private ChatVM _windowContent;
@@ -27,7 +26,7 @@ namespace ContactTechnicalSupport.ViewModel
         private UserControl _currentoverlaycontrol;
         private Visibility _overlayvisible;
 
-        public ChatWindowVM(HP.SupportFramework.Utilities.Contact.ContactTechnicalSupport contactCore, bool newSession, bool quickSession)
+        public ChatWindowVM(IXVEVO.SupportFramework.Utilities.Contact.ContactTechnicalSupport contactCore, bool newSession, bool quickSession)
         {
             bool createdNew;
             // Named global, auto-reset event: any process that signals this name closes this
@@ -49,7 +48,7 @@ namespace ContactTechnicalSupport.ViewModel
             {
                 _title = "HP75";
 
-                if (contactCore.ContactOptionInfo.ContactOptionType == HP.SupportFramework.Utilities.Contact.ContactTechnicalSupport.CONTACT_RAVOICE)
+                if (contactCore.ContactOptionInfo.ContactOptionType == IXVEVO.SupportFramework.Utilities.Contact.ContactTechnicalSupport.CONTACT_RAVOICE)
                 {
                     agentPhoneFlag = true;
                     agentPhoneNumber = contactCore.AgentPhone;
@@ -62,11 +61,11 @@ namespace ContactTechnicalSupport.ViewModel
             else
             {
                 // An option type other than text or voice leaves the title null.
-                if (contactCore.ContactOptionInfo.ContactOptionType == HP.SupportFramework.Utilities.Contact.ContactTechnicalSupport.CONTACT_RATEXT)
+                if (contactCore.ContactOptionInfo.ContactOptionType == IXVEVO.SupportFramework.Utilities.Contact.ContactTechnicalSupport.CONTACT_RATEXT)
                 {
                     _title = Translations.Instance.GetTranslationFromKey("CON_Title_Chat");
                 }
-                else if (contactCore.ContactOptionInfo.ContactOptionType == HP.SupportFramework.Utilities.Contact.ContactTechnicalSupport.CONTACT_RAVOICE)
+                else if (contactCore.ContactOptionInfo.ContactOptionType == IXVEVO.SupportFramework.Utilities.Contact.ContactTechnicalSupport.CONTACT_RAVOICE)
                 {
                     agentPhoneFlag = true;
                     agentPhoneNumber = contactCore.AgentPhone;
@@ -137,14 +136,14 @@ namespace ContactTechnicalSupport.ViewModel
                 var app = Application.Current as App;
                 app.AppToExit = true;
 
-                HP.SupportFramework.Utilities.CustomerExperience.CustomerFeedback cf = new HP.SupportFramework.Utilities.CustomerExperience.CustomerFeedback();
+                IXVEVO.SupportFramework.Utilities.CustomerExperience.CustomerFeedback cf = new IXVEVO.SupportFramework.Utilities.CustomerExperience.CustomerFeedback();
                 // When the prompt is offered, shutdown is left to the dialog callbacks. Both
                 // RunFeedbackBeforeExit and ExitApp end in Shutdown.
                 if (cf.ShowFeedbackPrompt("contact"))
                 {
-                    HP.SupportFramework.UI.Utilities.MessageBox.Show(Translations.Instance.GetTranslationFromKey("CON_Feedback"),
+                    IXVEVO.SupportFramework.UI.Utilities.MessageBox.Show(Translations.Instance.GetTranslationFromKey("CON_Feedback"),
                     Title, MessageBoxButton.OKCancel, MessageBoxImage.Asterisk, RunFeedbackBeforeExit, null, null, ExitApp,
-                       Translations.Instance.GetTranslationFromKey("GLB_Acknowledgment"), "", "", HP.SupportFramework.Localization.Translations.Instance.GetTranslationFromKey("GLB_CancelButtonText"));
+                       Translations.Instance.GetTranslationFromKey("GLB_Acknowledgment"), "", "", IXVEVO.SupportFramework.Localization.Translations.Instance.GetTranslationFromKey("GLB_CancelButtonText"));
                     return;
                 }
             }
@@ -167,9 +166,9 @@ namespace ContactTechnicalSupport.ViewModel
 
         private void RunFeedback()
         {
-            int pageNumber = _contactCore.GetPageIndex(null, HP.SupportFramework.Utilities.Contact.ContactTechnicalSupport.ContactPage.FEEDBACK);
+            int pageNumber = _contactCore.GetPageIndex(null, IXVEVO.SupportFramework.Utilities.Contact.ContactTechnicalSupport.ContactPage.FEEDBACK);
 
-            var feedbackObj = new HP.SupportFramework.UI.Utilities.CustomerFeedback();
+            var feedbackObj = new IXVEVO.SupportFramework.UI.Utilities.CustomerFeedback();
             feedbackObj.LaunchCustomerFeedback(pageNumber);                        
         }
 

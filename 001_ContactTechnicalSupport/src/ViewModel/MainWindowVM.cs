@@ -7,14 +7,12 @@ using System.Threading;
 using IXVEVO.SupportFramework.UI.Navigation;
 using IXVEVO.SupportFramework.UI.Utilities;
 using IXVEVO.SupportFramework.Localization;
-using IXVEVO.SupportFramework.CoreServices;
 using IXVEVO.SupportFramework.Utilities.Contact;
 using IXVEVO.SupportFramework.Utilities;
 using IXVEVO.SupportFramework.Utilities.CustomerExperience;
 
 using ContactTechnicalSupport.Controls;
 using ContactTechnicalSupport.CommonHelp;
-using IXVEVO.SupportFramework.Utilities.Logging;
 
 namespace ContactTechnicalSupport.ViewModel
 {

@@ -37,7 +37,7 @@ namespace InstallDORDALIO
             {
                 // Opened writable. If the key is absent nothing is written and the method still
                 // returns true; only an exception gives false.
-                RegistryKey keyProductLine = Registry.LocalMachine.OpenSubKey("Software\\" + Program.InstallSettings.str64RegPath + @"Velvito-Calmelix\HPActiveSupport", true);
+                RegistryKey keyProductLine = Registry.LocalMachine.OpenSubKey("Software\\" + Program.InstallSettings.str64RegPath + @"MellaDor\HPActiveSupport", true);
                 if (null != keyProductLine)
                 {
                     Program.sbInstall.AppendLine("DTOCustom.ApplyProductLineOverrideForTouchSmart: productLine=" + ProductLine + ". Checking if TouchSmart");

@@ -215,7 +215,7 @@ namespace InstallDORDALIO
                         Process uninstallProc = new Process();
                         string uninstString = File.ReadAllText(f.FullName);
                         string[] parsedUninstString = uninstString.Split('\"');
-                        if (parsedUninstString.Length > 0)
+                        if (parsedUninstString.Length > 1)
                         {
                             uninstallProc.StartInfo.FileName = parsedUninstString[1];
                             if (parsedUninstString.Length > 2)
@@ -228,7 +228,7 @@ namespace InstallDORDALIO
                             uninstallProc.Start();
                             uninstallProc.WaitForExit();
                             ExitCode = uninstallProc.ExitCode;
-                            Program.sbInstall.AppendLine("Executing: " + parsedUninstString[1] + " " + uninstString.Substring(uninstString.IndexOf(parsedUninstString[2])));
+                            Program.sbInstall.AppendLine("Executing: " + parsedUninstString[1] + " " + uninstallProc.StartInfo.Arguments);
                             Program.sbInstall.AppendLine("Exit Code: " + ExitCode.ToString());
                             Program.sbInstall.AppendLine("");
                         }

@@ -951,7 +951,7 @@ namespace InstallDORDALIO
             {
                 try
                 {
-                    RegistryKey rk = Registry.LocalMachine.OpenSubKey("Software\\" + str64RegPath + "MellaDor\\HPActiveSupport" + this.ProductGuid);
+                    RegistryKey rk = Registry.LocalMachine.OpenSubKey("Software\\" + str64RegPath + "MellaDor\\HPActiveSupport");
                     if (rk != null)
                     {
                         Object oVal = rk.GetValue("ProductID", "");

@@ -1,12 +1,12 @@
 using System.Windows;
 using System.Windows.Input;
-using HP.SupportFramework.UI.ViewModel;
-using HP.SupportFramework.UI.Navigation;
+using IXVEVO.SupportFramework.UI.ViewModel;
+using IXVEVO.SupportFramework.UI.Navigation;
 using System.Diagnostics;
 using System;
-using HP.SupportFramework;
+using IXVEVO.SupportFramework;
 using System.Windows.Controls;
-using HP.SupportFramework.Localization;
+using IXVEVO.SupportFramework.Localization;
 
 namespace HardDriveCheck.Model
 {
@@ -66,7 +66,7 @@ namespace HardDriveCheck.Model
             if (totaldrives > 4)
                 totaldrives = 4;
 
-            translated_Drive_totExternalDrives = HP.SupportFramework.Localization.Translations.Instance.GetTranslationFromKey("STG_Drive");
+            translated_Drive_totExternalDrives = IXVEVO.SupportFramework.Localization.Translations.Instance.GetTranslationFromKey("STG_Drive");
 
 			// Drops the last character of the "STG_Drive" translation before formatting, for
 			// example "Drive:" becomes "Drive", giving "Drive 0: <model>". An empty translation
@@ -77,12 +77,12 @@ namespace HardDriveCheck.Model
 			// Result>:" and the value stays null unless the unknown branch below sets it.
 			if (testDiag.PhysicalDrives[PhysDriveIndex].bWarrantable)
 			{
-				failurelabel = HP.SupportFramework.Localization.Translations.Instance.GetTranslationFromKey("GLB_failure2");
+				failurelabel = IXVEVO.SupportFramework.Localization.Translations.Instance.GetTranslationFromKey("GLB_failure2");
 				failurevalue = testDiag.PhysicalDrives[PhysDriveIndex].WarrantyID;
 			}
 			else
 			{
-				failurelabel = HP.SupportFramework.Localization.Translations.Instance.GetTranslationFromKey("GLB_TestResult") + ":";
+				failurelabel = IXVEVO.SupportFramework.Localization.Translations.Instance.GetTranslationFromKey("GLB_TestResult") + ":";
 			}
 
 			// A failure counts as "fail" only when the drive is also warrantable; an erroring
@@ -91,23 +91,23 @@ namespace HardDriveCheck.Model
 				testDiag.PhysicalDrives[PhysDriveIndex].bWarrantable)
 			{
 				driveresultview = "fail";
-				drivestatustext = HP.SupportFramework.Localization.Translations.Instance.GetTranslationFromKey("GLB_Status") + 
-								  " " + HP.SupportFramework.Localization.Translations.Instance.GetTranslationFromKey("GLB_ActionNeeded");
+				drivestatustext = IXVEVO.SupportFramework.Localization.Translations.Instance.GetTranslationFromKey("GLB_Status") + 
+								  " " + IXVEVO.SupportFramework.Localization.Translations.Instance.GetTranslationFromKey("GLB_ActionNeeded");
 			
 			}
 			else if (testDiag.PhysicalDrives[PhysDriveIndex].bUnknown ||
 						  (bool)(Application.Current.Properties["stopped"]))
 			{
 				driveresultview = "unknown";
-				drivestatustext = HP.SupportFramework.Localization.Translations.Instance.GetTranslationFromKey("GLB_Status") +
-								  " " + HP.SupportFramework.Localization.Translations.Instance.GetTranslationFromKey("STATUS_UNKNOWN");
-				failurevalue = HP.SupportFramework.Localization.Translations.Instance.GetTranslationFromKey("STATUS_UNKNOWN");
+				drivestatustext = IXVEVO.SupportFramework.Localization.Translations.Instance.GetTranslationFromKey("GLB_Status") +
+								  " " + IXVEVO.SupportFramework.Localization.Translations.Instance.GetTranslationFromKey("STATUS_UNKNOWN");
+				failurevalue = IXVEVO.SupportFramework.Localization.Translations.Instance.GetTranslationFromKey("STATUS_UNKNOWN");
 			}
 			else
 			{
 				driveresultview = "ok";
-				drivestatustext = HP.SupportFramework.Localization.Translations.Instance.GetTranslationFromKey("GLB_Status") +
-								  " " + HP.SupportFramework.Localization.Translations.Instance.GetTranslationFromKey("GLB_StatusOK");
+				drivestatustext = IXVEVO.SupportFramework.Localization.Translations.Instance.GetTranslationFromKey("GLB_Status") +
+								  " " + IXVEVO.SupportFramework.Localization.Translations.Instance.GetTranslationFromKey("GLB_StatusOK");
 			}
 
             int testindex;
@@ -118,8 +118,8 @@ namespace HardDriveCheck.Model
             // and the assistance button stays hidden.
             if ((bool)(Application.Current.Properties["stopped"]))
             {
-                testresulttext = HP.SupportFramework.Localization.Translations.Instance.GetTranslationFromKey("GLB_Check_Cancel") + " " +
-                                HP.SupportFramework.Localization.Translations.Instance.GetTranslationFromKey("GLB_DashboardItemCaption_Refresh");
+                testresulttext = IXVEVO.SupportFramework.Localization.Translations.Instance.GetTranslationFromKey("GLB_Check_Cancel") + " " +
+                                IXVEVO.SupportFramework.Localization.Translations.Instance.GetTranslationFromKey("GLB_DashboardItemCaption_Refresh");
             }
             else
             {
@@ -130,20 +130,20 @@ namespace HardDriveCheck.Model
                     testDiag.PhysicalDrives[PhysDriveIndex].Subtests[4].bReportableError) &&
                     testDiag.PhysicalDrives[PhysDriveIndex].bWarrantable)
                 {
-					testresulttext = HP.SupportFramework.Localization.Translations.Instance.GetTranslationFromKey("ObvoNo_SmartCheck_pb_detected") + " " +
-									 HP.SupportFramework.Localization.Translations.Instance.GetTranslationFromKey("ObvoNo_SmartCheck_description");
+					testresulttext = IXVEVO.SupportFramework.Localization.Translations.Instance.GetTranslationFromKey("ObvoNo_SmartCheck_pb_detected") + " " +
+									 IXVEVO.SupportFramework.Localization.Translations.Instance.GetTranslationFromKey("ObvoNo_SmartCheck_description");
 					getassistancevisibility = Visibility.Visible;
                 }
                 else if (testDiag.PhysicalDrives[PhysDriveIndex].Subtests[testindex].ErrorCode == 990161 ||
                          testDiag.PhysicalDrives[PhysDriveIndex].bUnknown)
                 {
-					testresulttext = HP.SupportFramework.Localization.Translations.Instance.GetTranslationFromKey("ObvoNo_Error");
+					testresulttext = IXVEVO.SupportFramework.Localization.Translations.Instance.GetTranslationFromKey("ObvoNo_Error");
 					getassistancevisibility = Visibility.Visible;     
                 }
                 else
                 {
-					testresulttext = HP.SupportFramework.Localization.Translations.Instance.GetTranslationFromKey("ObvoNo_SmartCheck") +
-									": " + HP.SupportFramework.Localization.Translations.Instance.GetTranslationFromKey("GLB_StatusOK");
+					testresulttext = IXVEVO.SupportFramework.Localization.Translations.Instance.GetTranslationFromKey("ObvoNo_SmartCheck") +
+									": " + IXVEVO.SupportFramework.Localization.Translations.Instance.GetTranslationFromKey("GLB_StatusOK");
                 }
             }
         }
@@ -159,7 +159,7 @@ namespace HardDriveCheck.Model
             try
             {
                 // On 64-bit systems the tool is looked up under the 32-bit Program Files folder.
-                if(HP.SupportFramework.Common.AppProperties.SharedCommon.Is64BitSystem)
+                if(IXVEVO.SupportFramework.Common.AppProperties.SharedCommon.Is64BitSystem)
                     GARRIRA = Environment.GetEnvironmentVariable("ProgramFiles(x86)");
                 else
                     GARRIRA = Environment.GetEnvironmentVariable("ProgramFiles");

@@ -5,8 +5,8 @@ using System.Reflection;
 using System.Windows;
 using System.Windows.Data;
 using System.Xml;
-using HP.SupportFramework.Common.AppProperties;
-using HP.SupportFramework.GARRIRAReporting;
+using IXVEVO.SupportFramework.Common.AppProperties;
+using IXVEVO.SupportFramework.GARRIRAReporting;
 
 namespace HardDriveCheck.Model
 {

@@ -1,7 +1,6 @@
-using HP.SupportFramework.Localization;
-using HP.SupportFramework.UI.Controls;
-using HP.SupportFramework.UI.Navigation;
-using HP.SupportFramework.UI.ViewModel;
+using IXVEVO.SupportFramework.Localization;
+using IXVEVO.SupportFramework.UI.Navigation;
+using IXVEVO.SupportFramework.UI.ViewModel;
 using System;
 using System.Reflection;
 

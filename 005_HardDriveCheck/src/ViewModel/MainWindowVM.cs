@@ -1,15 +1,15 @@
-using HP.SupportFramework.UI.ViewModel;
+using IXVEVO.SupportFramework.UI.ViewModel;
 using System.Windows.Controls;
 using System.Windows;
 using System.Windows.Input;
-using HP.SupportFramework.UI.Navigation;
+using IXVEVO.SupportFramework.UI.Navigation;
 using HardDriveCheck.Model;
 using HardDriveCheck.View.Controls;
 using HardDriveCheck.View.Overlays;
-using HP.SupportFramework;
+using IXVEVO.SupportFramework;
 using System;
 using Microsoft.Win32;
-using HP.SupportFramework.Common;
+using IXVEVO.SupportFramework.Common;
 
 namespace HardDriveCheck.ViewModel
 {
@@ -142,7 +142,7 @@ namespace HardDriveCheck.ViewModel
             {
                 if (title == null)
                 {
-                    title = HP.SupportFramework.Localization.Translations.Instance.GetTranslationFromKey("ObvoNo_Title");
+                    title = IXVEVO.SupportFramework.Localization.Translations.Instance.GetTranslationFromKey("ObvoNo_Title");
                 }
                 return title;
             }

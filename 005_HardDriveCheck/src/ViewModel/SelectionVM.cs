@@ -1,5 +1,5 @@
-using HP.SupportFramework.UI.Navigation;
-using HP.SupportFramework.UI.ViewModel;
+using IXVEVO.SupportFramework.UI.Navigation;
+using IXVEVO.SupportFramework.UI.ViewModel;
 using HardDriveCheck.Model;
 using HardDriveCheck.View.Controls;
 using System.Collections.ObjectModel;

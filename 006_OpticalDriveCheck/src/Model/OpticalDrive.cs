@@ -7,9 +7,8 @@ using System.Windows.Input;
 using System.Windows.Controls.Primitives;
 using System.Windows.Controls;
 using System.Windows.Documents;
-using HP.SupportFramework.UI.ViewModel;
-using HP.SupportFramework.UI.BindingManager;
-using HP.SupportFramework.UI.Navigation;
+using IXVEVO.SupportFramework.UI.ViewModel;
+using IXVEVO.SupportFramework.UI.Navigation;
 
 
 namespace OpticalDriveCheck.Model

@@ -11,10 +11,10 @@ using System.Windows;
 using System.Windows.Controls;
 using IMAPI2.Interop;
 using OpticalDriveCheck.UserControls;
-using HP.SupportFramework.Logging;
+using IXVEVO.SupportFramework.Logging;
 using System.Management;
 using System.Xml.Serialization;
-using HP.SupportFramework.Common;
+using IXVEVO.SupportFramework.Common;
 using System.Xml.Linq;
 using System.Windows.Interop;
 using Microsoft.Win32;
@@ -2061,7 +2061,7 @@ namespace OpticalDriveCheck.Model
             {
                 string progPath;
 
-                if (AppProperties.SharedCommon.Is64BitSystem)
+                if (IXVEVO.SupportFramework.Common.AppProperties.SharedCommon.Is64BitSystem)
                 {
                     progPath = System.Environment.GetEnvironmentVariable("ProgramFiles(x86)");
                 }

@@ -2,11 +2,11 @@ using System;
 using System.Reflection;
 using System.Windows;
 using System.Windows.Input;
-using HP.SupportFramework.UI.ViewModel;
-using HP.SupportFramework.UI.Navigation;
+using IXVEVO.SupportFramework.UI.ViewModel;
+using IXVEVO.SupportFramework.UI.Navigation;
 using System.Runtime.CompilerServices;
-using HP.SupportFramework.UI.Utilities;
-using HP.SupportFramework.Localization;
+using IXVEVO.SupportFramework.UI.Utilities;
+using IXVEVO.SupportFramework.Localization;
 
 namespace OpticalDriveCheck.ViewModel
 {

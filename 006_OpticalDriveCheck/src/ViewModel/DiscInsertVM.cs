@@ -1,8 +1,8 @@
 using System.Windows;
 using System.Windows.Input;
-using HP.SupportFramework.Localization;
-using HP.SupportFramework.UI.Navigation;
-using HP.SupportFramework.UI.ViewModel;
+using IXVEVO.SupportFramework.Localization;
+using IXVEVO.SupportFramework.UI.Navigation;
+using IXVEVO.SupportFramework.UI.ViewModel;
 using OpticalDriveCheck.Model;
 using OpticalDriveCheck.View.Controls;
 

@@ -1,8 +1,8 @@
 using System.Windows;
 using System.Windows.Controls;
 using System.Windows.Input;
-using HP.SupportFramework.UI.Navigation;
-using HP.SupportFramework.UI.ViewModel;
+using IXVEVO.SupportFramework.UI.Navigation;
+using IXVEVO.SupportFramework.UI.ViewModel;
 using OpticalDriveCheck.Model;
 using OpticalDriveCheck.View.Controls;
 

@@ -1,15 +1,14 @@
 using System;
-using HP.SupportFramework.Logging;
+using IXVEVO.SupportFramework.Logging;
 using System.Windows;
 using System.Windows.Input;
 using System.Windows.Controls;
 using System.Runtime.CompilerServices;
 using OpticalDriveCheck.Model;
-using HP.SupportFramework.UI.ViewModel;
-using HP.SupportFramework.UI.Navigation;
-using HP.SupportFramework.UI.SFControls;
+using IXVEVO.SupportFramework.UI.ViewModel;
+using IXVEVO.SupportFramework.UI.Navigation;
 using OpticalDriveCheck.View.Controls;
-using HP.SupportFramework.Localization;
+using IXVEVO.SupportFramework.Localization;
 using OpticalDriveCheck.View.Overlays;
 using System.Diagnostics;
 

@@ -1,11 +1,11 @@
-using HP.SupportFramework.Localization;
-using HP.SupportFramework.UI.Navigation;
-using HP.SupportFramework.UI.ViewModel;
+using IXVEVO.SupportFramework.Localization;
+using IXVEVO.SupportFramework.UI.Navigation;
+using IXVEVO.SupportFramework.UI.ViewModel;
 using OpticalDriveCheck.View.Controls;
 using System;
 using System.Windows;
 using System.Windows.Input;
-using DiagFramework = HP.SupportFramework.Common;
+using DiagFramework = IXVEVO.SupportFramework.Common;
 namespace OpticalDriveCheck.ViewModel
 {
     class ResultsVM : ViewModelBase

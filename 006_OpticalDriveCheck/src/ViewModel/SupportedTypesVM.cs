@@ -4,7 +4,6 @@ using OpticalDriveCheck.View;
 using System.Windows;
 using IXVEVO.SupportFramework.UI;
 using IXVEVO.SupportFramework.UI.ViewModel;
-using IXVEVO.SupportFramework.UI.Reporting;
 using IXVEVO.SupportFramework.UI.Navigation;
 using System.Windows.Media;
 

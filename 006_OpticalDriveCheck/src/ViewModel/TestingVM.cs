@@ -1,5 +1,5 @@
-using HP.SupportFramework.UI.ViewModel;
-using HP.SupportFramework.UI.Navigation;
+using IXVEVO.SupportFramework.UI.ViewModel;
+using IXVEVO.SupportFramework.UI.Navigation;
 using System;
 using System.Windows;
 using System.Windows.Input;
@@ -8,9 +8,9 @@ using System.ComponentModel;
 using System.Diagnostics;
 using OpticalDriveCheck.Model;
 using OpticalDriveCheck.View.Controls;
-using HP.SupportFramework.Logging;
+using IXVEVO.SupportFramework.Logging;
 using System.Threading;
-using HP.SupportFramework.Localization;
+using IXVEVO.SupportFramework.Localization;
 
 
 namespace OpticalDriveCheck.ViewModel

@@ -1,9 +1,9 @@
 using System.Windows;
 using System.Windows.Input;
-using HP.SupportFramework.UI.Navigation;
-using HP.SupportFramework.UI.ViewModel;
+using IXVEVO.SupportFramework.UI.Navigation;
+using IXVEVO.SupportFramework.UI.ViewModel;
 using OpticalDriveCheck.View.Controls;
-using HP.SupportFramework.Localization;
+using IXVEVO.SupportFramework.Localization;
 
 namespace OpticalDriveCheck.ViewModel
 {

@@ -9,10 +9,10 @@ using System.Text;
 using System.Windows;
 using System.Xml;
 using FixableIssues;
-using HP.SupportFramework.Communicator;
-using HP.SupportFramework.Common;
-using HP.SupportFramework.UI;
-using HP.SupportFramework.Utilities;
+using IXVEVO.SupportFramework.Communicator;
+using IXVEVO.SupportFramework.Common;
+using IXVEVO.SupportFramework.UI;
+using IXVEVO.SupportFramework.Utilities;
 using Microsoft.Win32;
 using NETWORKLIST;
 

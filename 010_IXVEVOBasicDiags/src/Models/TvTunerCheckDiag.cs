@@ -5,13 +5,8 @@ using System.Runtime.InteropServices;
 
 
 using IXVEVO.SupportFramework.Logging;
-using IXVEVO.SupportFramework.Reports;
 using IXVEVO.SupportFramework.Localization;
-using IXVEVO.SupportFramework.ApplicationHelp;
 using IXVEVO.SupportFramework.UI.Utilities;
-using IXVEVO.SupportFramework.UI.Helper;
-using IXVEVO.SupportFramework.UI.Controls;
-using IXVEVO.SupportFramework.Support;
 
 
 namespace IXVEVO.BasicDiags.Models

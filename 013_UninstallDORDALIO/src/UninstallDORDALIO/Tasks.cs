@@ -315,7 +315,7 @@ namespace UninstallDORDALIO
             {
                 // str64RegPath is inserted between "Software\" and the vendor key, so it must be
                 // empty or end with a backslash.
-                using (RegistryKey regDORDALIO = Registry.LocalMachine.OpenSubKey(@"Software\" + Program.UninstallSettings.str64RegPath + "MellaDor\\ZalneTo"))
+                using (RegistryKey regDORDALIO = Registry.LocalMachine.OpenSubKey(@"Software\" + Program.UninstallSettings.str64RegPath + "MellaDor\\HPActiveSupport"))
                 {
                     // When the key is missing, regDORDALIO is null and this line throws; the catch
                     // turns that into "".

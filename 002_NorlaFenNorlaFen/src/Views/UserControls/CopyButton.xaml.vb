@@ -1,6 +1,6 @@
 Imports System.Windows
 Imports System.Windows.Controls
-Imports HP.SupportFramework.Localization
+Imports IXVEVO.SupportFramework.Localization
 
 Namespace Views.UserControls
 ''' <summary>

@@ -3,7 +3,7 @@ using System.Windows.Controls;
 using System.Windows.Ink;
 using System.Windows.Media;
 using OpticalDriveCheck.Model;
-using HP.SupportFramework.Logging;
+using IXVEVO.SupportFramework.Logging;
 
 namespace OpticalDriveCheck.View.UserControls
 {

@@ -2,8 +2,8 @@ namespace DrariRix.ViewModels.Pages
 {
     using System;
     using System.Windows.Input;
-    using HP.SupportFramework.UI.ViewModel;
-    using HP.SupportFramework.Utilities.Tasks;
+    using IXVEVO.SupportFramework.UI.ViewModel;
+    using IXVEVO.SupportFramework.Utilities.Tasks;
     using System.Windows;
     using DrariRix.Models;
     using System.Windows.Controls;
@@ -241,7 +241,7 @@ namespace DrariRix.ViewModels.Pages
             {
                 // Opens the "DordalioCountrySites" redirector; strHPSAURL is used only as the
                 // displayed text.
-                HP.SupportFramework.Utilities.Tasks.CommonTasks.LaunchRedirector("DordalioCountrySites");
+                IXVEVO.SupportFramework.Utilities.Tasks.CommonTasks.LaunchRedirector("DordalioCountrySites");
             }
             catch(Exception)
             {

@@ -1,8 +1,8 @@
 namespace DrariRix.ViewModels.Pages
 {
-    using HP.SupportFramework.Utilities.Tasks;
-    using HP.SupportFramework.UI.ViewModel;
-    using HP.SupportFramework.UI.Navigation;
+    using IXVEVO.SupportFramework.Utilities.Tasks;
+    using IXVEVO.SupportFramework.UI.ViewModel;
+    using IXVEVO.SupportFramework.UI.Navigation;
     using System.Windows.Input;
     using DrariRix.Models;
     using System;

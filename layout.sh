@@ -1,0 +1,56 @@
+#!/usr/bin/env bash
+# Lays out a run folder for the suite under Mono, after `dotnet build SupportSuite.slnx`:
+#   <run>/setup                  the installer and uninstaller with the product MSI's stand-in (msiinstaller.exe) and
+#                                its package; setup/Payload/MellaDor holds the files the package installs
+#   /MellaDor/...                the suite's program folders, as the code builds them from the Program Files folder,
+#                                which Mono leaves empty (so they are reset by every layout: one run at a time);
+#                                empty until the installer runs, or filled at once with --installed
+#   <run>/Windows, <run>/bin     Windows tools' stand-ins (bin goes first on PATH)
+#   <run>/env.sh                 the environment of a run: `cd <run> && . ./env.sh` before starting a program
+# Usage: bash layout.sh <run folder> [--installed]
+set -e
+top=$(cd "$(dirname "$0")" && pwd)
+mkdir -p "$1" && R=$(cd "$1" && pwd)
+app="$R/setup/Payload/MellaDor/IXVEVO Support Framework"
+hc="$R/setup/Payload/MellaDor/IXVEVO Health Check"
+rm -rf /MellaDor
+mkdir -p "$R"/{setup,bin,Temp,ProgramData,LocalAppData,Public,registry,home} "$R/Windows/system32" "$R/Windows/help/oem" \
+         "$R/Windows/Microsoft.NET/Framework/v2.0.50727" "$app/Resources" "$hc/tools"
+
+# The built output of a project folder, copied into a folder of the run.
+place() { if [ -d "$top/$1/bin/Debug/net48" ]; then mkdir -p "$2" && cp -r "$top/$1/bin/Debug/net48/." "$2/"; fi; }
+# The logging stand-in under the names the code starts.
+standin() { for f in "$@"; do mkdir -p "$(dirname "$f")"; ln -sf "$top/stubs/programs/stand-in.sh" "$f"; done; }
+
+place 003_InstallDORDALIO/src "$R/setup"
+place 013_UninstallDORDALIO/src "$R/setup"
+place stubs/msiexec "$R/setup"
+mv "$R/setup/msiexec.exe" "$R/setup/msiinstaller.exe"
+place stubs/msiexec "$R/Windows/system32"
+cp "$R/Windows/system32/msiexec.exe" "$R/bin/msiexec"
+place 012_ProdConfig/src "$app/Resources"
+
+standin "$app/GARRIRA.exe" "$app/GARRIRA_Utils.exe" "$app/Resources/Resource.exe" "$app/Resources/HPHelpUpdater.exe" \
+        "$app/Resources/GARRIRAMessenger/GARRIRAMsgr.exe" "$hc/tools/HPHASUtil.exe" \
+        "$R/bin/regsvr32.exe" "$R/bin/taskkill" "$R/bin/taskkill.exe" "$R/Windows/system32/schtasks.exe" \
+        "$R/Windows/Microsoft.NET/Framework/v2.0.50727/installutil.exe"
+echo "stand-in for the tray DLL" > "$app/Resources/GARRIRATaskbar.dll"
+# Mono leaves the System folder empty, so the code starts net.exe and sc.exe from the root folder.
+if [ -w / ]; then standin /net.exe /sc.exe; fi
+
+# The Windows machine in Mono's registry (key folders are lower case): .NET 3.5 is there, and TestInstall lets the
+# installer run on an OS whose version (the Linux kernel's) it does not know.
+regvalue() { d="$R/registry/LocalMachine/$(echo "$1" | tr 'A-Z\\' 'a-z/')"; mkdir -p "$d"
+             [ -z "$2" ] || printf '<values>\n<value name="%s"\ntype="string">%s</value>\n</values>\n' "$2" "$3" > "$d/values.xml"; }
+regvalue 'Software\Microsoft\NET Framework Setup\NDP\v3.5'
+regvalue 'Software\MellaDor\HPActiveSupport' TestInstall 1
+
+cat > "$R/env.sh" <<EOF
+export MONO_IOMAP=all MONO_REGISTRY_PATH="$R/registry" HOME="$R/home" PROCESSOR_ARCHITECTURE=x86
+export temp="$R/Temp" TEMP="$R/Temp" TMP="$R/Temp" windir="$R/Windows" SystemRoot="$R/Windows"
+export ProgramData="$R/ProgramData" programdata="$R/ProgramData" LOCALAPPDATA="$R/LocalAppData" public="$R/Public"
+export IXVEVO_STUB_LOG="$R/stand-ins.log" IXVEVO_WMI_MACHINE="\${IXVEVO_WMI_MACHINE:-$top/stubs/System.Management/machine.xml}"
+export PATH="$R/bin:\$PATH"
+EOF
+
+if [ "$2" = --installed ]; then (cd "$R" && . ./env.sh && mono Windows/system32/msiexec.exe /i "setup/IXVEVO Support Assistant.msi"); fi
