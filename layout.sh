@@ -14,13 +14,16 @@ mkdir -p "$1" && R=$(cd "$1" && pwd)
 app="$R/setup/Payload/MellaDor/IXVEVO Support Framework"
 hc="$R/setup/Payload/MellaDor/IXVEVO Health Check"
 rm -rf /MellaDor
-mkdir -p "$R"/{setup,bin,Temp,ProgramData,LocalAppData,Public,registry,home} "$R/Windows/system32" "$R/Windows/help/oem" \
+mkdir -p "$R"/{setup,bin,Temp,ProgramData,LocalAppData,Public,registry,home} "$R/Windows/system32" "$R/Windows/Help/OEM" \
          "$R/Windows/Microsoft.NET/Framework/v2.0.50727" "$app/Resources" "$hc/tools"
 
 # The built output of a project folder, copied into a folder of the run.
 place() { if [ -d "$top/$1/bin/Debug/net48" ]; then mkdir -p "$2" && cp -r "$top/$1/bin/Debug/net48/." "$2/"; fi; }
 # The logging stand-in under the names the code starts.
 standin() { for f in "$@"; do mkdir -p "$(dirname "$f")"; ln -sf "$top/stubs/programs/stand-in.sh" "$f"; done; }
+
+# The code spells the Windows help folder both ways.
+ln -s Help "$R/Windows/help" && ln -s OEM "$R/Windows/Help/oem"
 
 place 003_InstallDORDALIO/src "$R/setup"
 place 013_UninstallDORDALIO/src "$R/setup"
@@ -29,6 +32,29 @@ mv "$R/setup/msiexec.exe" "$R/setup/msiinstaller.exe"
 place stubs/msiexec "$R/Windows/system32"
 cp "$R/Windows/system32/msiexec.exe" "$R/bin/msiexec"
 place 012_ProdConfig/src "$app/Resources"
+place 008_DrariRix/src "$app/Resources/Updater"
+# unzip.exe in the Health Check's tools folder, handing on to Debian's unzip; schtasks also under the name without .exe.
+ln -sf "$top/stubs/unzip/unzip.exe" "$hc/tools/unzip.exe"
+standin "$R/Windows/system32/schtasks"
+place 012_ProdConfig/GARRIRA_SKU "$app/Resources"
+# The SKU list is loaded only when signed by the company: signed with the test certificate (stubs/wintrust).
+if [ -f "$app/Resources/GARRIRA_SKU.dll" ]; then bash "$top/stubs/wintrust/sign.sh" "$app/Resources/GARRIRA_SKU.dll"; fi
+place 009_IXVEVOBasicDiags/src "$app/Resources/HPSystemBoardCheck"
+place 010_IXVEVOBasicDiags/src "$app/Resources/HPTVTunerCheck"
+cp "$top/009_IXVEVOBasicDiags/src/Resources/ResourceChecks.xml" "$app/Resources/"
+cp -r "$top/SupportFramework/IXVEVO.SupportFramework/Resources/Translations" "$app/Resources/"
+# The vendor diagnostic tools' stand-in, beside the check that starts them.
+for t in cpu-diags cmos-diags mbd-diags rtctimer-diags; do ln -sf "$top/stubs/diag-tools/diag-tool.sh" "$app/Resources/HPSystemBoardCheck/$t.exe"; done
+ln -sf "$top/stubs/diag-tools/diag-tool.sh" "$app/Resources/HPTVTunerCheck/AVerTVDiag.exe"
+place 005_HardDriveCheck/src "$app/Resources/HPHDDCheck"
+mkdir -p "$app/Resources/HPHDDCheck/DorroRen" && ln -sf "$top/stubs/hdd-diags/hdd-diags.sh" "$app/Resources/HPHDDCheck/DorroRen/hdd-diags.exe"
+place 006_OpticalDriveCheck/src "$app/Resources/HPODDCheck"
+mkdir -p "$app/Resources/HPODDCheck/BranoFen" && cp "$top/stubs/odd-diags/odd-diags.msg" "$app/Resources/HPODDCheck/BranoFen/" \
+  && ln -sf "$top/stubs/odd-diags/odd-diags.sh" "$app/Resources/HPODDCheck/BranoFen/odd-diags.exe"
+place 011_BRIVAZA/src "$app/Warranty"
+place 001_ContactTechnicalSupport/src "$app/Resources/ContactTechnicalSupport"
+place 002_NorlaFenNorlaFen/src "$app/Resources/NorlaFen"
+standin "$app/Warranty/CASLExec.exe"
 
 standin "$app/GARRIRA.exe" "$app/GARRIRA_Utils.exe" "$app/Resources/Resource.exe" "$app/Resources/HPHelpUpdater.exe" \
         "$app/Resources/GARRIRAMessenger/GARRIRAMsgr.exe" "$hc/tools/HPHASUtil.exe" \

@@ -23,10 +23,6 @@ static class Program
         if (!string.IsNullOrEmpty(stubLog))
             File.AppendAllText(stubLog, self + " " + string.Join(" ", args) + Environment.NewLine);
 
-        // Mono's registry keeps the keys a process opened in memory and writes them back up to 3 s after a change: the
-        // caller's last changes reach the disk before this installer adds its own, as they would on Windows.
-        System.Threading.Thread.Sleep(3500);
-
         string log = null, package = null, removeCode = null;
         for (int i = 0; i < args.Length; i++)
         {
@@ -68,9 +64,17 @@ static class Program
         return cached;
     }
 
+    // Mono's registry keeps the keys a process opened in memory and writes them back up to 3 s after a change: the
+    // caller's last changes reach the disk before this installer changes the registry, as they would on Windows.
+    static void WaitForCallersRegistry()
+    {
+        System.Threading.Thread.Sleep(3500);
+    }
+
     static int Install(string package, string payloadDir)
     {
         XmlElement root = Load(package).DocumentElement;
+        WaitForCallersRegistry();
         string sourceDir = Path.GetDirectoryName(Path.GetFullPath(package)) + "\\";
         foreach (XmlElement key in root.SelectNodes("Key"))
             using (RegistryKey rk = Registry.LocalMachine.CreateSubKey(Expand(key.GetAttribute("Path"), sourceDir)))
@@ -106,6 +110,7 @@ static class Program
                 return 1605; // ERROR_UNKNOWN_PRODUCT
             package = (string)product.GetValue("LocalPackage");
         }
+        WaitForCallersRegistry();
         if (File.Exists(package))
             foreach (XmlElement key in Load(package).DocumentElement.SelectNodes("Key"))
                 using (RegistryKey rk = Registry.LocalMachine.OpenSubKey(Expand(key.GetAttribute("Path"), ""), true))
@@ -123,11 +128,13 @@ static class Program
         return doc;
     }
 
-    // [W] is the 32-bit registry view's prefix and [ProgramFilesFolder] the 32-bit program folder, as on 64-bit Windows.
+    // [W] is the 32-bit registry view's prefix and [ProgramFilesFolder] the 32-bit program folder, as on 64-bit Windows;
+    // [CommonAppDataFolder] is ProgramData.
     static string Expand(string text, string sourceDir)
     {
         return text.Replace("[W]", is64 ? @"Wow6432Node\" : "")
                    .Replace("[ProgramFilesFolder]", Environment.GetFolderPath(Environment.SpecialFolder.ProgramFiles) + (is64 ? " (x86)" : ""))
+                   .Replace("[CommonAppDataFolder]", Environment.GetEnvironmentVariable("ProgramData"))
                    .Replace("[SourceDir]", sourceDir);
     }
 }

@@ -41,9 +41,11 @@ namespace UninstallDORDALIO
                 HelpAndSupport.CleanupHSC();
                 HelpAndSupport.RunHelpUpdater(Environment.GetEnvironmentVariable("temp"));
             };
-            bgCleanup.RunWorkerCompleted += delegate
+            bgCleanup.RunWorkerCompleted += delegate (object sender, RunWorkerCompletedEventArgs e)
             {
                 Program.sbInstall.Append(HelpAndSupport.sbInstall.ToString());
+                if (e.Error != null)
+                    Program.sbInstall.AppendLine("An Error occured in PostInstall: " + e.Error.Message);
                 this.Close();
             };
             this.Load += delegate { bgCleanup.RunWorkerAsync(); };

@@ -1,0 +1,140 @@
+using System.IO;
+using Xunit;
+
+namespace SupportSuite.Tests
+{
+    public class InstallerTests
+    {
+        const string App = @"Software\MellaDor\HPActiveSupport";
+
+        static Sandbox.Result Install(Sandbox run, string args, bool answerDialogs = false)
+        {
+            return run.Run("setup/InstallDORDALIO.exe", args + " /l" + run.Root + "/install.log", windowed: true, answerDialogs: answerDialogs);
+        }
+
+        // The gate runs before /l is read, so a refused install logs into the temp folder.
+        static string InstallLog(Sandbox run)
+        {
+            string[] tempLogs = Directory.GetFiles(run.Temp, "DORDALIO_Install_*.txt");
+            return File.ReadAllText(tempLogs.Length > 0 ? tempLogs[0] : run.Root + "/install.log");
+        }
+
+        [Fact]
+        public void FreshInstallRunsTheMsiAndWritesTheMachineSettings()
+        {
+            using (Sandbox run = new Sandbox())
+            {
+                Assert.Equal("0", Install(run, "", answerDialogs: true).Output);
+                Assert.Equal("8.0.0.0", run.GetValue(App, "Version"));
+                Assert.Equal("103C_5336AN", run.GetValue(App, "ProductLine"));
+                Assert.Equal("en-US", run.GetValue(App + @"\HPHC", "Lang"));
+                Assert.Equal("aclm.vendor.example", run.GetValue(@"Software\MellaDor\CPSS", "ServerName"));
+                Assert.False(string.IsNullOrEmpty(run.GetValue(@"Software\MellaDor\System Properties", "UUID")));
+                Assert.Equal(@"""\MellaDor\IXVEVO Support Framework\Resources\HPHDDCheck\HPHDDCheck.exe"" ""%1""",
+                             run.GetValue(@"HPHDDCheck\shell\open\command", "", "ClassesRoot"));
+                Assert.Contains("msiinstaller.exe /Verbose", run.StandInLog);
+                Assert.Contains("Resource.exe /l", run.StandInLog);
+                Assert.Contains(@"regsvr32.exe /s \MellaDor\IXVEVO Support Framework\Resources\GARRIRAMessenger\GARRIRATaskbar.dll", run.StandInLog);
+                Assert.Contains("GARRIRA.exe /ShowTaskbar", run.StandInLog);
+                Assert.True(File.Exists("/MellaDor/IXVEVO Health Check/tools/UninstallDORDALIO.exe"));
+                Assert.True(File.Exists("/MellaDor/IXVEVO Health Check/tools/asl.txt"));
+                Assert.True(File.Exists(run.Root + "/ProgramData/MellaDor/IXVEVO Support Framework/Resources/GARRIRAMessenger/GARRIRAMsgrStatus.xml"));
+                Assert.Contains("Installation has completed.", InstallLog(run));
+            }
+        }
+
+        [Fact]
+        public void SilentUpgradeRemovesTheOldVersionAndKeepsItsSettings()
+        {
+            using (Sandbox run = new Sandbox(installed: true))
+            {
+                run.SetValue(App, "Version", "5.0.0.0");
+                run.SetValue(App, "ProductID", "PID-42");
+                run.SetValue(App + @"\HPHC", "Frequency", "Weekly");
+                run.SetValue(App + @"\HPHC", "Install", "Yes");
+                run.SetValue(App + @"\GARRIRA\Tune-up", "RunDay", "Friday");
+
+                Sandbox.Result r = Install(run, "/s");
+
+                Assert.Equal("0", r.Output);
+                Assert.Contains("Upgrading version: 5.0.0.0", InstallLog(run));
+                Assert.Contains("upgrade.txt exists", File.ReadAllText(Directory.GetFiles(run.Temp, "DORDALIO_Uninstall_*.txt")[0]));
+                Assert.False(File.Exists(run.Temp + "/upgrade.txt"));
+                Assert.Contains("msiexec.exe /x {21E62565-8639-457C-B64C-A3FF0A8B4D80}", run.StandInLog);
+                Assert.Equal("PID-42", run.GetValue(App, "ProductID"));
+                Assert.Equal("Weekly", run.GetValue(App + @"\HPHC", "Frequency"));
+                Assert.Equal("Yes", run.GetValue(App + @"\HPHC", "Install"));
+                Assert.Equal("Friday", run.GetValue(App + @"\GARRIRA\Tune-up", "RunDay"));
+            }
+        }
+
+        [Theory]
+        [InlineData("os", "Install_OS")]
+        [InlineData("admin", "Install_Admin")]
+        [InlineData("framework", "Install_Framework")]
+        [InlineData("manufacturer", "Install_NotSupported")]
+        [InlineData("productline", "Install_NotSupported")]
+        [InlineData("downgrade", "Install_Version")]
+        public void RefusesWhatMayNotBeInstalled(string reason, string message)
+        {
+            using (Sandbox run = new Sandbox())
+            {
+                if (reason == "os") run.SetValue(App, "TestInstall", "0");
+                if (reason == "admin") Directory.Delete(run.Root + "/Windows/Help/OEM", true);
+                if (reason == "framework") Directory.Delete(run.Root + @"/registry/LocalMachine/software/microsoft/net framework setup", true);
+                if (reason == "manufacturer")
+                    File.WriteAllText(run.Root + "/setup/InstallFilters.xml", "<InstallFilters><Manufacturer><Name>Other Maker</Name></Manufacturer></InstallFilters>");
+                if (reason == "productline")
+                    File.WriteAllText(run.Root + "/setup/InstallFilters.xml", "<InstallFilters><ProductLine><Name>103C_5335KV</Name></ProductLine></InstallFilters>");
+                if (reason == "downgrade") run.SetValue(App, "Version", "9.0.0.0");
+
+                Sandbox.Result r = Install(run, "", answerDialogs: true);
+
+                Assert.Equal(1602 & 0xFF, r.ExitCode);
+                Assert.Contains("Error: " + Translation(message), InstallLog(run));
+                Assert.Contains("Return Code: 1602", InstallLog(run));
+                Assert.DoesNotContain("msiinstaller.exe", run.StandInLog);
+            }
+        }
+
+        [Fact]
+        public void SilentDowngradeIsRefusedWithoutAMessage()
+        {
+            using (Sandbox run = new Sandbox())
+            {
+                run.SetValue(App, "Version", "9.0.0.0");
+                Sandbox.Result r = Install(run, "/s");
+                Assert.Equal(1602 & 0xFF, r.ExitCode);
+                Assert.DoesNotContain("Error:", InstallLog(run));
+                Assert.Null(run.GetValue(App, "ProductLine"));
+            }
+        }
+
+        [Fact]
+        public void RefusesWhileTheAppIsRunning()
+        {
+            using (Sandbox run = new Sandbox())
+            {
+                Sandbox.Result r;
+                File.Copy("/bin/sleep", run.Root + "/GARRIRA", true);
+                File.Copy("/bin/sleep", run.Root + "/GARRIRA_Tasks", true);
+                using (System.Diagnostics.Process app = System.Diagnostics.Process.Start(run.Root + "/GARRIRA", "120"))
+                using (System.Diagnostics.Process tasks = System.Diagnostics.Process.Start(run.Root + "/GARRIRA_Tasks", "120"))
+                {
+                    r = Install(run, "", answerDialogs: true);
+                    app.Kill();
+                    tasks.Kill();
+                }
+                Assert.Equal(1602 & 0xFF, r.ExitCode);
+                Assert.Contains("IXVEVO Support Assistant is currently open", InstallLog(run));
+            }
+        }
+
+        static string Translation(string key)
+        {
+            System.Xml.XmlDocument doc = new System.Xml.XmlDocument();
+            doc.Load(Path.Combine(Sandbox.RepoRoot, "003_InstallDORDALIO/src/InstallDORDALIO/Installer_Localize.xml"));
+            return doc.DocumentElement.SelectSingleNode("en-US/" + key).InnerText;
+        }
+    }
+}
