@@ -33,9 +33,12 @@ place stubs/msiexec "$R/Windows/system32"
 cp "$R/Windows/system32/msiexec.exe" "$R/bin/msiexec"
 place 012_ProdConfig/src "$app/Resources"
 place 008_DrariRix/src "$app/Resources/Updater"
-# unzip.exe in the Health Check's tools folder, handing on to Debian's unzip; schtasks also under the name without .exe.
+# unzip.exe in the Health Check's tools folder, handing on to Debian's unzip; the code starts it as "Tools\unzip.exe"
+# (a start needs the exact case), so the installed folder also answers to that name. Likewise the updater starts
+# "System32\schtasks" (also without .exe).
 ln -sf "$top/stubs/unzip/unzip.exe" "$hc/tools/unzip.exe"
-standin "$R/Windows/system32/schtasks"
+if [ -w / ]; then mkdir -p "/MellaDor/IXVEVO Health Check/tools" && ln -s tools "/MellaDor/IXVEVO Health Check/Tools"; fi
+ln -s system32 "$R/Windows/System32" && standin "$R/Windows/system32/schtasks"
 place 012_ProdConfig/GARRIRA_SKU "$app/Resources"
 # The SKU list is loaded only when signed by the company: signed with the test certificate (stubs/wintrust).
 if [ -f "$app/Resources/GARRIRA_SKU.dll" ]; then bash "$top/stubs/wintrust/sign.sh" "$app/Resources/GARRIRA_SKU.dll"; fi
@@ -52,6 +55,10 @@ place 006_OpticalDriveCheck/src "$app/Resources/HPODDCheck"
 mkdir -p "$app/Resources/HPODDCheck/BranoFen" && cp "$top/stubs/odd-diags/odd-diags.msg" "$app/Resources/HPODDCheck/BranoFen/" \
   && ln -sf "$top/stubs/odd-diags/odd-diags.sh" "$app/Resources/HPODDCheck/BranoFen/odd-diags.exe"
 place 011_BRIVAZA/src "$app/Warranty"
+place 007_FenraNix/src "$app/Resources"
+# The Help and Support scripts folder of Windows, which the content updater (007) downloads into; 007 also spells
+# the OEM folder "Oem".
+mkdir -p "$R/Windows/Help/OEM/scripts" && ln -s OEM "$R/Windows/Help/Oem"
 place 001_ContactTechnicalSupport/src "$app/Resources/ContactTechnicalSupport"
 place 002_NorlaFenNorlaFen/src "$app/Resources/NorlaFen"
 standin "$app/Warranty/CASLExec.exe"
@@ -69,11 +76,12 @@ if [ -w / ]; then standin /net.exe /sc.exe; fi
 regvalue() { d="$R/registry/LocalMachine/$(echo "$1" | tr 'A-Z\\' 'a-z/')"; mkdir -p "$d"
              [ -z "$2" ] || printf '<values>\n<value name="%s"\ntype="string">%s</value>\n</values>\n' "$2" "$3" > "$d/values.xml"; }
 regvalue 'Software\Microsoft\NET Framework Setup\NDP\v3.5'
+regvalue 'Software\Microsoft\Windows\CurrentVersion\SharedDLLs'
 regvalue 'Software\MellaDor\HPActiveSupport' TestInstall 1
 
 cat > "$R/env.sh" <<EOF
 export MONO_IOMAP=all MONO_REGISTRY_PATH="$R/registry" HOME="$R/home" PROCESSOR_ARCHITECTURE=x86
-export temp="$R/Temp" TEMP="$R/Temp" TMP="$R/Temp" windir="$R/Windows" SystemRoot="$R/Windows"
+export temp="$R/Temp" TEMP="$R/Temp" TMP="$R/Temp" windir="$R/Windows" SystemRoot="$R/Windows" systemroot="$R/Windows"
 export ProgramData="$R/ProgramData" programdata="$R/ProgramData" LOCALAPPDATA="$R/LocalAppData" public="$R/Public"
 export IXVEVO_STUB_LOG="$R/stand-ins.log" IXVEVO_WMI_MACHINE="\${IXVEVO_WMI_MACHINE:-$top/stubs/System.Management/machine.xml}"
 export PATH="$R/bin:\$PATH"

@@ -49,10 +49,11 @@ namespace ContactTechnicalSupport
         {
             bool createdNew;
             // A named global event makes only one copy run; when it already exists another copy is
-            // running, and this one just exits.
+            // running, and this one signals it to come to the front and exits.
             _activeHandle = new EventWaitHandle(false, EventResetMode.AutoReset, @"Global\ContactTechnicalSupportEvent", out createdNew);
             if (!createdNew)
             {
+                ((EventWaitHandle)_activeHandle).Set();
                 Shutdown();
                 return;
             }

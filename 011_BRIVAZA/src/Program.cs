@@ -22,7 +22,7 @@ namespace BRIVAZA
         /// <summary>
         /// The per-user warranty folder. All .dat files and warLog.xml live under it.
         /// </summary>
-        private static String path = appdata + "\\MellaDor\\HP Support Framework\\Warranty\\";
+        private static String path = appdata + "\\MellaDor\\IXVEVO Support Framework\\Warranty\\";
 
         /// <summary>
         /// Main
@@ -65,9 +65,9 @@ namespace BRIVAZA
                 {
                     File.Delete(path + "WSLog.xml");
                 }
-                if (File.Exists(Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData) + "\\MellaDor\\HP Support Framework\\warLog.xml"))
+                if (File.Exists(Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData) + "\\MellaDor\\IXVEVO Support Framework\\warLog.xml"))
                 {
-                    File.Delete(Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData) + "\\MellaDor\\HP Support Framework\\warLog.xml");
+                    File.Delete(Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData) + "\\MellaDor\\IXVEVO Support Framework\\warLog.xml");
                 }
 
 
@@ -357,7 +357,7 @@ namespace BRIVAZA
             if (Directory.Exists(path))
             {
                 String warLogFolder = Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData);
-                String warLogPath = warLogFolder + "\\MellaDor\\HP Support Framework\\Warranty\\" + "warLog.xml";
+                String warLogPath = warLogFolder + "\\MellaDor\\IXVEVO Support Framework\\Warranty\\" + "warLog.xml";
 
                 XmlDocument xmlDoc = new XmlDocument();
                 // With no resolver, the log file's XML cannot pull in external entities or DTDs.

@@ -216,7 +216,7 @@ namespace BRIVAZA
         {
             try
             {
-                RegistryKey key = Registry.LocalMachine.OpenSubKey("Software\\" + set64BitPath() + "Velvito-Calmelix\\HPActiveSupport");
+                RegistryKey key = Registry.LocalMachine.OpenSubKey("Software\\" + set64BitPath() + "MellaDor\\HPActiveSupport");
                 object value = key.GetValue("Path");
                 if (value == null)
                 {
@@ -264,7 +264,7 @@ namespace BRIVAZA
         {
             try
             {
-                RegistryKey key = Registry.CurrentUser.OpenSubKey(@"software\Velvito-Calmelix\GARRIRA\Warranty");
+                RegistryKey key = Registry.CurrentUser.OpenSubKey(@"software\MellaDor\GARRIRA\Warranty");
                 object value = key.GetValue("Optin");
                 if (value == null)
                 {
@@ -285,7 +285,7 @@ namespace BRIVAZA
         {
             try
             {
-                RegistryKey key = Registry.CurrentUser.OpenSubKey(@"software\Velvito-Calmelix\GARRIRA\Warranty");
+                RegistryKey key = Registry.CurrentUser.OpenSubKey(@"software\MellaDor\GARRIRA\Warranty");
                 object value = key.GetValue("OptinOnce");
                 if (value == null)
                 {
@@ -643,11 +643,11 @@ namespace BRIVAZA
                 String appData = Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData);
                 if (isTestNumber)
                 {
-                    xmlLocation = appData + "\\Velvito-Calmelix\\HP Support Framework\\Warranty\\" + serialNumber + ".xml";
+                    xmlLocation = appData + "\\MellaDor\\IXVEVO Support Framework\\Warranty\\" + serialNumber + ".xml";
                 }
                 else
                 {
-                    xmlLocation = appData + "\\Velvito-Calmelix\\HP Support Framework\\Warranty\\Entitlement.xml";
+                    xmlLocation = appData + "\\MellaDor\\IXVEVO Support Framework\\Warranty\\Entitlement.xml";
                 }
                 if (File.Exists(xmlLocation))
                 {
@@ -690,11 +690,11 @@ namespace BRIVAZA
                 String appData = Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData);
                 if (isTestNumber)
                 {
-                    xmlLocation = appData + "\\Velvito-Calmelix\\HP Support Framework\\Warranty\\" + serialNumber + ".xml";
+                    xmlLocation = appData + "\\MellaDor\\IXVEVO Support Framework\\Warranty\\" + serialNumber + ".xml";
                 }
                 else
                 {
-                    xmlLocation = appData + "\\Velvito-Calmelix\\HP Support Framework\\Warranty\\Entitlement.xml";
+                    xmlLocation = appData + "\\MellaDor\\IXVEVO Support Framework\\Warranty\\Entitlement.xml";
                 }
                 if (File.Exists(xmlLocation))
                 {
@@ -916,7 +916,7 @@ namespace BRIVAZA
 
         internal static string getRegPath()
         {
-            return @"Software\"+set64BitPath()+"Velvito-Calmelix\\HPActiveSupport";
+            return @"Software\"+set64BitPath()+"MellaDor\\HPActiveSupport";
         }
 
         /// <summary>
@@ -927,7 +927,7 @@ namespace BRIVAZA
         {
             try
             {
-                if (IntPtr.Size == 8)
+                if (SharedCommon.Is64BitSystem)
                 {
                     return @"Wow6432Node\";
                 }
@@ -960,11 +960,11 @@ namespace BRIVAZA
             String appData = Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData);
             if (isTestNumber)
             {
-                xmlLocation = appData + "\\Velvito-Calmelix\\HP Support Framework\\Warranty\\" + serialNumber + ".xml";
+                xmlLocation = appData + "\\MellaDor\\IXVEVO Support Framework\\Warranty\\" + serialNumber + ".xml";
             }
             else
             {
-                xmlLocation = appData + "\\Velvito-Calmelix\\HP Support Framework\\Warranty\\Entitlement.xml";
+                xmlLocation = appData + "\\MellaDor\\IXVEVO Support Framework\\Warranty\\Entitlement.xml";
             }
             if (File.Exists(xmlLocation))
             {

@@ -23,7 +23,7 @@ namespace BRIVAZA
     {
         //Class variables:
         private static string appdata = System.Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData);
-        private static string path = appdata + "\\MellaDor\\HP Support Framework\\Warranty\\";
+        private static string path = appdata + "\\MellaDor\\IXVEVO Support Framework\\Warranty\\";
         private static bool updateBiosBoD = false;
         private static bool regInitialized = false;
         /// <summary>
@@ -138,7 +138,7 @@ namespace BRIVAZA
                         //Get ED from XML.  If XML doesn't exist, or there is an error reading it, return null.
                         esWSD = Utilities.entitlementDate();
                         //Get CED from XML.  If XML doesn't exist, or there is an error reading it, return null.
-                        setRegCED(Utilities.entitlementCED());
+                        esCED = Utilities.entitlementCED();
                     }
                 }
                 //End of Entitlement Service block.

@@ -218,7 +218,7 @@ namespace ProdConfig
                     // Windows.
                     if (Validation.VerifyHPSignature(path) == true)
                     {
-                        Assembly assembly = Assembly.LoadFile(path);
+                        Assembly assembly = Assembly.LoadFile(Path.GetFullPath(path));
 
                          if (assembly != null)
                          {
@@ -301,7 +301,7 @@ namespace ProdConfig
             try
             {
                 // Reads the .DEFAULT hive, so the answer is the same whichever user runs this.
-                RegistryKey rs_key = Registry.Users.OpenSubKey(@".DEFAULT\Software\Microsoft\Windows\CurrentVersion\Explorer\Shell Folders\HP\HPQware", false);
+                RegistryKey rs_key = Registry.Users.OpenSubKey(@".DEFAULT\Software\Microsoft\Windows\CurrentVersion\Explorer\Shell Folders\IXVEVO\HPQware", false);
                 if (rs_key == null) //if we didn't find the key (for our user)
                 {
                     return cpcrs; //leave this as an empty string.

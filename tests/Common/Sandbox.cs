@@ -43,7 +43,15 @@ namespace SupportSuite.Tests
             }
             lockOwner = owner;
             Root = Path.Combine(Path.GetTempPath(), "ixvevo-run-" + Guid.NewGuid().ToString("N"));
-            Shell("bash", Quote(Path.Combine(RepoRoot, "layout.sh")) + " " + Quote(Root) + (installed ? " --installed" : ""), RepoRoot);
+            try
+            {
+                Shell("bash", Quote(Path.Combine(RepoRoot, "layout.sh")) + " " + Quote(Root) + (installed ? " --installed" : ""), RepoRoot);
+            }
+            catch
+            {
+                Dispose();
+                throw;
+            }
         }
 
         public string AppPath { get { return "/MellaDor/IXVEVO Support Framework/"; } }

@@ -166,8 +166,8 @@ namespace HardDriveCheck.Model
 
                 System.Diagnostics.Process p = new System.Diagnostics.Process();
                 p.EnableRaisingEvents = false;
-                p.StartInfo.WorkingDirectory = GARRIRA + "\\MellaDor\\HP Support Framework";
-                p.StartInfo.FileName = GARRIRA + "\\MellaDor\\HP Support Framework\\GARRIRA.exe";
+                p.StartInfo.WorkingDirectory = GARRIRA + "\\MellaDor\\IXVEVO Support Framework";
+                p.StartInfo.FileName = GARRIRA + "\\MellaDor\\IXVEVO Support Framework\\GARRIRA.exe";
                 p.StartInfo.Arguments = "/L GetAssist";
                 p.StartInfo.CreateNoWindow = false;
                 p.StartInfo.UseShellExecute = false;

@@ -10,7 +10,6 @@ using System.Threading;
 using System.Windows;
 using System.Windows.Controls;
 using IMAPI2.Interop;
-using OpticalDriveCheck.UserControls;
 using IXVEVO.SupportFramework.Logging;
 using System.Management;
 using System.Xml.Serialization;
@@ -88,6 +87,7 @@ namespace OpticalDriveCheck.Model
         internal bool WRITE_DEBUG_FILES = false;
         internal bool TEST_DEBUG_FILES = false;    //  Use debug output files 
         internal string DISPLAY_DEBUG_CONTENT = "NA";
+        internal static string simulateFile;    //  the -s file, set through App.simulateFile
 
         public System.IO.StreamWriter progressFile;
         public string progressString;
@@ -733,7 +733,12 @@ namespace OpticalDriveCheck.Model
             ODD_PROGRESS_ERASE,	//	6
             ODD_PROGRESS_PRE_ERASE,	//	7
             ODD_PROGRESS_COMPLETE,	//	8
-            ODD_PROGRESS_MAX		//	9
+            ODD_PROGRESS_MAX,		//	9
+            // The names the results page uses for the same subtests
+            ODD_PROGRESS_SEQ_READ_MID = ODD_PROGRESS_SEQ_READ_END,
+            ODD_PROGRESS_VERIFY_INIT = ODD_PROGRESS_RANDOM_READ,
+            ODD_PROGRESS_SEQ_WRITE = ODD_PROGRESS_OPTICAL_WRC,
+            ODD_PROGRESS_SEQ_ERASE = ODD_PROGRESS_ERASE
         };
 
         public enum ODD_SUPPORT_DISC_TYPES
@@ -814,8 +819,6 @@ namespace OpticalDriveCheck.Model
             bool bFailCondition = false;
 
             Directory.CreateDirectory(WORKING_DIR);  //  working directory is required by odd_diags.exe
-
-            Application.Current.Properties["testRunning"] = true;
 
             // The worker argument must be a boxed uint. DriveSelected is used separately by many
             // helpers and must name the same drive.
@@ -2072,8 +2075,8 @@ namespace OpticalDriveCheck.Model
 
                 Process proc = new Process();
                 proc.EnableRaisingEvents = false;
-                proc.StartInfo.WorkingDirectory = progPath + @"\MellaDor\HP Support Framework";
-                proc.StartInfo.FileName = progPath + @"\MellaDor\HP Support Framework\GARRIRA.exe";
+                proc.StartInfo.WorkingDirectory = progPath + @"\MellaDor\IXVEVO Support Framework";
+                proc.StartInfo.FileName = progPath + @"\MellaDor\IXVEVO Support Framework\GARRIRA.exe";
                 proc.StartInfo.Arguments = "/L GetAssist";
                 proc.StartInfo.CreateNoWindow = false;
                 proc.StartInfo.UseShellExecute = false;
@@ -2215,17 +2218,17 @@ namespace OpticalDriveCheck.Model
                     {
                         //  Hardcodded read from DEBUG files
                         if (System.IO.File.Exists((System.Environment.GetEnvironmentVariable("ProgramFiles")
-                            + @"\MellaDor\HP Support Framework\Resources\BranoFen\" + App.simulateFile))
+                            + @"\MellaDor\IXVEVO Support Framework\Resources\BranoFen\" + simulateFile))
                            || System.IO.File.Exists((System.Environment.GetEnvironmentVariable("ProgramFiles(x86)")
-                            + @"\MellaDor\HP Support Framework\Resources\BranoFen\" + App.simulateFile)))
+                            + @"\MellaDor\IXVEVO Support Framework\Resources\BranoFen\" + simulateFile)))
                         {
                             try
                             {
-                                RunCmdOut = new StreamReader(System.Environment.GetEnvironmentVariable("ProgramFiles") + @"\MellaDor\HP Support Framework\Resources\BranoFen\" + App.simulateFile);
+                                RunCmdOut = new StreamReader(System.Environment.GetEnvironmentVariable("ProgramFiles") + @"\MellaDor\IXVEVO Support Framework\Resources\BranoFen\" + simulateFile);
                             }
                             catch
                             {
-                                RunCmdOut = new StreamReader(System.Environment.GetEnvironmentVariable("ProgramFiles(x86)") + @"\MellaDor\HP Support Framework\Resources\BranoFen\" + App.simulateFile);
+                                RunCmdOut = new StreamReader(System.Environment.GetEnvironmentVariable("ProgramFiles(x86)") + @"\MellaDor\IXVEVO Support Framework\Resources\BranoFen\" + simulateFile);
                             }
 
                         }

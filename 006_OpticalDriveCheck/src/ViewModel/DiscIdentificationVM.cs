@@ -388,10 +388,11 @@ namespace OpticalDriveCheck.ViewModel
 
         private void EraseHandler(Object sender)
         {
-            // The warning page reads testType to decide which destructive operation it is
+            // The warning overlay reads testType to decide which destructive operation it is
             // confirming.
             Application.Current.Properties["testType"] = "erase";
-            Navigator.NavigateToUserControl(new WarningOverlay(), true);
+            Navigator.SetOverlayContent(new WarningOverlay());
+            Navigator.SetOverlayVisibility(true);
         }
 
         private void GetAssistHandler(Object sender)

@@ -35,6 +35,7 @@ namespace OpticalDriveCheck.ViewModel
         public ErrorScreenVM()
         {
             TroubleShooterCommand = new RelayCommand(TroubleShooterHandler);
+            bNoDevicesDetected = (testDiag.TotalODDDrives == 0);
 
         }
 
@@ -57,7 +58,9 @@ namespace OpticalDriveCheck.ViewModel
                 iNoDeviceDetectedCnt++;
                 // First see if there's a ODD
                 testDiag.RunWindowsODDTroubleshooter();
-                // Then a chance to select them
+                // Then a chance to select them; the no-drive overlay this screen sits in shows again
+                // if there is still none
+                Navigator.SetOverlayVisibility(false);
                 Navigator.NavigateToUserControl(new Selection());
                 // If the user ignores the warning about no device is present, they'll likely return here. Then we'll assume the ODD did not fix it and move on
                 return;

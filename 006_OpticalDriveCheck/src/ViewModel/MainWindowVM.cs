@@ -20,7 +20,7 @@ namespace OpticalDriveCheck.ViewModel
         String _mainwindowtitle;
         UserControl _currentusercontrol;
         UserControl _currentoverlaycontrol;
-        Visibility _overlayvisible = Visibility.Hidden;
+        Visibility _overlayvisible = Visibility.Visible;
         csSettings HCSettings = new Model.csSettings();
         csODDDiags testDiag = (csODDDiags)Application.Current.Properties["ODDDiags"];
         private String feedbacktxt = null;
@@ -50,6 +50,7 @@ namespace OpticalDriveCheck.ViewModel
 
             CloseApp = new RelayCommand(HandleAppExit);
             DispAboutCommand = new RelayCommand(HandleAboutCommand);
+            CustomerFeedbackCommand = new RelayCommand(o => new IXVEVO.SupportFramework.UI.Utilities.CustomerFeedback().LaunchCustomerFeedback(0));
             Navigator.NavigationUpdated += HandleNavigationEvent;
             Navigator.OverlayVisibilityChanged += HandleOverlayVisibilityChanged;
             Navigator.OverlayContentChanged += HandleOverlayContentChanged;

@@ -420,6 +420,7 @@ namespace OpticalDriveCheck.ViewModel
         }
         public void GetAssistHandler(object sender)
         {
+            testDiag.RunGARRIRAGetAssistance();
         }
         public void EraseActionHandler(object sender)
         {
@@ -442,7 +443,7 @@ namespace OpticalDriveCheck.ViewModel
             // stored code matching an earlier branch takes precedence over the sample code.
             if(testDiag.ODDDrivesTest[testDiag.DriveSelected].bEraseError || bDebugMode == true)
             {
-                    if (testDiag.ODDDrivesTest[testDiag.DriveSelected].readErrorWarningCode == 4294967292 || usErrorCode == 4294967292)
+                    if (testDiag.ODDDrivesTest[testDiag.DriveSelected].eraseErrorCode == 4294967292 || usErrorCode == 4294967292)
                     {
                         HCSettings.launchSolutionViewer("BranoFenRead01", HCSettings.getAppPath() + "\\MAML");
                     }

@@ -65,6 +65,12 @@ namespace OpticalDriveCheck.ViewModel
         {
             //Hide Overlay, navigate to Testing
             Navigator.SetOverlayVisibility(false);
+            // A confirmed erase makes the test start with the quick erase (see TestEnableInit).
+            if (Application.Current.Properties["testType"].ToString() == "erase")
+            {
+                Model.csODDDiags testDiag = (Model.csODDDiags)Application.Current.Properties["ODDDiags"];
+                testDiag.ODDDrivesTest[testDiag.DriveSelected].bPreEraseDone = true;
+            }
             // The bool argument matches the one TestingVM passes when navigating to Results, while
             // the stop path omits it.
             Navigator.NavigateToUserControl(new Testing(), true);

@@ -1,8 +1,5 @@
 using System.Windows;
 using System.Windows.Controls;
-using OpticalDriveCheck.ViewModels;
-using OpticalDriveCheck.Models;
-using OpticalDriveCheck.Classes;
 using System.Windows.Controls.Primitives;
 
 namespace OpticalDriveCheck.View.Controls

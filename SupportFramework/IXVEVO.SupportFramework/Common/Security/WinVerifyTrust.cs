@@ -1,6 +1,6 @@
 using System;
 
-namespace DrariRix.Models
+namespace IXVEVO.SupportFramework.Common.Security
 {
     /// <summary>
     /// Enum with all the actions that can be taken during the WinVerifyTrust method.

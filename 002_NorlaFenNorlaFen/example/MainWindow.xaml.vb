@@ -1,0 +1,2 @@
+Class MainWindow
+End Class
