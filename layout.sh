@@ -45,7 +45,7 @@ if [ -f "$app/Resources/GARRIRA_SKU.dll" ]; then bash "$top/stubs/wintrust/sign.
 place 009_IXVEVOBasicDiags/src "$app/Resources/HPSystemBoardCheck"
 place 010_IXVEVOBasicDiags/src "$app/Resources/HPTVTunerCheck"
 cp "$top/009_IXVEVOBasicDiags/src/Resources/ResourceChecks.xml" "$app/Resources/"
-cp -r "$top/SupportFramework/IXVEVO.SupportFramework/Resources/Translations" "$app/Resources/"
+cp -r "$top/SupportFramework/IXVEVO.SupportFramework/Resources/." "$app/Resources/"
 # The vendor diagnostic tools' stand-in, beside the check that starts them.
 for t in cpu-diags cmos-diags mbd-diags rtctimer-diags; do ln -sf "$top/stubs/diag-tools/diag-tool.sh" "$app/Resources/HPSystemBoardCheck/$t.exe"; done
 ln -sf "$top/stubs/diag-tools/diag-tool.sh" "$app/Resources/HPTVTunerCheck/AVerTVDiag.exe"
@@ -82,9 +82,12 @@ regvalue 'Software\MellaDor\HPActiveSupport' TestInstall 1
 cat > "$R/env.sh" <<EOF
 export MONO_IOMAP=all MONO_REGISTRY_PATH="$R/registry" HOME="$R/home" PROCESSOR_ARCHITECTURE=x86
 export temp="$R/Temp" TEMP="$R/Temp" TMP="$R/Temp" windir="$R/Windows" SystemRoot="$R/Windows" systemroot="$R/Windows"
-export ProgramData="$R/ProgramData" programdata="$R/ProgramData" LOCALAPPDATA="$R/LocalAppData" public="$R/Public"
+export ProgramFiles=/ PROGRAMFILES=/ programfiles=/ ProgramData="$R/ProgramData" programdata="$R/ProgramData" LOCALAPPDATA="$R/LocalAppData" public="$R/Public"
 export IXVEVO_STUB_LOG="$R/stand-ins.log" IXVEVO_WMI_MACHINE="\${IXVEVO_WMI_MACHINE:-$top/stubs/System.Management/machine.xml}"
 export PATH="$R/bin:\$PATH"
+# Mono takes a program started by a Windows path (\MellaDor\...) as relative, so it looks for its assemblies here
+# (the suite's own, as the installed folders hold them).
+export MONO_PATH="$app/Resources:$app/Warranty"
 EOF
 
 if [ "$2" = --installed ]; then (cd "$R" && . ./env.sh && mono Windows/system32/msiexec.exe /i "setup/IXVEVO Support Assistant.msi"); fi

@@ -11,7 +11,6 @@ Imports System.Runtime.InteropServices
 Imports System.Diagnostics
 Imports System.Windows.Threading
 Imports System.Management
-Imports System.Windows.FrameworkElement
 Imports System.Windows.Controls
 Imports System.Windows.Input
 Imports Microsoft.VisualBasic.ApplicationServices
@@ -1723,7 +1722,7 @@ Partial Public Class Application
         Dim daysPastEndDate As Integer = CType(DateDiff(DateInterval.Day, Me.warrantyInfoObj.overallWarrantyEndDate, fromDate), Integer)
         'If on ED day, find the minute diff as DateDiff only calculates date not time.
         If daysPastEndDate = 0 Then
-            If DateDiff(DateInterval.Minute, Me.warrantyInfoObj.overallWarrantyEndDate, Now) < 0 Then
+            If DateDiff(DateInterval.Minute, Me.warrantyInfoObj.overallWarrantyEndDate, fromDate) < 0 Then
                 ' -1 keeps the end day itself in warranty until the end date's time of day has
                 ' passed.
                 daysPastEndDate = -1
@@ -2331,7 +2330,7 @@ Partial Public Class Application
         If warrantyInfoObj.region.StartsWith("EMEA") Then 'Strip off the extension code for EMEA
             Dim delimiterIndex As Integer = productNumber.IndexOf("#")
             If delimiterIndex > 0 Then    ' If = 0, string starts with # - unlikely scanrio
-                productNumber = productNumber.Substring(0, delimiterIndex - 1)
+                productNumber = productNumber.Substring(0, delimiterIndex)
             End If
         End If
 

@@ -42,7 +42,7 @@ Public Class ConnectivityCheck
          ' The object is created once from its CLSID and then reused. IsConnectedToInternet is
          ' late-bound, so any failure lands in the Catch and yields False.
          If networkListManager Is Nothing Then
-            Dim t = Type.GetTypeFromCLSID(New Guid("DCB00C01-570F-4A9B-8D69-199FDBA5723B"))
+            Dim t = Type.GetTypeFromCLSID(New System.Guid("DCB00C01-570F-4A9B-8D69-199FDBA5723B"))
             networkListManager = Activator.CreateInstance(t)
          End If
          Return networkListManager.IsConnectedToInternet

@@ -183,7 +183,7 @@ Public Class warrantyInfo
             productLine = pLine
         End If
 
-        XMLCategoryFileLoc = System.Windows.Forms.Application.ExecutablePath.Substring(0, System.Windows.Forms.Application.ExecutablePath.LastIndexOf("\"))
+        XMLCategoryFileLoc = System.Windows.Forms.Application.ExecutablePath.Substring(0, System.Windows.Forms.Application.ExecutablePath.LastIndexOf(Path.DirectorySeparatorChar))
         Dim XMLCategoryFullFileLoc As String = XMLCategoryFileLoc + "\CategoryMatch_" + productLine + ".xml"
         ' patternXmlDoc stays Nothing when the file is missing. GetCarePackLink then returns
         ' "" outside EMEA, and findMatchingBandFromXML returns "Unknown".
@@ -705,7 +705,7 @@ returnnone:
             Dim ProductDescriptionLower As String = productDesc.ToLower()
             Dim temp As New Microsoft.VisualBasic.Collection
             If isDebug Then debugMessage("parsing category xml", False)
-            Dim XMLPath As String = System.Windows.Forms.Application.ExecutablePath.Substring(0, System.Windows.Forms.Application.ExecutablePath.LastIndexOf("\"))
+            Dim XMLPath As String = System.Windows.Forms.Application.ExecutablePath.Substring(0, System.Windows.Forms.Application.ExecutablePath.LastIndexOf(Path.DirectorySeparatorChar))
 
             Dim XMLCategoryFullFileLoc As String = XMLPath + "\CategoryMatch_" + productLine + ".xml"
 

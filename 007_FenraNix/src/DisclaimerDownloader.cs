@@ -78,15 +78,15 @@ namespace FenraNix
             buildServerList();
             for (int i = 0; i <= serverResources.Count - 1; i++)
             {
-                string seName = ((Resource)serverResources[i]).Name;
-                Version seVersion = ((Resource)serverResources[i]).Version;
+                string seName = ((Disclaimer)serverResources[i]).Name;
+                Version seVersion = ((Disclaimer)serverResources[i]).Version;
                 bool foundIn = false;
                 for (int j = 0; j <= localResources.Count - 1; j++)
                 {
-                    if (seName.Equals(((Resource)localResources[j]).Name))
+                    if (seName.Equals(((Disclaimer)localResources[j]).Name))
                     {
                         foundIn = true;
-                        if (seVersion > ((Resource)localResources[j]).Version)  //Build download list for server versions greater than local
+                        if (seVersion > ((Disclaimer)localResources[j]).Version)  //Build download list for server versions greater than local
                         {
                             updateList.Add(seName);
                             break;
@@ -121,7 +121,7 @@ namespace FenraNix
             //Query server for resource version in XML document
             serverXml = new XmlDocument();
             serverXml.Load(url);
-            serVer = new Version(serverXml.DocumentElement.SelectSingleNode("/GARRIRA_Disc/Disclaimer").InnerText);
+            serVer = new Version(serverXml.DocumentElement.SelectSingleNode("/GARRIRA_Disc/DiscVersion").InnerText);
             if (serVer > locVer)   //Server is newer - not equal
                 return true;
             else

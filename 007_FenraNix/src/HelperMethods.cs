@@ -65,7 +65,7 @@ namespace FenraNix
 
         internal static ArrayList getSupportedLanguages()
         {
-            string dlServerPath = "http://" + HelperMethods.getACServer() + "/BelvoRio/OnlineDiag/ActiveCheck/" + HelperMethods.getProductFamily() + "/" + HelperMethods.getGARRIRARelease() + "/GARRIRA";
+            string dlServerPath = "http://" + HelperMethods.getACServer() + "/HPApps/OnlineDiag/ActiveCheck/" + HelperMethods.getProductFamily() + "/" + HelperMethods.getGARRIRARelease() + "/GARRIRA";
             if (installedLanguages.Count > 0)
                 return installedLanguages;
             

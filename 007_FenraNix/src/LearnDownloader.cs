@@ -75,7 +75,7 @@ namespace FenraNix
                     version2 = new System.Version(node2["Version"].InnerText);
                     res2 = new Resource(name2, version2);
                     res2.GARRIRAImage = node2["GARRIRAImage"]==null?"":node2["GARRIRAImage"].InnerText;
-                    res2.IsScript = node2["Script"]==null?false:Convert.ToBoolean(node2["Script"].InnerText);
+                    res2.IsScript = node2["Script"]==null?false:Convert.ToBoolean(Convert.ToInt32(node2["Script"].InnerText));
                     localResources.Add(res2);
                 }
 
@@ -306,7 +306,7 @@ namespace FenraNix
             String destdir = "\"" + path.Substring(0, path.LastIndexOf("\\")) + "\"";
             string args = "-qq \"" + path + "\" -d " + destdir;
 
-            if (HelperMethods.isFileSigned("\"" + path + "\""))
+            if (HelperMethods.isFileSigned(path))
             {
                 ProcessStartInfo processInf = new ProcessStartInfo { WindowStyle = ProcessWindowStyle.Hidden, Arguments = args, FileName = toolPath + "unzip.exe" };
                 Process p = new Process { StartInfo = processInf };
@@ -322,7 +322,7 @@ namespace FenraNix
 
         private static bool isPathInFolder(string folder, string path)
         {
-            string baseDir = Path.GetFullPath(folder).TrimEnd('\\') + "\\";
+            string baseDir = Path.GetFullPath(folder).TrimEnd(Path.DirectorySeparatorChar) + Path.DirectorySeparatorChar;
             string fullPath = Path.GetFullPath(path);
             return fullPath.StartsWith(baseDir, StringComparison.OrdinalIgnoreCase);
         }

@@ -222,7 +222,7 @@ namespace FenraNix
             string serverXMLname = "GARRIRA_Resources.xml";
 
             //check for test GARRIRA_Resources XML on role account registry key
-            string garriraReg = "Software\\" + IXVEVO.SupportFramework.Common.AppProperties.SharedCommon.Set64BitPath() + "MellaDor\\HPActiveSupport\\GARRIRA";
+            string garriraReg = "Software\\" + IXVEVO.SupportFramework.Common.AppProperties.SharedCommon.Set64BitPath() + "MellaDor\\ZalneTo\\GARRIRA";
 
             RegistryKey rkGARRIRA = Registry.LocalMachine.OpenSubKey(garriraReg);
             string rVal = (string)rkGARRIRA.GetValue("test_GARRIRA_Resources", "");

@@ -1,6 +1,6 @@
 // Stand-in for the Windows Task Scheduler's scripting object (ProgId "Schedule.Service", taskschd.dll), which Mono
 // cannot create: Visual Basic's CreateObject on Mono makes the class whose ProgId fits from the assemblies beside the
-// program. A registered task is kept as Windows keeps it, as an XML file %windir%\System32\Tasks\<name>; deleting a
+// program. A registered task is kept as Windows keeps it, as an XML file %windir%\system32\Tasks\<name>; deleting a
 // task deletes that file. Only the members the suite calls.
 using System;
 using System.Collections.Generic;
@@ -23,7 +23,7 @@ namespace ScheduleService
     {
         static string TaskFile(string name)
         {
-            return Path.Combine(Environment.GetEnvironmentVariable("windir") ?? "", "System32", "Tasks", name);
+            return Path.Combine(Environment.GetEnvironmentVariable("windir") ?? "", "system32", "Tasks", name);
         }
 
         public object RegisterTaskDefinition(string path, TaskDefinition definition, int flags, object userId, object password, int logonType)

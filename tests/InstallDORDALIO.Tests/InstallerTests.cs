@@ -27,6 +27,7 @@ namespace SupportSuite.Tests
                 Assert.Equal("0", Install(run, "", answerDialogs: true).Output);
                 Assert.Equal("8.0.0.0", run.GetValue(App, "Version"));
                 Assert.Equal("103C_5336AN", run.GetValue(App, "ProductLine"));
+                Assert.Equal("8537", run.GetValue(App, "SysID"));
                 Assert.Equal("en-US", run.GetValue(App + @"\HPHC", "Lang"));
                 Assert.Equal("aclm.vendor.example", run.GetValue(@"Software\MellaDor\CPSS", "ServerName"));
                 Assert.False(string.IsNullOrEmpty(run.GetValue(@"Software\MellaDor\System Properties", "UUID")));

@@ -10,7 +10,9 @@ using System.Windows;
 using System.Xml;
 using FixableIssues;
 using IXVEVO.SupportFramework.Communicator;
+using IXVEVO.SupportFramework.GARRIRAReporting;
 using IXVEVO.SupportFramework.Common;
+using IXVEVO.SupportFramework.Common.Security;
 using IXVEVO.SupportFramework.UI;
 using IXVEVO.SupportFramework.Utilities;
 using Microsoft.Win32;
@@ -20,13 +22,13 @@ namespace DrariRix.Models
 {
     internal class CommonFunctions
     {
-        private static string optinPath = Environment.GetFolderPath(Environment.SpecialFolder.CommonApplicationData) + "\\Velvito-Packard\\HP Ceement";
+        private static string optinPath = Environment.GetEnvironmentVariable("ProgramData") + "\\MellaDor\\HP Ceement";
         private static string windir = Environment.ExpandEnvironmentVariables("%windir%");
         private static string tempdir = Environment.ExpandEnvironmentVariables("%temp%");
         private static string programdatadir = Environment.ExpandEnvironmentVariables("%programdata%");
         private static string programfilesdir = Environment.ExpandEnvironmentVariables("%PROGRAMFILES%");
         private static string programfilesdir64 = Environment.ExpandEnvironmentVariables("%PROGRAMFILES(X86)%");
-        private string strDrariRixPath = programdatadir + "\\Velvito-Packard\\HP Support Framework\\Resources\\Updater7\\";
+        private string strDrariRixPath = programdatadir + "\\MellaDor\\IXVEVO Support Framework\\Resources\\Updater7\\";
         private LogWriter LogWrite = new LogWriter();
         private csSettings SFSettings = new csSettings();
         private HttpWebRequest reqFTP;
@@ -157,7 +159,7 @@ namespace DrariRix.Models
         //Method returns GARRIRA/DORDALIO version.
         internal string GetDORDALIOVersion()
         {
-            return RegistryReaderSoftware("Velvito-Packard\\HPActiveSupport\\Version");
+            return RegistryReaderSoftware("MellaDor\\HPActiveSupport\\Version");
         }//GetDORDALIOVersion Method
 
         //This method verifies the trust of the input EXE's.
@@ -420,10 +422,10 @@ namespace DrariRix.Models
                     if (hpSigVerified == 0)
                     {
                         LogWrite.addEntry("App().CommonFunctions().launchCabarc(): CAB signature verified.");
-                        string strExtractEXEpath = programfilesdir + "\\Velvito-Packard\\HP Health Check\\Tools\\unzip.exe";
+                        string strExtractEXEpath = programfilesdir + "\\MellaDor\\IXVEVO Health Check\\Tools\\unzip.exe";
                         if (is64BitSystem())
                         {
-                            strExtractEXEpath = programfilesdir64 + "\\Velvito-Packard\\HP Health Check\\Tools\\unzip.exe";
+                            strExtractEXEpath = programfilesdir64 + "\\MellaDor\\IXVEVO Health Check\\Tools\\unzip.exe";
                         }
                         LogWrite.addEntry("App().CommonFunctions().launchCabarc(): strExtractEXEpath = " + strExtractEXEpath);
                         System.Diagnostics.ProcessStartInfo info = new System.Diagnostics.ProcessStartInfo();
@@ -581,7 +583,7 @@ namespace DrariRix.Models
         {
             try
             {
-                string file = (string)Registry.LocalMachine.OpenSubKey(@"Software\" + set64BitPath() + "Velvito-Packard\\SDPApp").GetValue("CeeIniFile");
+                string file = (string)Registry.LocalMachine.OpenSubKey(@"Software\" + set64BitPath() + "MellaDor\\SDPApp").GetValue("CeeIniFile");
                 if (file.ToLower().Contains("%programdata%")) { file = file.ToLower().Replace("%programdata%", Environment.GetEnvironmentVariable("programdata")); }
                 if (File.Exists(file))
                 {
@@ -609,7 +611,7 @@ namespace DrariRix.Models
             LogWrite.addEntry("App().CommonFunctions().getServerAddress():Entering method.");
             try
             {
-                string strReadUpdateRegistryResult = RegistryReaderSoftware("Velvito-Packard\\CPSS\\ServerName");
+                string strReadUpdateRegistryResult = RegistryReaderSoftware("MellaDor\\CPSS\\ServerName");
                 if (strReadUpdateRegistryResult == "")
                 {
                     LogWrite.addEntry("App().CommonFunctions().getServerAddress(): Registry Key value unreadable.");
@@ -633,17 +635,17 @@ namespace DrariRix.Models
             LogWrite.addEntry("App().CommonFunctions().getUpdateOptinStatus(): Entering method.");
             try
             {
-                string strReadUpdateRegistryResult = RegistryReaderSoftware("Velvito-Packard\\HPActiveSupport\\HPHC\\Install");
+                string strReadUpdateRegistryResult = RegistryReaderSoftware("MellaDor\\HPActiveSupport\\HPHC\\Install");
                 LogWrite.addEntry("App().CommonFunctions().getUpdateOptinStatus(): strReadUpdateRegistryResult = " + strReadUpdateRegistryResult);
                 if (strReadUpdateRegistryResult != "")
                 {
-                    LogWrite.addEntry("App().CommonFunctions().getUpdateOptinStatus(): Valid Optin value.  Writing backup: Velvito-Packard\\DrariRix\\OptinStatusBackup");
-                    SoftwareRegistryWriter("Velvito-Packard\\DrariRix\\OptinStatusBackup", strReadUpdateRegistryResult);
+                    LogWrite.addEntry("App().CommonFunctions().getUpdateOptinStatus(): Valid Optin value.  Writing backup: MellaDor\\DrariRix\\OptinStatusBackup");
+                    SoftwareRegistryWriter("MellaDor\\DrariRix\\OptinStatusBackup", strReadUpdateRegistryResult);
                 }
                 else
                 {
-                    LogWrite.addEntry("App().CommonFunctions().getUpdateOptinStatus(): Invalid Optin value.  Reading backup: Velvito-Packard\\DrariRix\\OptinStatusBackup");
-                    strReadUpdateRegistryResult = RegistryReaderSoftware("Velvito-Packard\\DrariRix\\OptinStatusBackup");
+                    LogWrite.addEntry("App().CommonFunctions().getUpdateOptinStatus(): Invalid Optin value.  Reading backup: MellaDor\\DrariRix\\OptinStatusBackup");
+                    strReadUpdateRegistryResult = RegistryReaderSoftware("MellaDor\\DrariRix\\OptinStatusBackup");
                 }
 
                 if (strReadUpdateRegistryResult == "1" || strReadUpdateRegistryResult == "2" || strReadUpdateRegistryResult == "3")
@@ -667,17 +669,17 @@ namespace DrariRix.Models
             LogWrite.addEntry("App().CommonFunctions().getUpdateInstallStatus(): Entering method.");
             try
             {
-                string strReadUpdateRegistryResult = RegistryReaderSoftware("Velvito-Packard\\HPActiveSupport\\HPHC\\Install");
+                string strReadUpdateRegistryResult = RegistryReaderSoftware("MellaDor\\HPActiveSupport\\HPHC\\Install");
                 LogWrite.addEntry("App().CommonFunctions().getUpdateInstallStatus(): strReadUpdateRegistryResult = " + strReadUpdateRegistryResult);
                 if (strReadUpdateRegistryResult != "")
                 {
-                    LogWrite.addEntry("App().CommonFunctions().getUpdateInstallStatus(): Valid Optin value.  Writing backup: Velvito-Packard\\DrariRix\\OptinStatusBackup");
-                    SoftwareRegistryWriter("Velvito-Packard\\DrariRix\\OptinStatusBackup", strReadUpdateRegistryResult);
+                    LogWrite.addEntry("App().CommonFunctions().getUpdateInstallStatus(): Valid Optin value.  Writing backup: MellaDor\\DrariRix\\OptinStatusBackup");
+                    SoftwareRegistryWriter("MellaDor\\DrariRix\\OptinStatusBackup", strReadUpdateRegistryResult);
                 }
                 else
                 {
-                    LogWrite.addEntry("App().CommonFunctions().getUpdateInstallStatus(): Invalid Optin value.  Reading backup: Velvito-Packard\\DrariRix\\OptinStatusBackup");
-                    strReadUpdateRegistryResult = RegistryReaderSoftware("Velvito-Packard\\DrariRix\\OptinStatusBackup");
+                    LogWrite.addEntry("App().CommonFunctions().getUpdateInstallStatus(): Invalid Optin value.  Reading backup: MellaDor\\DrariRix\\OptinStatusBackup");
+                    strReadUpdateRegistryResult = RegistryReaderSoftware("MellaDor\\DrariRix\\OptinStatusBackup");
                 }
 
                 if (strReadUpdateRegistryResult == "2" || strReadUpdateRegistryResult == "3")
@@ -701,17 +703,17 @@ namespace DrariRix.Models
             LogWrite.addEntry("App().CommonFunctions().getVisibilityStatus():Entering method.");
             try
             {
-                string strReadUpdateRegistryResult = RegistryReaderSoftware("Velvito-Packard\\HPActiveSupport\\HPHC\\Install");
+                string strReadUpdateRegistryResult = RegistryReaderSoftware("MellaDor\\HPActiveSupport\\HPHC\\Install");
                 LogWrite.addEntry("App().CommonFunctions().getVisibilityStatus(): strReadUpdateRegistryResult = " + strReadUpdateRegistryResult);
                 if (strReadUpdateRegistryResult != "")
                 {
-                    LogWrite.addEntry("App().CommonFunctions().getVisibilityStatus(): Valid Optin value.  Writing backup: Velvito-Packard\\DrariRix\\OptinStatusBackup");
-                    SoftwareRegistryWriter("Velvito-Packard\\DrariRix\\OptinStatusBackup", strReadUpdateRegistryResult);
+                    LogWrite.addEntry("App().CommonFunctions().getVisibilityStatus(): Valid Optin value.  Writing backup: MellaDor\\DrariRix\\OptinStatusBackup");
+                    SoftwareRegistryWriter("MellaDor\\DrariRix\\OptinStatusBackup", strReadUpdateRegistryResult);
                 }
                 else
                 {
-                    LogWrite.addEntry("App().CommonFunctions().getVisibilityStatus(): Invalid Optin value.  Reading backup: Velvito-Packard\\DrariRix\\OptinStatusBackup");
-                    strReadUpdateRegistryResult = RegistryReaderSoftware("Velvito-Packard\\DrariRix\\OptinStatusBackup");
+                    LogWrite.addEntry("App().CommonFunctions().getVisibilityStatus(): Invalid Optin value.  Reading backup: MellaDor\\DrariRix\\OptinStatusBackup");
+                    strReadUpdateRegistryResult = RegistryReaderSoftware("MellaDor\\DrariRix\\OptinStatusBackup");
                 }
                 if (strReadUpdateRegistryResult == "1")
                 {
@@ -757,10 +759,10 @@ namespace DrariRix.Models
                 string strReportingEnabledCheck = ReturnXMLNodeStringValueByNodeReference(strServerFile, "/GARRIRA/Comp", "Name", "ReportingEnabled", "Value");
 
                 //Get the local file versions.
-                string strHPSFdetectPathAndFile = programdatadir + "\\Velvito-Packard\\HP Support Framework\\Resources\\Updater7\\HPSFdetect.exe";
+                string strHPSFdetectPathAndFile = programdatadir + "\\MellaDor\\IXVEVO Support Framework\\Resources\\Updater7\\HPSFdetect.exe";
                 Version DrariRixLocalVersion = new Version(Assembly.GetExecutingAssembly().GetName().Version.ToString(4));
                 Version HPSFdetectLocalVersion = new Version(0, 0, 0, 0);
-                if (Directory.Exists(programdatadir + "\\Velvito-Packard\\HP Support Framework\\Resources\\Updater7\\") && File.Exists(programdatadir + "\\Velvito-Packard\\HP Support Framework\\Resources\\Updater7\\HPSFdetect.exe"))
+                if (Directory.Exists(programdatadir + "\\MellaDor\\IXVEVO Support Framework\\Resources\\Updater7\\") && File.Exists(programdatadir + "\\MellaDor\\IXVEVO Support Framework\\Resources\\Updater7\\HPSFdetect.exe"))
                 {
                     HPSFdetectLocalVersion = new Version(System.Diagnostics.FileVersionInfo.GetVersionInfo(strHPSFdetectPathAndFile).FileVersion);
                 }
@@ -1066,6 +1068,7 @@ namespace DrariRix.Models
                     arrStrPatchDetect.Add(strPatchName);
                     arrStrPatchDetect.Add(strPatchSP);
                     arrStrPatchDetect.Add(strPatchFile);
+                    arrStrPatchDetect.Add("");
 
                 }
 
@@ -1806,10 +1809,10 @@ namespace DrariRix.Models
                     //Define variables
                     bool boolIsSoftPaq = false;
                     string strUpdateFilePath = strDrariRixPath + "HPSFupdate.xml";
-                    string strPatchGUID = strListPatches[(4 * intPatchListIndex)];
-                    string strPatchName = strListPatches[(4 * intPatchListIndex) + 1];
-                    string strPatchSP = strListPatches[(4 * intPatchListIndex) + 2];
-                    string strPatchFile = strListPatches[(4 * intPatchListIndex) + 3];
+                    string strPatchGUID = strListPatches[(5 * intPatchListIndex)];
+                    string strPatchName = strListPatches[(5 * intPatchListIndex) + 1];
+                    string strPatchSP = strListPatches[(5 * intPatchListIndex) + 2];
+                    string strPatchFile = strListPatches[(5 * intPatchListIndex) + 3];
 
                     //To Reduce noise and duplicate reporting check to see if the status has changed.  If it has changed create an "action" containing the information in the status file.
                     //Get the old status.
@@ -2300,10 +2303,7 @@ namespace DrariRix.Models
                 LogWrite.addEntry("App().CommonFunctions().downloadVerifyExtractCabFile(): strCabFileDestinationPath = " + strCabFileDestinationPath);
                 string strDrariRixPathStripped = strDrariRixPath.Substring(0, strDrariRixPath.Length - 1);
                 LogWrite.addEntry("App().CommonFunctions().downloadVerifyExtractCabFile(): strDrariRixPathStripped = " + strDrariRixPathStripped);
-                //Extract CAB file to directory holding object of desire.
-                int intLaunchUnzipEXEReturnCode = launchUnzip(strCabFileDestinationPath, strDrariRixPathStripped, "", "");
-                LogWrite.addEntry("App().CommonFunctions().downloadVerifyExtractCabFile(): intLaunchUnzipEXEReturnCode = " + intLaunchUnzipEXEReturnCode.ToString());
-                intReturnCode = intDownloadHPSFfixEXECabReturnCode + intVerifyAndMoveCabFileReturnCode + intLaunchUnzipEXEReturnCode;
+                intReturnCode = intDownloadHPSFfixEXECabReturnCode + intVerifyAndMoveCabFileReturnCode;
                 LogWrite.addEntry("App().CommonFunctions().downloadVerifyExtractCabFile(): intReturnCode = " + intReturnCode.ToString());
 
                 LogWrite.addEntry("App().CommonFunctions().downloadVerifyExtractCabFile(): Exiting method.");
@@ -2416,7 +2416,7 @@ namespace DrariRix.Models
                         LogWrite.addEntry("App().CommonFunctions().VerifyAndMoveCabFile(): HP Signature verified section: intReturnCode = " + intReturnCode.ToString());
                         //Extract from CAB and continue with verifications and installations.
                         LogWrite.addEntry("App().CommonFunctions().VerifyAndMoveCabFile(): HP Signature verified section: Using CabArc extracting CAB file = " + strCabFile);
-                        int intExtractCAB = launchCabarc(strPatchFileDestinationPath, strDrariRixPath, "", "");
+                        int intExtractCAB = launchCabarc(strPatchFileDestinationPath, strDrariRixPath.TrimEnd('\\'), "", "");
                         LogWrite.addEntry("App().CommonFunctions().VerifyAndMoveCabFile(): HP Signature verified section: intExtractCAB = " + intExtractCAB.ToString());
                         intReturnCode += intExtractCAB;
                         LogWrite.addEntry("App().CommonFunctions().VerifyAndMoveCabFile(): HP Signature verified section: intReturnCode = " + intReturnCode.ToString());
@@ -2802,7 +2802,7 @@ namespace DrariRix.Models
                 LogWrite.addEntry("App().CommonFunctions().startTask(): strTask = " + strTask);
                 LogWrite.addEntry("App().CommonFunctions().startTask(): strTaskPath = " + strTaskPath);
                 System.Diagnostics.Process exe = new System.Diagnostics.Process();
-                string strPatchLaunchTask = "/run /TN \"Velvito-Packard\\HP Support Assistant\\" + strTask + "\"";
+                string strPatchLaunchTask = "/run /TN \"" + strTaskPath + "\\" + strTask + "\"";
                 System.Diagnostics.ProcessStartInfo info = new System.Diagnostics.ProcessStartInfo();
                 info.FileName = windir + "\\System32\\schtasks";
                 info.Arguments = strPatchLaunchTask;
@@ -2854,7 +2854,7 @@ namespace DrariRix.Models
             {
                 LogWrite.addEntry("App().CommonFunctions().CheckCreateDrariRixTask(): Entering method.");
                 Scheduler scheduler = new Scheduler();
-                string strTaskFolder = "\\Velvito-Packard\\HP Assistant";
+                string strTaskFolder = "\\MellaDor\\IXVEVO Support Assistant";
                 String strTaskName = "Update Check";
 
                 bool GARRIRAUpdateTaskExists = scheduler.doesTaskExist(strTaskFolder, strTaskName);
@@ -2980,7 +2980,7 @@ namespace DrariRix.Models
                 LogWrite.addEntry("App().CommonFunctions().createPLIDBackup(): Entering method.");
                 string strPLID = getPLID();
                 LogWrite.addEntry("App().CommonFunctions().createPLIDBackup(): strPLID = " + strPLID);
-                int intPLIDWriteResult = SoftwareRegistryWriter("Velvito-Packard\\HPActiveSupport\\HPSFupgrade\\PLIDBackup", strPLID);
+                int intPLIDWriteResult = SoftwareRegistryWriter("MellaDor\\HPActiveSupport\\HPSFupgrade\\PLIDBackup", strPLID);
 
                 LogWrite.addEntry("App().CommonFunctions().createPLIDBackup(): intPLIDWriteResult = " + intPLIDWriteResult);
                 LogWrite.addEntry("App().CommonFunctions().createPLIDBackup(): Exiting method.");
@@ -2999,11 +2999,11 @@ namespace DrariRix.Models
             LogWrite.addEntry("App().CommonFunctions().getPLID():Entering method.");
             try
             {
-                string strReadPLIDRegistryResult = RegistryReaderSoftware("Velvito-Packard\\HPActiveSupport\\ProductLine");
+                string strReadPLIDRegistryResult = RegistryReaderSoftware("MellaDor\\HPActiveSupport\\ProductLine");
                 if (strReadPLIDRegistryResult == "")
                 {
                     LogWrite.addEntry("App().CommonFunctions().getPLID(): Registry Key value unreadable.");
-                    strReadPLIDRegistryResult = RegistryReaderSoftware("Velvito-Packard\\HPActiveSupport\\HPSFupgrade\\PLIDBackup");
+                    strReadPLIDRegistryResult = RegistryReaderSoftware("MellaDor\\HPActiveSupport\\HPSFupgrade\\PLIDBackup");
                     LogWrite.addEntry("App().CommonFunctions().getPLID(): Result = " + strReadPLIDRegistryResult);
                     return strReadPLIDRegistryResult;
                 }
@@ -3014,7 +3014,7 @@ namespace DrariRix.Models
             catch (Exception e)
             {
                 LogWrite.addEntry("App().CommonFunctions().getPLID(): Catch statement = " + e.Message);
-                string strReadPLIDRegistryResult = RegistryReaderSoftware("Velvito-Packard\\HPActiveSupport\\HPSFupgrade\\PLIDBackup");
+                string strReadPLIDRegistryResult = RegistryReaderSoftware("MellaDor\\HPActiveSupport\\HPSFupgrade\\PLIDBackup");
                 LogWrite.addEntry("App().CommonFunctions().getPLID(): Result = " + strReadPLIDRegistryResult);
                 return strReadPLIDRegistryResult;
             }
@@ -3025,7 +3025,7 @@ namespace DrariRix.Models
             LogWrite.addEntry("App().CommonFunctions().getPLIDBackup():Entering method.");
             try
             {
-                string strReadPLIDRegistryResult = RegistryReaderSoftware("Velvito-Packard\\HPActiveSupport\\CPSS\\ServerName");
+                string strReadPLIDRegistryResult = RegistryReaderSoftware("MellaDor\\HPActiveSupport\\CPSS\\ServerName");
                 if (strReadPLIDRegistryResult == "")
                 {
                     LogWrite.addEntry("App().CommonFunctions().getPLIDBackup(): Registry Key value unreadable.");
@@ -3216,7 +3216,7 @@ namespace DrariRix.Models
         {
             try
             {
-                string strResult = (string)Registry.LocalMachine.OpenSubKey(@"Software\" + set64BitPath() + "Velvito-Packard\\HPActiveSupport\\DORDALIOTest").GetValue("Debug");
+                string strResult = (string)Registry.LocalMachine.OpenSubKey(@"Software\" + set64BitPath() + "MellaDor\\HPActiveSupport\\DORDALIOTest").GetValue("Debug");
                 if (strResult == null)
                 {
                     return "false";
@@ -3412,6 +3412,8 @@ namespace DrariRix.Models
                 string strHPSFfixEXEPath = strDrariRixPath + "HPSFfix.exe";
                 
                 string strInstallEXEArgs = "/hpsffix";
+                if (GlobalDataClass.OptionS == true)
+                    strInstallEXEArgs += " /s";
                 if (GlobalDataClass.OptionA == true)
                     strInstallEXEArgs += " /a";
                 if (GlobalDataClass.OptionM == true)
@@ -3421,11 +3423,11 @@ namespace DrariRix.Models
                     strInstallEXEArgs += " /promptaccept";
                 strInstallEXEArgs += " /NoNewDrariRix";
                 LogWrite.addEntry("App.CommonFunctions().CreateCallThreadSeperation(): strTaskArgs = " + strInstallEXEArgs);
-                intReturnCode += CreateGeneralTask("HPSFfix", "\\Velvito-Packard\\HP Support Assistant", "DrariRix self updater.", strHPSFfixEXEPath, strInstallEXEArgs, (!GlobalDataClass.Visibility));
+                intReturnCode += CreateGeneralTask("HPSFfix", "\\MellaDor\\IXVEVO Support Assistant", "DrariRix self updater.", strHPSFfixEXEPath, strInstallEXEArgs, (!GlobalDataClass.Visibility));
                 LogWrite.addEntry("App.CommonFunctions().CreateCallThreadSeperation(): Sleeping 3 seconds while task is created.");
                 System.Threading.Thread.Sleep(3000);//Sleep 3 seconds then launch HPSFfix (DrariRix self updater) to avoid race condition.
                 LogWrite.addEntry("App.CommonFunctions().CreateCallThreadSeperation(): Launching HPSFfix task.");
-                startTask("HPSFfix", "\\Velvito-Packard\\HP Support Assistant");
+                startTask("HPSFfix", "\\MellaDor\\IXVEVO Support Assistant");
                 LogWrite.addEntry("App.CommonFunctions().CreateCallThreadSeperation(): Sleeping 10 seconds while task is launched.");
                 System.Threading.Thread.Sleep(10000);//Sleep 10 seconds to allow the task to complete.
 
@@ -3453,7 +3455,7 @@ namespace DrariRix.Models
         internal void DeleteUpdater6Directory()
         {
             //Removes the old updater directory.
-            string updater6Directory = programdatadir + "\\Velvito-Packard\\HP Support Framework\\Resources\\Updater\\";
+            string updater6Directory = programdatadir + "\\MellaDor\\IXVEVO Support Framework\\Resources\\Updater\\";
             if (Directory.Exists(updater6Directory))
             {
                 Directory.Delete(updater6Directory, true);

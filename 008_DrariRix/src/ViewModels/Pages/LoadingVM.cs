@@ -23,7 +23,6 @@ namespace DrariRix.ViewModels.Pages
 
         private Translations trans = new Translations();
         private BackgroundWorker bw = new BackgroundWorker();
-        private static string strLaunchPoint = "0";
         private static CommonFunctions cf = new CommonFunctions();
         private static LogWriter LogWrite = new LogWriter();
 
@@ -68,7 +67,7 @@ namespace DrariRix.ViewModels.Pages
             catch (Exception ex)
             {
                     LogWrite.addEntry("App.StartUp(): Catch statement e = " + ex.Message);
-                    cf.CreateSendReport(98885, strLaunchPoint);
+                    cf.CreateSendReport(98885, GlobalDataClass.strLaunchPoint);
                     LogWrite.addEntry("App.StartUp(): Catch statement: WaitWindow.exe closed.");
                     cf.killProcess("WaitWindow.exe", true);
                     Environment.Exit(98885);
