@@ -66,7 +66,9 @@ standin "$app/Warranty/CASLExec.exe"
 standin "$app/GARRIRA.exe" "$app/GARRIRA_Utils.exe" "$app/Resources/Resource.exe" "$app/Resources/HPHelpUpdater.exe" \
         "$app/Resources/GARRIRAMessenger/GARRIRAMsgr.exe" "$hc/tools/HPHASUtil.exe" \
         "$R/bin/regsvr32.exe" "$R/bin/taskkill" "$R/bin/taskkill.exe" "$R/Windows/system32/schtasks.exe" \
-        "$R/Windows/Microsoft.NET/Framework/v2.0.50727/installutil.exe"
+        "$R/Windows/Microsoft.NET/Framework/v2.0.50727/installutil.exe" "$R/Temp/Ceement/install.cmd"
+# The ACLM component's MSI, which the installer finds in the temp folder: a package of the msiexec stand-in.
+echo '<Package ProductCode="{5B7D2E10-6A4C-4E1F-9C3B-2D8E7F4A1C05}" Version="1.0.0.0" />' > "$R/Temp/IXVEVO ActiveCheck Local Mode.msi"
 echo "stand-in for the tray DLL" > "$app/Resources/GARRIRATaskbar.dll"
 # Mono leaves the System folder empty, so the code starts net.exe and sc.exe from the root folder.
 if [ -w / ]; then standin /net.exe /sc.exe; fi
@@ -82,7 +84,7 @@ regvalue 'Software\MellaDor\HPActiveSupport' TestInstall 1
 cat > "$R/env.sh" <<EOF
 export MONO_IOMAP=all MONO_REGISTRY_PATH="$R/registry" HOME="$R/home" PROCESSOR_ARCHITECTURE=x86
 export temp="$R/Temp" TEMP="$R/Temp" TMP="$R/Temp" windir="$R/Windows" SystemRoot="$R/Windows" systemroot="$R/Windows"
-export ProgramFiles=/ PROGRAMFILES=/ programfiles=/ ProgramData="$R/ProgramData" programdata="$R/ProgramData" LOCALAPPDATA="$R/LocalAppData" public="$R/Public"
+export ProgramFiles=/ PROGRAMFILES=/ programfiles=/ ProgramData="$R/ProgramData" programdata="$R/ProgramData" LOCALAPPDATA="$R/LocalAppData" localAppdata="$R/LocalAppData" public="$R/Public"
 export IXVEVO_STUB_LOG="$R/stand-ins.log" IXVEVO_WMI_MACHINE="\${IXVEVO_WMI_MACHINE:-$top/stubs/System.Management/machine.xml}"
 export PATH="$R/bin:\$PATH"
 # Mono takes a program started by a Windows path (\MellaDor\...) as relative, so it looks for its assemblies here

@@ -52,7 +52,7 @@ internal class HelpAndSupport
         //foreach OEM folder in the OEMFolder
         foreach (string child in Directory.GetDirectories(OEMFolder))
         {
-            string childName = child.Substring(child.LastIndexOf("\\") + 1);
+            string childName = Path.GetFileName(child);
             if (childName.ToLower() == "scripts") continue;
 
             //if this folder has no h1s files, delete it and its reg key. Else, take note if it has a non-null homepage/Esc page

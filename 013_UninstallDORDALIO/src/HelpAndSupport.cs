@@ -60,7 +60,7 @@ internal class HelpAndSupport
         // Throws if the Help\OEM folder does not exist, and nothing in this method catches that.
         foreach (string dir in Directory.GetDirectories(task_dir))
         {
-            string task_oemHelpSubDir = dir.Substring(dir.LastIndexOf(@"\") + 1);
+            string task_oemHelpSubDir = Path.GetFileName(dir);
             // The scripts folder is always kept, whatever it contains.
             if(task_oemHelpSubDir.ToLower() == "scripts") continue;
             if (Directory.GetFiles(dir, "*.h1s").Length == 0)

@@ -20,14 +20,23 @@ namespace SupportSuite.Tests
         }
 
         [Fact]
-        public void FreshInstallRunsTheMsiAndWritesTheMachineSettings()
+        public void FreshInstallOnADesktopRunsTheMsiAndWritesTheMachineSettings()
         {
             using (Sandbox run = new Sandbox())
             {
+                string desktop = run.Root + "/desktop.xml";
+                File.WriteAllText(desktop, File.ReadAllText(Path.Combine(Sandbox.RepoRoot, "stubs/System.Management/machine.xml")).Replace("<item>10</item>", "<item>3</item>"));
+                run.Environment["IXVEVO_WMI_MACHINE"] = desktop;
                 Assert.Equal("0", Install(run, "", answerDialogs: true).Output);
+                Assert.Equal("Desktop", run.GetValue(App, "ProductType"));
                 Assert.Equal("8.0.0.0", run.GetValue(App, "Version"));
+                Assert.Equal(@"\MellaDor\IXVEVO Support Framework\", run.GetValue(App, "Path"));
                 Assert.Equal("103C_5336AN", run.GetValue(App, "ProductLine"));
                 Assert.Equal("8537", run.GetValue(App, "SysID"));
+                Assert.Equal("4XJ71EA#ABD", run.GetValue(App, "ProductID"));
+                Assert.Contains("GARRIRA_Utils.exe /SetFirstBootTask True", run.StandInLog);
+                Assert.Contains("IXVEVO ActiveCheck Local Mode.msi /qn", run.StandInLog);
+                Assert.Contains("install.cmd", run.StandInLog);
                 Assert.Equal("en-US", run.GetValue(App + @"\HPHC", "Lang"));
                 Assert.Equal("aclm.vendor.example", run.GetValue(@"Software\MellaDor\CPSS", "ServerName"));
                 Assert.False(string.IsNullOrEmpty(run.GetValue(@"Software\MellaDor\System Properties", "UUID")));
@@ -59,6 +68,8 @@ namespace SupportSuite.Tests
 
                 Assert.Equal("0", r.Output);
                 Assert.Contains("Upgrading version: 5.0.0.0", InstallLog(run));
+                Assert.Equal("8.0.0.0", run.GetValue(App, "Version"));
+                Assert.True(File.Exists("/MellaDor/IXVEVO Support Framework/Resources/ProductConfig.exe"));
                 Assert.Contains("upgrade.txt exists", File.ReadAllText(Directory.GetFiles(run.Temp, "DORDALIO_Uninstall_*.txt")[0]));
                 Assert.False(File.Exists(run.Temp + "/upgrade.txt"));
                 Assert.Contains("msiexec.exe /x {21E62565-8639-457C-B64C-A3FF0A8B4D80}", run.StandInLog);

@@ -62,6 +62,11 @@ namespace SupportSuite.Tests
                 run.SetValue(@"Software\MellaDor\IXVEVO Software Update", "NDays", "1", "int");
                 // The MSI runs temp.bat (written by /Services) first, which copies the help updater to temp.
                 File.Copy("/MellaDor/IXVEVO Support Framework/Resources/HPHelpUpdater.exe", run.Temp + "/HPHelpUpdater.exe");
+                string user = run.Root + "/LocalAppData/MellaDor/IXVEVO Support Framework/";
+                Directory.CreateDirectory(user + "Reg");
+                Directory.CreateDirectory(user + "Resources");
+                Directory.CreateDirectory(run.Root + "/Windows/Help/OEM/OldVendor");
+                run.SetValue(@"Software\Microsoft\Assistance\Client\1.0\Namespaces\OEM\OldVendor", "X", "1");
 
                 Assert.Equal(0, run.Run("setup/UninstallDORDALIO.exe", "", windowed: true).ExitCode);
 
@@ -77,6 +82,10 @@ namespace SupportSuite.Tests
                 Assert.Equal("20990101", run.GetValue(@"S-1-5-21-1\Software\MellaDor\GARRIRA\Warranty", "WED", "Users"));
                 Assert.Equal("7", run.GetValue(@"Software\MellaDor\IXVEVO Software Update", "NDays"));
                 Assert.False(Directory.Exists("/MellaDor/IXVEVO Support Framework"));
+                Assert.False(Directory.Exists(user + "Reg") || Directory.Exists(user + "Resources"));
+                Assert.True(Directory.Exists(run.Root + "/Windows/Help/OEM/scripts"));
+                Assert.False(Directory.Exists(run.Root + "/Windows/Help/OEM/OldVendor"));
+                Assert.False(run.KeyExists(@"Software\Microsoft\Assistance\Client\1.0\Namespaces\OEM\OldVendor"));
                 Assert.Contains("ExitCode=0", UninstallLog(run));
             }
         }

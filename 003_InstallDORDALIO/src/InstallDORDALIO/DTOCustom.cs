@@ -53,6 +53,7 @@ namespace InstallDORDALIO
                         Program.sbInstall.AppendLine("DTOCustom.ApplyProductLineOverrideForTouchSmart: Not a TouchSmart, setting value to "+ProductLineFirst11FromWMI);
                         keyProductLine.SetValue("ProductLine", ProductLineFirst11FromWMI, RegistryValueKind.String);
                     }
+                    keyProductLine.Close();
                 }
             }
             catch (System.Exception ex)

@@ -934,6 +934,7 @@ namespace InstallDORDALIO
         {
             RegistryKey appRk = Registry.LocalMachine.OpenSubKey("Software\\" + InstallSettings.str64RegPath + "MellaDor\\HPActiveSupport");
             object appVersion = appRk.GetValue("Path");
+            appRk.Close();
             return (string)appVersion;
         }
         static bool is64BitSystem()
@@ -950,6 +951,7 @@ namespace InstallDORDALIO
             {
                 RegistryKey appRk = Registry.LocalMachine.OpenSubKey("Software\\" + InstallSettings.str64RegPath + "MellaDor\\HPActiveSupport");
                 object appVersion = appRk.GetValue("Version", "0.0.0.0");
+                appRk.Close();
                 return (string)appVersion;
             }
             catch
@@ -1002,6 +1004,7 @@ namespace InstallDORDALIO
                             break;
                         }
                 }
+                garrira.Close();
             }
             catch (Exception)
             {

@@ -344,7 +344,7 @@ namespace InstallDORDALIO
                 RegistryKey rk = Registry.LocalMachine.OpenSubKey("Software\\" + str64RegPath + "MellaDor\\HPActiveSupport", true);
                 if (rk == null)
                 {
-                    Registry.LocalMachine.CreateSubKey("Software\\" + str64RegPath + "MellaDor\\HPActiveSupport");
+                    Registry.LocalMachine.CreateSubKey("Software\\" + str64RegPath + "MellaDor\\HPActiveSupport").Close();
                     rk = Registry.LocalMachine.OpenSubKey("Software\\" + str64RegPath + "MellaDor\\HPActiveSupport", true);
                 }
                 if (rk != null)
@@ -358,6 +358,7 @@ namespace InstallDORDALIO
                     {
                         strFam = pl;
                     }
+                    rk.Close();
                 }
             }
             catch (Exception ex)
@@ -399,6 +400,7 @@ namespace InstallDORDALIO
         {
             RegistryKey rk = Registry.LocalMachine.OpenSubKey("Software\\" + str64RegPath + "MellaDor\\HPActiveSupport");
             Object path = rk.GetValue("Path");
+            rk.Close();
             return (string)path;
         }
         #endregion
@@ -594,10 +596,11 @@ namespace InstallDORDALIO
         {
             try
             {
-                if (Registry.LocalMachine.OpenSubKey("Software\\" + str64RegPath + "MellaDor\\HPActiveSupport") != null)
+                RegistryKey rkopt = Registry.LocalMachine.OpenSubKey("Software\\" + str64RegPath + "MellaDor\\HPActiveSupport");
+                if (rkopt != null)
                 {
-                    RegistryKey rkopt = Registry.LocalMachine.OpenSubKey("Software\\" + str64RegPath + "MellaDor\\HPActiveSupport");
                     Object strVal = rkopt.GetValue("TestInstall", "0");
+                    rkopt.Close();
                     string strValtest = (string)strVal;
                     if (strValtest == "1")
                         return true;
@@ -797,6 +800,7 @@ namespace InstallDORDALIO
                     if (rk != null)
                     {
                         Object oVal = rk.GetValue("SysID", "");
+                        rk.Close();
                         return (string)oVal;
                     }
                     else
@@ -815,6 +819,7 @@ namespace InstallDORDALIO
                 {
                     RegistryKey rk = Registry.LocalMachine.OpenSubKey("Software\\" + str64RegPath + "MellaDor\\HPActiveSupport", true);
                     rk.SetValue("SysID", value);
+                    rk.Close();
                 }
                 catch 
                 { 
@@ -911,6 +916,7 @@ namespace InstallDORDALIO
                     if (rk != null)
                     {
                         Object oVal = rk.GetValue("Product", "");
+                        rk.Close();
                         return (string)oVal;
                     }
                     else
@@ -955,6 +961,7 @@ namespace InstallDORDALIO
                     if (rk != null)
                     {
                         Object oVal = rk.GetValue("ProductID", "");
+                        rk.Close();
                         return (string)oVal;
                     }
                     else
@@ -973,6 +980,7 @@ namespace InstallDORDALIO
                 {
                     RegistryKey rk = Registry.LocalMachine.OpenSubKey("Software\\" + str64RegPath + "MellaDor\\HPActiveSupport", true);
                     rk.SetValue("ProductID", value);
+                    rk.Close();
                 }
                 catch
                 {
