@@ -1,5 +1,5 @@
 // Stand-in for WMI (System.Management), which Mono does not implement: only the members the parts call.
-// Queries "SELECT <props|*> FROM <class> [WHERE <prop> = '<value>' [AND ...]]" are answered from the
+// Queries "SELECT <props|*> FROM <class>" are answered from the
 // machine-description XML file named by the environment variable IXVEVO_WMI_MACHINE (format: machine.xml
 // beside this file). Without the variable or the file every query returns an empty collection. Every
 // property of a matching object is returned; one the file does not give reads as null.
@@ -117,14 +117,10 @@ namespace System.Management
         // CIM type names of the file's type attribute (default string); "[]" makes an array of <item> children.
         static readonly Dictionary<string, Type> Types = new Dictionary<string, Type>(StringComparer.OrdinalIgnoreCase)
         {
-            { "string", typeof(string) }, { "boolean", typeof(bool) }, { "uint8", typeof(byte) },
-            { "sint16", typeof(short) }, { "uint16", typeof(ushort) }, { "sint32", typeof(int) },
-            { "uint32", typeof(uint) }, { "sint64", typeof(long) }, { "uint64", typeof(ulong) },
-            { "real32", typeof(float) }, { "real64", typeof(double) }
+            { "string", typeof(string) }, { "boolean", typeof(bool) }, { "uint16", typeof(ushort) }, { "uint32", typeof(uint) }
         };
 
-        static readonly Regex Wql = new Regex(@"^\s*select\s+.+?\s+from\s+(\w+)(\s+where\s+(.+?))?\s*$", RegexOptions.IgnoreCase | RegexOptions.Singleline);
-        static readonly Regex Condition = new Regex(@"^\s*(\w+)\s*=\s*'([^']*)'\s*$");
+        static readonly Regex Wql = new Regex(@"^\s*select\s+.+?\s+from\s+(\w+)\s*$", RegexOptions.IgnoreCase | RegexOptions.Singleline);
 
         internal static List<ManagementObject> Query(string space, string query)
         {
@@ -145,26 +141,10 @@ namespace System.Management
                     Dictionary<string, object> values = new Dictionary<string, object>(StringComparer.OrdinalIgnoreCase);
                     foreach (XmlElement property in obj.SelectNodes("property"))
                         values[property.GetAttribute("name")] = Read(property);
-                    if (Matches(values, wql.Groups[3].Value)) result.Add(new ManagementObject(values));
+                    result.Add(new ManagementObject(values));
                 }
             }
             return result;
-        }
-
-        // WQL compares strings without regard to case.
-        static bool Matches(Dictionary<string, object> values, string where)
-        {
-            if (where == "") return true;
-            foreach (string part in Regex.Split(where, @"\s+and\s+", RegexOptions.IgnoreCase))
-            {
-                Match condition = Condition.Match(part);
-                if (!condition.Success) throw new ArgumentException("Unsupported WHERE clause: " + where);
-                object value;
-                values.TryGetValue(condition.Groups[1].Value, out value);
-                if (value == null || !string.Equals(Convert.ToString(value, CultureInfo.InvariantCulture), condition.Groups[2].Value, StringComparison.OrdinalIgnoreCase))
-                    return false;
-            }
-            return true;
         }
 
         static object Read(XmlElement property)

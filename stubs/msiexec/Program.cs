@@ -77,17 +77,17 @@ static class Program
         WaitForCallersRegistry();
         string sourceDir = Path.GetDirectoryName(Path.GetFullPath(package)) + "\\";
         foreach (XmlElement key in root.SelectNodes("Key"))
-            using (RegistryKey rk = Registry.LocalMachine.CreateSubKey(Expand(key.GetAttribute("Path"), sourceDir)))
+            using (RegistryKey rk = Registry.LocalMachine.CreateSubKey(Expand(key.GetAttribute("Path"))))
                 foreach (XmlElement value in key.SelectNodes("Value"))
-                    rk.SetValue(value.GetAttribute("Name"), Expand(value.InnerText, sourceDir));
+                    rk.SetValue(value.GetAttribute("Name"), Expand(value.InnerText));
         foreach (XmlElement folder in root.SelectNodes("Folder"))
-            Directory.CreateDirectory(Expand(folder.GetAttribute("Path"), sourceDir));
+            Directory.CreateDirectory(Expand(folder.GetAttribute("Path")));
         foreach (XmlElement files in root.SelectNodes("Files"))
         {
             string source = Path.Combine(payloadDir, files.GetAttribute("Source"));
             foreach (string file in Directory.GetFiles(source, "*", SearchOption.AllDirectories))
             {
-                string target = Expand(files.GetAttribute("Target"), sourceDir) + "\\" + file.Substring(source.Length + 1);
+                string target = Expand(files.GetAttribute("Target")) + "\\" + file.Substring(source.Length + 1);
                 Directory.CreateDirectory(Path.GetDirectoryName(target));
                 File.Copy(file, target, true);
             }
@@ -113,7 +113,7 @@ static class Program
         WaitForCallersRegistry();
         if (File.Exists(package))
             foreach (XmlElement key in Load(package).DocumentElement.SelectNodes("Key"))
-                using (RegistryKey rk = Registry.LocalMachine.OpenSubKey(Expand(key.GetAttribute("Path"), ""), true))
+                using (RegistryKey rk = Registry.LocalMachine.OpenSubKey(Expand(key.GetAttribute("Path")), true))
                     if (rk != null)
                         foreach (XmlElement value in key.SelectNodes("Value"))
                             rk.DeleteValue(value.GetAttribute("Name"), false);
@@ -130,11 +130,10 @@ static class Program
 
     // [W] is the 32-bit registry view's prefix and [ProgramFilesFolder] the 32-bit program folder, as on 64-bit Windows;
     // [CommonAppDataFolder] is ProgramData.
-    static string Expand(string text, string sourceDir)
+    static string Expand(string text)
     {
         return text.Replace("[W]", is64 ? @"Wow6432Node\" : "")
                    .Replace("[ProgramFilesFolder]", Environment.GetFolderPath(Environment.SpecialFolder.ProgramFiles) + (is64 ? " (x86)" : ""))
-                   .Replace("[CommonAppDataFolder]", Environment.GetEnvironmentVariable("ProgramData"))
-                   .Replace("[SourceDir]", sourceDir);
+                   .Replace("[CommonAppDataFolder]", Environment.GetEnvironmentVariable("ProgramData"));
     }
 }

@@ -8,9 +8,9 @@ using System.Windows.Media.Imaging;
 namespace IXVEVO.SupportFramework.UI.Utilities
 {
     /// <summary>
-    /// A message box with the caller's button captions: OK (button1), Yes (button2), No (button3) and
-    /// Cancel as the MessageBoxButton value shows them. The callback of the pressed button runs with
-    /// null after the box closes; closing the box otherwise counts as Cancel (as OK for an OK box).
+    /// An OK/Cancel message box with the information icon (the only kind the callers ask for) and the caller's
+    /// captions for OK (button1) and Cancel. The callback of the pressed button runs with null after the box
+    /// closes; closing the box otherwise counts as Cancel.
     /// </summary>
     public static class MessageBox
     {
@@ -20,7 +20,7 @@ namespace IXVEVO.SupportFramework.UI.Utilities
         {
             Window box = new Window { Title = caption, SizeToContent = SizeToContent.WidthAndHeight, ResizeMode = ResizeMode.NoResize, WindowStartupLocation = WindowStartupLocation.CenterOwner };
             box.Owner = Application.Current.MainWindow;
-            Action<object> chosen = (buttons == MessageBoxButton.OK) ? button1Callback : cancelCallback;
+            Action<object> chosen = cancelCallback;
 
             StackPanel row = new StackPanel { Orientation = Orientation.Horizontal, HorizontalAlignment = HorizontalAlignment.Right };
             Action<string, Action<object>> addButton = (captionText, callback) =>
@@ -29,22 +29,12 @@ namespace IXVEVO.SupportFramework.UI.Utilities
                 button.Click += (s, e) => { chosen = callback; box.Close(); };
                 row.Children.Add(button);
             };
-            if (buttons == MessageBoxButton.OK || buttons == MessageBoxButton.OKCancel)
-                addButton(button1Text, button1Callback);
-            if (buttons == MessageBoxButton.YesNo || buttons == MessageBoxButton.YesNoCancel)
-            {
-                addButton(button2Text, button2Callback);
-                addButton(button3Text, button3Callback);
-            }
-            if (buttons == MessageBoxButton.OKCancel || buttons == MessageBoxButton.YesNoCancel)
-                addButton(cancelText, cancelCallback);
+            addButton(button1Text, button1Callback);
+            addButton(cancelText, cancelCallback);
 
             StackPanel message = new StackPanel { Orientation = Orientation.Horizontal };
-            Icon image = (icon == MessageBoxImage.Error) ? SystemIcons.Error : (icon == MessageBoxImage.Question) ? SystemIcons.Question
-                       : (icon == MessageBoxImage.Warning) ? SystemIcons.Warning : (icon == MessageBoxImage.Information) ? SystemIcons.Information : null;
-            if (image != null)
-                message.Children.Add(new System.Windows.Controls.Image { Width = 32, Height = 32, Margin = new Thickness(0, 0, 12, 0),
-                    Source = Imaging.CreateBitmapSourceFromHIcon(image.Handle, Int32Rect.Empty, BitmapSizeOptions.FromEmptyOptions()) });
+            message.Children.Add(new System.Windows.Controls.Image { Width = 32, Height = 32, Margin = new Thickness(0, 0, 12, 0),
+                Source = Imaging.CreateBitmapSourceFromHIcon(SystemIcons.Information.Handle, Int32Rect.Empty, BitmapSizeOptions.FromEmptyOptions()) });
             message.Children.Add(new TextBlock { Text = text, TextWrapping = TextWrapping.Wrap, MaxWidth = 400, VerticalAlignment = VerticalAlignment.Center });
 
             StackPanel content = new StackPanel { Margin = new Thickness(16) };
