@@ -5,20 +5,23 @@ using ContactTechnicalSupport.ViewModel;
 namespace ContactTechnicalSupport.Controls
 {
     /// <summary>
-    /// The chat page (ChatVM). The view is made when its window is first laid out, which Show does
-    /// at once, so the browser gets its placeholder before ChatVM shows it.
+    /// The chat page (ChatVM). The browser gets its placeholder once the placeholder is in its
+    /// window: on its first Loaded or SizeChanged, which Show's layout raises before ChatVM shows it.
     /// </summary>
     public partial class Chat : UserControl
     {
         public Chat()
         {
             InitializeComponent();
-            DataContextChanged += Chat_DataContextChanged;
+            BrowserPlaceholder.Loaded += BrowserPlaceholder_InWindow;
+            BrowserPlaceholder.SizeChanged += BrowserPlaceholder_InWindow;
         }
 
-        private void Chat_DataContextChanged(object sender, DependencyPropertyChangedEventArgs e)
+        private void BrowserPlaceholder_InWindow(object sender, RoutedEventArgs e)
         {
-            ChatVM chatVM = e.NewValue as ChatVM;
+            BrowserPlaceholder.Loaded -= BrowserPlaceholder_InWindow;
+            BrowserPlaceholder.SizeChanged -= BrowserPlaceholder_InWindow;
+            ChatVM chatVM = DataContext as ChatVM;
             if (chatVM != null)
                 chatVM.ChatWebBrowser.AddToWPFControl(BrowserPlaceholder);
         }
