@@ -306,11 +306,13 @@ Partial Public Class Application
             End If
         End If
         ' With no loaded status window this run has nothing left to do, so the backup task goes
-        ' and the application shuts down. A loaded window keeps the process running until
-        ' Application_Exit.
+        ' and the application shuts down. A loaded window becomes the main window, so closing it
+        ' ends the process (ShutdownMode OnMainWindowClose) and runs Application_Exit.
         If Me.statusWindow Is Nothing OrElse Not Me.statusWindow.IsLoaded Then
             TaskCreator.removeTask("WarrantyChecker_backup")
             Shutdown()
+        Else
+            MainWindow = Me.statusWindow
         End If
     End Sub
 #End Region
