@@ -80,5 +80,17 @@ namespace SupportSuite.Tests
             Assert.True(second.bUnknown && second.bTestEnable);
             Assert.False(second.bDriveError);
         }
+
+        [Fact]
+        public void CheckAgainDoesNotReuseTheLastRunsResult()
+        {
+            csHddDiags diags = Check("HDD0=1C", "KXG60 NVMe 512GB");
+            Environment.SetEnvironmentVariable("IXVEVO_HDD_DIAGS", "HDD0=none");
+            diags.FindPhysicalDrives();
+            diags.TestDrive(0);
+
+            Assert.True(diags.PhysicalDrives[0].bUnknown);
+            Assert.False(diags.PhysicalDrives[0].bDriveError);
+        }
     }
 }

@@ -81,6 +81,7 @@ namespace HardDriveCheck.Model
                 string resultFile = Path.Combine(WORKING_DIR, "HDD" + hdd.DriveIndex + "_" + subtest + ".xml");
                 try
                 {
+                    File.Delete(resultFile);
                     ProcessStartInfo tool = new ProcessStartInfo(Path.Combine(results.getAppPath(), "DorroRen", "hdd-diags.exe"),
                         "-subtest=" + subtest + " -DeviceID=HDD" + hdd.DriveIndex + " -ResultFile=\"" + resultFile + "\"");
                     tool.WorkingDirectory = WORKING_DIR;
