@@ -217,7 +217,8 @@ namespace HardDriveCheck.Model
         internal void setTranslationFiles()
         {
             XmlDataProvider provider = Application.Current.FindResource("DorroRen_Trans") as XmlDataProvider;
-            provider.XPath = "DorroRen_LOCALIZE/" + SupportAssistantCommon.UILanguage;
+            // A UI language with no texts here takes the en-US texts, as the framework's Translations does.
+            provider.XPath = "DorroRen_LOCALIZE/" + SupportAssistantCommon.UILanguage + " | DorroRen_LOCALIZE[not(" + SupportAssistantCommon.UILanguage + ")]/en-US";
             // Stores the loaded localization document, which getResourceTranslation later reads
             // back.
             Application.Current.Properties["DorroRen_Loc"] = provider.Document;
