@@ -26,7 +26,7 @@ namespace OpticalDriveCheck
 
         private DateTime sessionStartTime;
 
-        internal static string simulateFile { get { return csODDDiags.simulateFile; } set { csODDDiags.simulateFile = value; } }
+        internal static string simulateFile;
 
         #region Form Handling
         /// <summary>

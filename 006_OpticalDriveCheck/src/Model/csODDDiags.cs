@@ -87,7 +87,6 @@ namespace OpticalDriveCheck.Model
         internal bool WRITE_DEBUG_FILES = false;
         internal bool TEST_DEBUG_FILES = false;    //  Use debug output files 
         internal string DISPLAY_DEBUG_CONTENT = "NA";
-        internal static string simulateFile;    //  the -s file, set through App.simulateFile
 
         public System.IO.StreamWriter progressFile;
         public string progressString;
@@ -819,6 +818,8 @@ namespace OpticalDriveCheck.Model
             bool bFailCondition = false;
 
             Directory.CreateDirectory(WORKING_DIR);  //  working directory is required by odd_diags.exe
+
+            Application.Current.Properties["testRunning"] = true;
 
             // The worker argument must be a boxed uint. DriveSelected is used separately by many
             // helpers and must name the same drive.
@@ -2218,17 +2219,17 @@ namespace OpticalDriveCheck.Model
                     {
                         //  Hardcodded read from DEBUG files
                         if (System.IO.File.Exists((System.Environment.GetEnvironmentVariable("ProgramFiles")
-                            + @"\MellaDor\IXVEVO Support Framework\Resources\BranoFen\" + simulateFile))
+                            + @"\MellaDor\IXVEVO Support Framework\Resources\BranoFen\" + App.simulateFile))
                            || System.IO.File.Exists((System.Environment.GetEnvironmentVariable("ProgramFiles(x86)")
-                            + @"\MellaDor\IXVEVO Support Framework\Resources\BranoFen\" + simulateFile)))
+                            + @"\MellaDor\IXVEVO Support Framework\Resources\BranoFen\" + App.simulateFile)))
                         {
                             try
                             {
-                                RunCmdOut = new StreamReader(System.Environment.GetEnvironmentVariable("ProgramFiles") + @"\MellaDor\IXVEVO Support Framework\Resources\BranoFen\" + simulateFile);
+                                RunCmdOut = new StreamReader(System.Environment.GetEnvironmentVariable("ProgramFiles") + @"\MellaDor\IXVEVO Support Framework\Resources\BranoFen\" + App.simulateFile);
                             }
                             catch
                             {
-                                RunCmdOut = new StreamReader(System.Environment.GetEnvironmentVariable("ProgramFiles(x86)") + @"\MellaDor\IXVEVO Support Framework\Resources\BranoFen\" + simulateFile);
+                                RunCmdOut = new StreamReader(System.Environment.GetEnvironmentVariable("ProgramFiles(x86)") + @"\MellaDor\IXVEVO Support Framework\Resources\BranoFen\" + App.simulateFile);
                             }
 
                         }

@@ -68,7 +68,6 @@ namespace OpticalDriveCheck.ViewModel
             csODDDiags.RestoreAutoplaySetting();
 
             //Run the test in the background 
-            Application.Current.Properties["testRunning"] = true;
             testDiag.bgRunTest = new BackgroundWorker();
             testDiag.bgRunTest.DoWork += new DoWorkEventHandler(testDiag.bgRunDiags_DoWork);
             testDiag.bgRunTest.WorkerSupportsCancellation = true;
