@@ -316,114 +316,18 @@ namespace IMAPI2.Interop
         }
     }
 
-    internal sealed class DFileSystemImageImport_EventProvider : DFileSystemImageImport_Event, IDisposable
+    /// <summary>
+    /// The providers the other event faces name (IIMAPI2Interop.cs); nothing subscribes to those events.
+    /// </summary>
+    internal sealed class DFileSystemImageImport_EventProvider
     {
-        private ConnectionPointSinks sinks;
-
-        public DFileSystemImageImport_EventProvider(object source)
-        {
-            sinks = new ConnectionPointSinks(source, typeof(DFileSystemImageImportEvents));
-        }
-
-        public event DFileSystemImageImport_EventHandler UpdateImport
-        {
-            add { sinks.Advise(value, new DFileSystemImageImport_SinkHelper(value)); }
-            remove { sinks.Unadvise(value); }
-        }
-
-        public void Dispose()
-        {
-            sinks.Dispose();
-        }
     }
 
-    [ClassInterface(ClassInterfaceType.None)]
-    public sealed class DFileSystemImageImport_SinkHelper : DFileSystemImageImportEvents
+    internal sealed class DFileSystemImage_EventProvider
     {
-        private DFileSystemImageImport_EventHandler handler;
-
-        internal DFileSystemImageImport_SinkHelper(DFileSystemImageImport_EventHandler handler)
-        {
-            this.handler = handler;
-        }
-
-        public void UpdateImport(object sender, FsiFileSystems fileSystem, string currentItem, int importedDirectoryItems, int totalDirectoryItems, int importedFileItems, int totalFileItems)
-        {
-            handler(sender, fileSystem, currentItem, importedDirectoryItems, totalDirectoryItems, importedFileItems, totalFileItems);
-        }
     }
 
-    internal sealed class DFileSystemImage_EventProvider : DFileSystemImage_Event, IDisposable
+    internal sealed class DWriteEngine2_EventProvider
     {
-        private ConnectionPointSinks sinks;
-
-        public DFileSystemImage_EventProvider(object source)
-        {
-            sinks = new ConnectionPointSinks(source, typeof(DFileSystemImageEvents));
-        }
-
-        public event DFileSystemImage_EventHandler Update
-        {
-            add { sinks.Advise(value, new DFileSystemImage_SinkHelper(value)); }
-            remove { sinks.Unadvise(value); }
-        }
-
-        public void Dispose()
-        {
-            sinks.Dispose();
-        }
-    }
-
-    [ClassInterface(ClassInterfaceType.None)]
-    public sealed class DFileSystemImage_SinkHelper : DFileSystemImageEvents
-    {
-        private DFileSystemImage_EventHandler handler;
-
-        internal DFileSystemImage_SinkHelper(DFileSystemImage_EventHandler handler)
-        {
-            this.handler = handler;
-        }
-
-        public void Update(object sender, string currentFile, int copiedSectors, int totalSectors)
-        {
-            handler(sender, currentFile, copiedSectors, totalSectors);
-        }
-    }
-
-    internal sealed class DWriteEngine2_EventProvider : DWriteEngine2_Event, IDisposable
-    {
-        private ConnectionPointSinks sinks;
-
-        public DWriteEngine2_EventProvider(object source)
-        {
-            sinks = new ConnectionPointSinks(source, typeof(DWriteEngine2Events));
-        }
-
-        public event DWriteEngine2_EventHandler Update
-        {
-            add { sinks.Advise(value, new DWriteEngine2_SinkHelper(value)); }
-            remove { sinks.Unadvise(value); }
-        }
-
-        public void Dispose()
-        {
-            sinks.Dispose();
-        }
-    }
-
-    [ClassInterface(ClassInterfaceType.None)]
-    public sealed class DWriteEngine2_SinkHelper : DWriteEngine2Events
-    {
-        private DWriteEngine2_EventHandler handler;
-
-        internal DWriteEngine2_SinkHelper(DWriteEngine2_EventHandler handler)
-        {
-            this.handler = handler;
-        }
-
-        public void Update(object sender, object progress)
-        {
-            handler(sender, progress);
-        }
     }
 }
