@@ -37,8 +37,8 @@ namespace OpticalDriveCheck.Model
         }
 
         /// <summary>
-        /// Sends the tool's name, version and result code when the user has opted in; returns why
-        /// nothing was sent, or "".
+        /// Sends the tool's name (a0), version (a1), "0" (a2) and result code (a5), the fields of the
+        /// suite's other reports, when the user has opted in; returns why nothing was sent, or "".
         /// </summary>
         public string sendReportData(string appName, string resultString)
         {
@@ -46,12 +46,12 @@ namespace OpticalDriveCheck.Model
                 return "";
 
             ApplicationData data = new ApplicationData();
-            string[] values = { appName, Assembly.GetExecutingAssembly().GetName().Version.ToString(), resultString };
+            string[] values = { appName, Assembly.GetExecutingAssembly().GetName().Version.ToString(), "0", resultString };
             for (int i = 0; i < values.Length; i++)
             {
                 _Property property = new _Property();
                 property.Value = values[i];
-                property.Index = i;
+                property.Index = (i < 3) ? i : 5;
                 property.Type = "a";
                 data.addProperty(property);
             }
