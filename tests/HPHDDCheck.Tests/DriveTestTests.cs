@@ -39,11 +39,11 @@ namespace SupportSuite.Tests
         [Fact]
         public void PassingDriveIsOkAndTheExitDeletesTheResults()
         {
-            csHddDiags diags = Check("HDD0=0,WX41A8B2", "KXG60 NVMe 512GB");
+            csHddDiags diags = Check("HDD0=0,WX41A8B2", "Nordal N500 NVMe 512GB");
             csHddDiags.PhysicalDrive drive = diags.PhysicalDrives[0];
 
             Assert.Equal(1u, diags.TotalPhysicalDrives);
-            Assert.Equal("KXG60 NVMe 512GB", drive.Model);
+            Assert.Equal("Nordal N500 NVMe 512GB", drive.Model);
             Assert.True(drive.bTestEnable && drive.bWarrantable);
             Assert.Equal("WX41A8B2", drive.WarrantyID);
             Assert.False(drive.bDriveError || drive.bUnknown || drive.Subtests[2].bReportableError || drive.Subtests[4].bReportableError);
@@ -57,7 +57,7 @@ namespace SupportSuite.Tests
         [Fact]
         public void FailingDriveGivesItsErrorCodeAndReportValues()
         {
-            csHddDiags.PhysicalDrive drive = Check("HDD0=1C,WX41A8B2", "KXG60 NVMe 512GB").PhysicalDrives[0];
+            csHddDiags.PhysicalDrive drive = Check("HDD0=1C,WX41A8B2", "Nordal N500 NVMe 512GB").PhysicalDrives[0];
 
             Assert.True(drive.bDriveError && drive.Subtests[3].bReportableError);
             Assert.Equal(0x1C, drive.Subtests[2].ErrorCode);
@@ -68,7 +68,7 @@ namespace SupportSuite.Tests
         [Fact]
         public void TwoDrivesGetTheirOwnResults()
         {
-            csHddDiags diags = Check("HDD0=F1BD1 HDD1=none", "KXG60 NVMe 512GB", "Portable USB Disk");
+            csHddDiags diags = Check("HDD0=F1BD1 HDD1=none", "Nordal N500 NVMe 512GB", "Portable USB Disk");
             csHddDiags.PhysicalDrive first = diags.PhysicalDrives[0], second = diags.PhysicalDrives[1];
 
             // 990161: the subtest could not run, which is no drive error; no result file: unknown.
@@ -84,7 +84,7 @@ namespace SupportSuite.Tests
         [Fact]
         public void CheckAgainDoesNotReuseTheLastRunsResult()
         {
-            csHddDiags diags = Check("HDD0=1C", "KXG60 NVMe 512GB");
+            csHddDiags diags = Check("HDD0=1C", "Nordal N500 NVMe 512GB");
             Environment.SetEnvironmentVariable("IXVEVO_HDD_DIAGS", "HDD0=none");
             diags.FindPhysicalDrives();
             diags.TestDrive(0);

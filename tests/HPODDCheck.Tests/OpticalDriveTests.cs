@@ -34,5 +34,22 @@ namespace SupportSuite.Tests
             Assert.Equal("True 5", Subtests(true, true, true));            // blank write-once disc: write only
             Assert.StartsWith("False", Subtests(true, false, false));      // blank disc the drive cannot write: no test
         }
+
+        [Fact]
+        public void ExitReportSendsTheResultInTheSuitesFields()
+        {
+            // The report's paths are joined with backslashes, which are plain name characters here: ProgramData is
+            // "<data>/p", so the opt-in file and the report are files of <data>.
+            string data = Path.Combine(Path.GetTempPath(), "odd-data-" + Guid.NewGuid().ToString("N"));
+            Directory.CreateDirectory(data);
+            Environment.SetEnvironmentVariable("ProgramData", data + "/p");
+            File.WriteAllText(data + "/p\\MellaDor\\HP Ceement\\CIP.ini", "1");
+            new csSettings().sendReportData("BranoFen", "202");
+            string report = File.ReadAllText(data + "/p\\MellaDor\\IXVEVO Support Framework\\Reports\\UsageReport.log");
+            Directory.Delete(data, true);
+            Assert.Contains("\ta0=BranoFen\t", report);
+            Assert.Contains("\ta2=0\t", report);
+            Assert.Contains("\ta5=202", report);
+        }
     }
 }
