@@ -115,6 +115,7 @@ namespace SupportSuite.Tests
                                                HPApps + "GARRIRA_Config.cab", BelvoRio + "BRIVAZA.cab" })
                     server.Cab(cab);
                 server.Sign();
+                File.WriteAllText(run.AppPath + "Warranty/BRIVAZA.txt", "an earlier update");
                 run.Run(Exe);
 
                 string app = run.AppPath, help = run.Root + "/Windows/Help/OEM/";
@@ -128,10 +129,12 @@ namespace SupportSuite.Tests
                 Assert.Equal("home.css", run.GetValue(@"SOFTWARE\Microsoft\Assistance\Client\1.0\Namespaces\OEM\TopicProperties\mshelp://help/?id=home", "CSS"));
                 Assert.Equal("3.0", run.GetValue(Versions, "HASVersion"));
                 Assert.Equal("1", run.GetValue(Versions, "InitHelpUpdater"));
-                // 007-3 disclaimers, 007-4 resources (dependants ended, Resource.exe run), 007-5 translations, 007-6 config, 007-7 warranty module.
+                // 007-3 disclaimers, 007-4 resources (dependants ended, Resource.exe run), 007-5 translations, 007-6 config, 007-7 warranty module
+                // (replacing the file an earlier update installed).
                 foreach (string file in new[] { "Resources/Disc/Disc1.txt", "Resources/Disc/GARRIRA_Disc.xml", "Resources/Res1.txt", "Resources/GARRIRA_Resources.xml",
                                                 "Resources/Translations/en-US/localize_en-US.txt", "Resources/GARRIRA_Config.txt", "Warranty/BRIVAZA.txt" })
                     Assert.True(File.Exists(app + file), file);
+                Assert.Equal(BelvoRio + "BRIVAZA.cab", File.ReadAllText(app + "Warranty/BRIVAZA.txt"));
                 Assert.Empty(Directory.GetFiles(app, "*.cab", SearchOption.AllDirectories));
                 Assert.Contains("taskkill /F /IM HelpPane.exe", run.StandInLog);
                 Assert.Contains("Resource.exe", run.StandInLog);
