@@ -8,7 +8,7 @@ class HPSFdetect
 {
     static void Main()
     {
-        string findings = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "HPSFdetect.xml");
+        string findings = Path.Combine(Path.GetDirectoryName(Environment.GetCommandLineArgs()[0]), "HPSFdetect.xml");
         string machine = Environment.GetEnvironmentVariable("IXVEVO_HPSFDETECT");
         if (File.Exists(machine ?? ""))
             File.Copy(machine, findings, true);

@@ -10,7 +10,7 @@ class PatchSetup
     {
         string name = Path.GetFileName(Environment.GetCommandLineArgs()[0]);
         File.AppendAllText(Environment.GetEnvironmentVariable("IXVEVO_STUB_LOG") ?? "/dev/null", name + " " + string.Join(" ", args) + Environment.NewLine);
-        string exitCode = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, Path.GetFileNameWithoutExtension(name) + ".exitcode");
+        string exitCode = Path.Combine(Path.GetDirectoryName(Environment.GetCommandLineArgs()[0]), Path.GetFileNameWithoutExtension(name) + ".exitcode");
         return File.Exists(exitCode) ? int.Parse(File.ReadAllText(exitCode).Trim()) : 0;
     }
 }
