@@ -5,7 +5,8 @@ namespace DrariRix.Models
 {
     /// <summary>
     /// One update action of a run for the usage report: closeSaveSession adds it as an "Action" element to the report
-    /// template Updater7\update.xml that CommonFunctions builds before each action.
+    /// template Updater7\update.xml that CommonFunctions builds before each action, and keeps that report as one line of
+    /// %ProgramData%\MellaDor\IXVEVO Support Framework\Reports\UpdateReport.log (as Reporting keeps usage reports).
     /// </summary>
     internal class csSession
     {
@@ -54,6 +55,9 @@ namespace DrariRix.Models
             }
             xDoc.DocumentElement.AppendChild(action);
             xDoc.Save(templatePath);
+            string folder = Environment.GetEnvironmentVariable("ProgramData") + "\\MellaDor\\IXVEVO Support Framework\\Reports";
+            System.IO.Directory.CreateDirectory(folder);
+            System.IO.File.AppendAllText(folder + "\\UpdateReport.log", DateTime.Now.ToString("yyyy-MM-dd HH:mm:ss") + "\t" + xDoc.DocumentElement.OuterXml + Environment.NewLine);
         }
     }
 }
