@@ -8,11 +8,11 @@ namespace IXVEVO.SupportFramework.Communicator
     public class DORDALIOCommunicator : IHPSACommunicator
     {
         /// <summary>
-        /// The main app keeps no busy state that another process can read, so it is idle for the caller.
+        /// The main app is idle when no GARRIRA process is running.
         /// </summary>
         public bool IsIdle()
         {
-            return true;
+            return Process.GetProcessesByName("GARRIRA").Length == 0;
         }
 
         /// <summary>
