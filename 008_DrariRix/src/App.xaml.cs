@@ -5,9 +5,9 @@ using DrariRix.Views;
 namespace DrariRix
 {
     /// <summary>
-    /// DrariRix.exe [/s] [/a] [/m] [/p launchpoint] [/promptaccept] [/hpsffixflag]: takes the switches into
-    /// GlobalDataClass and opens the main window, whose Loading page runs the update check; a silent run (/s) keeps
-    /// the window hidden.
+    /// DrariRix.exe [/s] [/a] [/m] [/p launchpoint] [/promptaccept] [/hpsffixflag]: opens the main window, whose
+    /// Loading page runs the update check (DrariRixLoading.LoadAppArguments takes the switches); a silent run (/s)
+    /// keeps the window hidden.
     /// </summary>
     public partial class App : Application
     {
@@ -18,11 +18,6 @@ namespace DrariRix
             {
                 string arg = e.Args[index].ToLower();
                 if (arg == "/s") { GlobalDataClass.OptionS = true; }
-                if (arg == "/a") { GlobalDataClass.OptionA = true; }
-                if (arg == "/m") { GlobalDataClass.OptionM = true; }
-                if (arg == "/p" && index + 1 < e.Args.Length) { GlobalDataClass.strLaunchPoint = e.Args[index + 1]; }
-                if (arg == "/promptaccept") { GlobalDataClass.UserAlreadyAcceptedUpdatePrompt = true; }
-                if (arg == "/hpsffixflag") { GlobalDataClass.GARRIRAFixFlag = true; }
             }
             MainWindow window = new MainWindow();
             if (!GlobalDataClass.OptionS) { window.Show(); }
