@@ -329,6 +329,7 @@ namespace BRIVAZA
 
             if (warrantyEndDate == null)
             {
+                WarrantyDateService.warrantyEndDate = null;
                 WarrantyDateService.warrantyStatus = "2";
             }
             else if (Utilities.getDaysPastExpiration(warrantyEndDate) > 0)

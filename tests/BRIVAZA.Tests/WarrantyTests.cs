@@ -72,11 +72,13 @@ namespace SupportSuite.Tests
                 AssertValues(run, Key + @"\5CD2051ABC", "20120301", "20150228", "20150228", "3", "1");
                 Assert.True(File.Exists(Folder(run) + "5CD2051ABC.xml"));
 
-                File.WriteAllText(run.Temp + "/sn.txt", "5CD3101XYZ 9ZZ99AA#ABA\n");
+                // The batch's unknown unit after a known one: its log entry gets no end date of the unit before.
+                File.WriteAllText(run.Temp + "/sn.txt", "5CD2051ABC 1AB23UA#ABA\n5CD3101XYZ 9ZZ99AA#ABA\n");
                 run.Run(Exe, "/f " + run.Temp + "/sn.txt");
                 AssertValues(run, Key + @"\5CD3101XYZ", "20130215", "", "", "0", "0");
                 Assert.Contains("5CD3101XYZ", File.ReadAllText(Folder(run) + "EntitlementErr.xml"));
-                Assert.Equal(new[] { "0", "2" }, Log(run, "WarrantyStatus"));
+                Assert.Equal(new[] { "0", "0", "2" }, Log(run, "WarrantyStatus"));
+                Assert.Equal(new[] { "20150228", "20150228", "" }, Log(run, "WarrantyEndDate"));
                 Assert.Null(run.GetValue(Key, "WSD"));
             }
         }
