@@ -920,8 +920,8 @@ namespace BRIVAZA
         }
 
         /// <summary>
-        /// A 64-bit process is redirected to the 32-bit registry view by inserting Wow6432Node, so
-        /// both bitnesses read the same keys.
+        /// On a 64-bit system (SharedCommon.Is64BitSystem) Wow6432Node is inserted, so the keys read
+        /// and written are those of the 32-bit registry view.
         /// </summary>
         static string set64BitPath()
         {

@@ -9,8 +9,6 @@ using System.Management;
 using IXVEVO.SupportFramework.Logging;
 using IXVEVO.SupportFramework.Common;
 using IXVEVO.SupportFramework.ServiceManager;
-using hpcasl;
-using CaslShared;
 using System.Windows.Forms;
 using IXVEVO.SupportFramework.Utilities.Environment;
 using System.Security.Cryptography;

@@ -37,7 +37,3 @@ namespace hpCasl
         }
     }
 }
-
-// Namespaces of the same library that the warranty tool imports without using a type from them.
-namespace hpcasl { }
-namespace CaslShared { }
