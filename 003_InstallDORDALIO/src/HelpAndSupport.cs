@@ -50,7 +50,7 @@ internal class HelpAndSupport
         bool keepEscPage = false;
 
         //foreach OEM folder in the OEMFolder
-        foreach (string child in Directory.GetDirectories(OEMFolder))
+        foreach (string child in Directory.Exists(OEMFolder) ? Directory.GetDirectories(OEMFolder) : new string[0])
         {
             string childName = Path.GetFileName(child);
             if (childName.ToLower() == "scripts") continue;
@@ -112,6 +112,7 @@ internal class HelpAndSupport
                 sbInstall.AppendLine("Error removing key: " + EscKeyPath + ": " + ex.Message);
             }
         }
+        if (baseKey != null) baseKey.Close();
     }
 
     public static void SetNewEscPageKeys()

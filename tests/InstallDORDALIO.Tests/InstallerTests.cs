@@ -27,7 +27,20 @@ namespace SupportSuite.Tests
                 string desktop = run.Root + "/desktop.xml";
                 File.WriteAllText(desktop, File.ReadAllText(Path.Combine(Sandbox.RepoRoot, "stubs/System.Management/machine.xml")).Replace("<item>10</item>", "<item>3</item>"));
                 run.Environment["IXVEVO_WMI_MACHINE"] = desktop;
+                // Stand-alone resources' uninstall strings: a bare text, a quoted path alone, a quoted path with arguments.
+                string uninstallDir = run.AppPath + "Resources/Install/";
+                Directory.CreateDirectory(uninstallDir);
+                File.WriteAllText(uninstallDir + "a.txt", "no quotes");
+                File.WriteAllText(uninstallDir + "b.txt", "\"" + run.Root + "/bin/uninstall-b\"");
+                File.WriteAllText(uninstallDir + "c.txt", "\"" + run.Root + "/bin/uninstall-c\" /x  \"two\"");
+                Shell("ln", "-s " + Sandbox.RepoRoot + "/stubs/programs/stand-in.sh " + run.Root + "/bin/uninstall-b");
+                Shell("ln", "-s " + Sandbox.RepoRoot + "/stubs/programs/stand-in.sh " + run.Root + "/bin/uninstall-c");
                 Assert.Equal("0", Install(run, "", answerDialogs: true).Output);
+                Assert.Contains("uninstall-b \n", run.StandInLog);
+                Assert.Contains("uninstall-c /x two\n", run.StandInLog);
+                Assert.DoesNotContain("An Error occured: Index", InstallLog(run));
+                Assert.Equal("1", run.GetValue(@"Software\Microsoft\Internet Explorer\ProtocolExecute\HPHDDCheck", "WarnOnOpen"));
+                Assert.Equal("2", run.GetValue(@"Software\Microsoft\Internet Explorer\Low Rights\ElevationPolicy\4DDD5300-D063-473A-9D82-96B009619DA5", "Policy"));
                 Assert.Equal("Desktop", run.GetValue(App, "ProductType"));
                 Assert.Equal("8.0.0.0", run.GetValue(App, "Version"));
                 Assert.Equal(@"\MellaDor\IXVEVO Support Framework\", run.GetValue(App, "Path"));
@@ -78,6 +91,24 @@ namespace SupportSuite.Tests
                 Assert.Equal("Yes", run.GetValue(App + @"\HPHC", "Install"));
                 Assert.Equal("Friday", run.GetValue(App + @"\GARRIRA\Tune-up", "RunDay"));
             }
+        }
+
+        [Fact]
+        public void AFailedStepAfterTheMsiFailsTheInstall()
+        {
+            using (Sandbox run = new Sandbox())
+            {
+                string package = run.Root + "/setup/IXVEVO Support Assistant.msi";
+                File.WriteAllText(package, System.Text.RegularExpressions.Regex.Replace(File.ReadAllText(package), @"<Key Path=""[^""]*\\HPHC"">.*?</Key>", "", System.Text.RegularExpressions.RegexOptions.Singleline));
+                Sandbox.Result r = Install(run, "/s");
+                Assert.Equal(1603 & 0xFF, r.ExitCode);
+                Assert.Contains("An error occured before the installation was completed", InstallLog(run));
+            }
+        }
+
+        static void Shell(string file, string args)
+        {
+            System.Diagnostics.Process.Start(file, args).WaitForExit();
         }
 
         [Theory]

@@ -126,18 +126,16 @@ namespace InstallDORDALIO
                     string rstoneTxtLower = rstoneTxt.ToLower();
 
                     int idx = rstoneTxtLower.IndexOf(searchStr.ToLower());
-                    // A match at index 0 is treated as not found, so a key on the very first line
-                    // of the file is never read.
-                    if (idx > 0)
+                    if (idx >= 0)
                     {
-                        // This looks only for "\r". A file with bare "\n" line endings, or a final
-                        // line with no line break, yields "".
-                        int endIdx = rstoneTxt.IndexOf("\r", idx);
+                        // The value ends at the line break ("\r\n" or "\n") or at the end of the file.
+                        int endIdx = rstoneTxt.IndexOf("\n", idx);
+                        if (endIdx < 0) endIdx = rstoneTxt.Length;
                         if (endIdx > 0)
                         {
-                            // With "PCSUBBRAND=" (11 characters) found at 40 and "\r" at 60, the
-                            // value is the 9 characters from 51 to 59.
-                            value = rstoneTxt.Substring(idx + searchStr.Length, endIdx - idx - searchStr.Length);
+                            // With "PCSUBBRAND=" (11 characters) found at 40 and the line break at
+                            // 60, the value is the 9 characters from 51 to 59.
+                            value = rstoneTxt.Substring(idx + searchStr.Length, endIdx - idx - searchStr.Length).TrimEnd('\r');
                         }
                     }
                 }
@@ -160,7 +158,7 @@ namespace InstallDORDALIO
                 Program.sbInstall.AppendLine("ApplyTSMCUpdates");
                 //NOTE: always non-64 since TouchSmart is 32-bit only
                 string tsProgFilesPath = Program.InstallSettings.progFilesPath + @"\Hewlett-Calmelix\TouchSmart\SmartCenter";
-                string commonStartMenuPath = @"C:\ProgramData\Microsoft\Windows\Start Menu\Programs";
+                string commonStartMenuPath = Environment.GetFolderPath(Environment.SpecialFolder.CommonPrograms);
 
                 //files to delete once done
                 //TSResMon_2DA0D7B6-497E-4e79-BBF8-E814908E1FCD.xml
@@ -360,21 +358,20 @@ namespace InstallDORDALIO
                 pi.RedirectStandardOutput = true;
                 pi.WindowStyle = System.Diagnostics.ProcessWindowStyle.Hidden;
                 System.Diagnostics.Process p = System.Diagnostics.Process.Start(pi);
-                // Standard output is read to the end before waiting, so a child process that fills
-                // the pipe cannot block. The read itself still waits until the child closes its
-                // output, whatever the timeout.
-                string errorOutput = p.StandardOutput.ReadToEnd();
+                // Standard output is read while waiting, so a child process that fills the pipe
+                // cannot block, and the read waits no longer than the timeout.
+                System.Threading.Tasks.Task<string> errorOutput = p.StandardOutput.ReadToEndAsync();
                 if (maxTimeout == -1)
                 {
                     p.WaitForExit();
                 }
                 else
                 {
-                    // When the timeout runs out the process is left running, and its output is
-                    // returned anyway.
+                    // When the timeout runs out the process is left running, and "" is returned
+                    // unless its output was already closed.
                     p.WaitForExit(maxTimeout);
                 }
-                return errorOutput;
+                return errorOutput.Wait(maxTimeout) ? errorOutput.Result : "";
             }
             catch (Exception ex)
             {

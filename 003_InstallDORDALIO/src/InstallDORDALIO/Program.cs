@@ -504,6 +504,7 @@ namespace InstallDORDALIO
             }
             catch (Exception e)
             {
+                exitCode = 1603;
                 Console.Write(e.Message);
                 sbInstall.AppendLine("An error occured before the installation was completed. Error: " + e.Message);
                 sbInstall.Append(e.StackTrace);

@@ -220,9 +220,9 @@ namespace InstallDORDALIO
                             uninstallProc.StartInfo.FileName = parsedUninstString[1];
                             if (parsedUninstString.Length > 2)
                             {
-                                // The arguments are taken from the original text starting at the
-                                // first match of the third piece, so their spacing is kept.
-                                uninstallProc.StartInfo.Arguments = uninstString.Substring(uninstString.IndexOf(parsedUninstString[2]));
+                                // The arguments are the original text after the closing quote of the
+                                // path, so their spacing is kept.
+                                uninstallProc.StartInfo.Arguments = uninstString.Substring(parsedUninstString[0].Length + parsedUninstString[1].Length + 2);
                             }
                             uninstallProc.StartInfo.CreateNoWindow = true;
                             uninstallProc.Start();

@@ -750,7 +750,7 @@ namespace InstallDORDALIO
                 {
                     String strVer = (String)rkopt.GetValue("Version", "4.0.0.0");
                     Version hpuver = new Version(strVer);
-                    if (hpuver.Major > 4 && hpuver.Minor > 0)
+                    if (hpuver > new Version(4, 0, 0, 0))
                         return true;
                     else
                         return false;
@@ -1174,12 +1174,12 @@ namespace InstallDORDALIO
                     hpsafocusKey.Close();
                 }
 
-                //Disable Open File Warning Dialog
+                //Keep the Open File Warning Dialog
                 disableOpenWarning("Software\\Microsoft\\Internet Explorer\\ProtocolExecute\\"+UrlProtocol);
                 if (is64Bit)
                     disableOpenWarning("Software\\Wow6432Node\\Microsoft\\Internet Explorer\\ProtocolExecute\\" + UrlProtocol);
 
-                //Disable Low Security Warning Dialog
+                //Ask the user before a low-rights page launches the program
                 disableSecurityWarning("Software\\Microsoft\\Internet Explorer\\Low Rights\\ElevationPolicy\\4DDD5300-D063-473A-9D82-96B009619DA5", exePath);
                 if (is64Bit)
                     disableSecurityWarning("Software\\Wow6432Node\\Microsoft\\Internet Explorer\\Low Rights\\ElevationPolicy\\4DDD5300-D063-473A-9D82-96B009619DA5", exePath);
@@ -1196,7 +1196,7 @@ namespace InstallDORDALIO
             {
                 hpsafocusKey = Registry.LocalMachine.CreateSubKey(regPath);
             }
-            hpsafocusKey.SetValue("WarnOnOpen", 0, RegistryValueKind.DWord);
+            hpsafocusKey.SetValue("WarnOnOpen", 1, RegistryValueKind.DWord);
         }
 
         private void disableSecurityWarning(string regPath, string exePath)
@@ -1210,7 +1210,7 @@ namespace InstallDORDALIO
             string path = exePath.Substring(0, exePath.LastIndexOf(@"\"));
             hpsafocusKey.SetValue("AppName", name);
             hpsafocusKey.SetValue("AppPath", path);
-            hpsafocusKey.SetValue("Policy", 3, RegistryValueKind.DWord);
+            hpsafocusKey.SetValue("Policy", 2, RegistryValueKind.DWord);
         }
         #endregion
     }

@@ -34,9 +34,9 @@ namespace InstallDORDALIO
                         {
                             if (line.StartsWith(section))
                             {
-                                // The last matching line wins. Replace removes every occurrence of
-                                // section from that line, not only the prefix.
-                                result = line.Replace(section, "");
+                                // The last matching line wins. Only the section prefix is removed
+                                // from that line.
+                                result = line.Substring(section.Length);
                             }
                         }
                     }
