@@ -57,8 +57,8 @@ internal class HelpAndSupport
         // null and each delete lands in the catch below.
         RegistryKey regkey = Registry.LocalMachine.OpenSubKey(key, true);
         bool bHasHomePage = false, bHasEscPage = false;
-        // Throws if the Help\OEM folder does not exist, and nothing in this method catches that.
-        foreach (string dir in Directory.GetDirectories(task_dir))
+        // A missing Help\OEM folder has no folders to remove.
+        foreach (string dir in Directory.Exists(task_dir) ? Directory.GetDirectories(task_dir) : new string[0])
         {
             string task_oemHelpSubDir = Path.GetFileName(dir);
             // The scripts folder is always kept, whatever it contains.
@@ -119,6 +119,7 @@ internal class HelpAndSupport
                 sbInstall.AppendLine("Error removing key: " + task_keyEsc + ": " + e.Message);
             }
         }
+        if (regkey != null) regkey.Close();
     }
 
     public static void SetNewEscPageKeys()
@@ -147,6 +148,7 @@ internal class HelpAndSupport
             {
                 sbInstall.AppendLine("Esc page key is already set to " + inValue);
             }
+            OHPKey.Close();
         }
         catch (Exception ex)
         {

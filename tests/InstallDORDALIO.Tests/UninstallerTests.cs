@@ -89,5 +89,22 @@ namespace SupportSuite.Tests
                 Assert.Contains("ExitCode=0", UninstallLog(run));
             }
         }
+
+        [Fact]
+        public void FullRemovalWithoutTheHelpFolderStillRemovesTheHelpPageKeys()
+        {
+            using (Sandbox run = new Sandbox(installed: true))
+            {
+                const string home = @"Software\Microsoft\Assistance\Client\1.0\Namespaces\OEM\TopicProperties\\mshelp://help/?id=home";
+                run.SetValue(home, "RedirectUrl", "mshelp://OEM/?id=home");
+                File.Copy("/MellaDor/IXVEVO Support Framework/Resources/HPHelpUpdater.exe", run.Temp + "/HPHelpUpdater.exe");
+                Directory.Delete(run.Root + "/Windows/Help", true);
+
+                Assert.Equal(0, run.Run("setup/UninstallDORDALIO.exe", "", windowed: true).ExitCode);
+
+                Assert.False(run.KeyExists(home));
+                Assert.Contains("HPHelpUpdater.exe HPTCE", run.StandInLog);
+            }
+        }
     }
 }

@@ -115,7 +115,7 @@ namespace UninstallDORDALIO
 
                 sbInstall.AppendLine("Uninstalling IXVEVO Support Assistant");
                 // Remove InstallShield Message
-                remInstallShieldMess(strProductCode);
+                remInstallShieldMess(strProductCode ?? Tasks.getProductGuid());
 
                 if (!isUpgrade)
                 {
@@ -324,6 +324,7 @@ namespace UninstallDORDALIO
                             sbInstall.AppendLine("Deleting " + valueName + " for user key " + sUsersKeyName);
                             rKey.DeleteValue(valueName, false);
                         }
+                        rKey.Close();
                     }
                 }
             }
@@ -542,24 +543,21 @@ namespace UninstallDORDALIO
         {
             try
             {
-                // Each step can throw if its key is missing, and the catch then skips every later
-                // delete for this protocol, including the shared elevation-policy key and the
-                // Wow6432Node copies.
-                Registry.ClassesRoot.DeleteSubKeyTree(UrlProtocol);
+                // A missing key is skipped, so every later delete for this protocol still runs.
+                Registry.ClassesRoot.DeleteSubKeyTree(UrlProtocol, false);
                 string sKeyToDelete = @"Software\Microsoft\Internet Explorer\ProtocolExecute\" + UrlProtocol;
-                Registry.LocalMachine.DeleteSubKeyTree(sKeyToDelete);
+                Registry.LocalMachine.DeleteSubKeyTree(sKeyToDelete, false);
                 // This elevation-policy key does not depend on UrlProtocol, so it is deleted on
-                // every call; after the first call it is missing and that call's later steps are
-                // skipped.
+                // every call; after the first call it is missing.
                 sKeyToDelete = @"Software\Microsoft\Internet Explorer\Low Rights\ElevationPolicy\4DDD5300-D063-473A-9D82-96B009619DA5";
-                Registry.LocalMachine.DeleteSubKeyTree(sKeyToDelete);
+                Registry.LocalMachine.DeleteSubKeyTree(sKeyToDelete, false);
 
                 if (UninstallSettings.is64Bit)
                 {
                     sKeyToDelete = @"Software\Wow6432Node\Microsoft\Internet Explorer\ProtocolExecute\" + UrlProtocol;
-                    Registry.LocalMachine.DeleteSubKeyTree(sKeyToDelete);
+                    Registry.LocalMachine.DeleteSubKeyTree(sKeyToDelete, false);
                     sKeyToDelete = @"Software\Wow6432Node\Microsoft\Internet Explorer\Low Rights\ElevationPolicy\4DDD5300-D063-473A-9D82-96B009619DA5";
-                    Registry.LocalMachine.DeleteSubKeyTree(sKeyToDelete);
+                    Registry.LocalMachine.DeleteSubKeyTree(sKeyToDelete, false);
                 }
             }
             catch (Exception ex)

@@ -74,6 +74,7 @@ namespace UninstallDORDALIO
             {
                 RegistryKey key = Registry.LocalMachine.OpenSubKey(@"Software\" + str64RegPath + @"MellaDor\HPActiveSupport");
                 object obj = key.GetValue("Version", "0.0.0.0");
+                key.Close();
                 return (string)obj;
             }
             catch 
@@ -117,8 +118,7 @@ namespace UninstallDORDALIO
     {
         internal static void deleteShortCuts()
         {
-            // The all-users Start Menu path is fixed to drive C.
-            string commonStartMenu = @"C:\ProgramData\Microsoft\Windows\Start Menu\Programs";
+            string commonStartMenu = Environment.GetFolderPath(Environment.SpecialFolder.CommonPrograms);
             //TouchSmart Apps Menu
             string touchsmartDirectory = commonStartMenu + @"\IXVEVO TouchSmart\More IXVEVO TouchSmart Apps\";
             string magicCanvasDirectory = commonStartMenu + @"\IXVEVO Magic Canvas\";

@@ -82,6 +82,7 @@ namespace UninstallDORDALIO
             {
                 RegistryKey rKey = Registry.LocalMachine.OpenSubKey(@"SOFTWARE\Microsoft\Windows\CurrentVersion\Explorer\Shell Folders");
                 Object startUpRegPath = rKey.GetValue("Common Programs");
+                rKey.Close();
                 return (string)startUpRegPath;
             }
             catch
@@ -101,10 +102,12 @@ namespace UninstallDORDALIO
                 RegistryKey runOnceKeyHost = Registry.LocalMachine.OpenSubKey(@"Software\Microsoft\Windows\CurrentVersion\Run", true);
                 if (runOnceKeyHost.GetValue("IXVEVO Health Check Scheduler", null) != null)
                     runOnceKeyHost.DeleteValue("IXVEVO Health Check Scheduler");
+                runOnceKeyHost.Close();
 
                 RegistryKey runOnceKeyGuest = Registry.LocalMachine.OpenSubKey(@"Software\Wow6432Node\Microsoft\Windows\CurrentVersion\Run", true);
                 if (runOnceKeyGuest.GetValue("IXVEVO Health Check Scheduler", null) != null)
                     runOnceKeyGuest.DeleteValue("IXVEVO Health Check Scheduler");
+                runOnceKeyGuest.Close();
             }
             catch { }
         }
