@@ -2074,8 +2074,8 @@ Partial Public Class Application
         If Not Me.warrantyInfoObj Is Nothing Then
             Me.warrantyInfoObj.updateLangCountry(True)
             Me.Dispatcher.BeginInvoke(DispatcherPriority.Normal, New Action(AddressOf updateCountryCodeInUI))
+            Me.Dispatcher.BeginInvoke(DispatcherPriority.Normal, New Action(AddressOf setReminderPeriodsForCurrentCountry))
         End If
-        setReminderPeriodsForCurrentCountry()
     End Sub
 
     ''' <summary>
@@ -2458,7 +2458,7 @@ Partial Public Class Application
             Else
                 'Add tracking code (31-36) for reminder choice selection, 60 - for upgrade choice selection
                 metricsObj.AddTracking(30 + CInt(selectedChoice))
-                metricsObj.AddTracking(60)
+                If selectedChoice = InWarrantyOptions.UpgradeOrExtend Then metricsObj.AddTracking(60)
                 metricsObj.AddDiagnosticInfo(2, CInt(selectedChoice))
 
                 Select Case selectedChoice

@@ -82,13 +82,13 @@ Public Class ConnectivityCheck
          handleConnect = InternetConnect(handleSession, testURL, httpServicePort, Nothing, Nothing, internetService, INTERNET_FLAG_DONT_CACHE, 0)
          If handleConnect.Equals(IntPtr.Zero) Then Continue For
          handleRequest = HttpOpenRequest(handleConnect, "GET", Nothing, "HTTP/1.1", Nothing, 0, INTERNET_FLAG_RELOAD, 0)
-         If handleRequest.Equals(IntPtr.Zero) Then Continue For
-         If HttpSendRequest(handleRequest, Nothing, 0, Nothing, 0) = 0 Then Continue For
+         If handleRequest.Equals(IntPtr.Zero) Then GoTo nextHost
+         If HttpSendRequest(handleRequest, Nothing, 0, Nothing, 0) = 0 Then GoTo nextHost
          ' The status code comes back as text in a 16-character buffer, such as "200" followed by
          ' padding, so only the first three characters are compared.
          lBuffer = 16
          strSize = Space(16)
-         If HttpQueryInfo(handleRequest, HTTP_QUERY_STATUS_CODE, strSize, lBuffer, lIndex) = 0 Then Continue For
+         If HttpQueryInfo(handleRequest, HTTP_QUERY_STATUS_CODE, strSize, lBuffer, lIndex) = 0 Then GoTo nextHost
          If strSize.Substring(0, 3) = "200" Then
             If debugLog.isDebug Then debugLog.debugMessage("isInternetConnected(): connection to " & testURL & " successful")
             InternetCloseHandle(handleRequest)
@@ -99,7 +99,11 @@ Public Class ConnectivityCheck
             Exit Sub
          End If
          If debugLog.isDebug Then debugLog.debugMessage("isInternetConnected(): " & testURL & " : " & strSize.Trim)
+nextHost:
+         InternetCloseHandle(handleRequest)
+         InternetCloseHandle(handleConnect)
       Next
+      InternetCloseHandle(handleSession)
 exitTests:
       checkCompleted = True
       Exit Sub

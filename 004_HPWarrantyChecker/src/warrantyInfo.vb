@@ -282,7 +282,7 @@ Public Class warrantyInfo
             If isDebug Then debugMessage("ES xml was not parsed in warrantyInfo new object", False)
 
             ' Reached when parseEntitlement returned False: no file was found, it could not be
-            ' loaded, or it had no overall end date.
+            ' loaded, or it had no overall start or end date.
             If DORDALIOWarrantyRegKey Is Nothing Then
                 If isDebug Then debugMessage("Getting wsd from BOD/serial", False)
                 warrantyStartDate = getBODFromServiceIdOrSerialDecode()
@@ -481,6 +481,11 @@ returnnone:
     Public Function runESQuery(ByVal DORDALIOPath As String) As Boolean
         ESRunning = True
         If isDebug Then debugMessage("About to run BRIVAZA", False)
+        ' Declared before the Try, so that the Catch can put back the clock, timelock and Optin.
+        Dim savedTime As String = ""
+        Dim preTime As Date
+        Dim stopwatch As New Stopwatch()
+        Dim origOptedIn As Boolean = _optedIn
         Try
             Dim brivazaStart As New ProcessStartInfo(DORDALIOPath & "\Warranty\BRIVAZA.exe")
             If simulatedSKU Then
@@ -497,9 +502,8 @@ returnnone:
             End If
 
             ' wcKey must not be Nothing here.
-            Dim savedTime As String = CType(wcKey.GetValue("savedTime", ""), String)
-            Dim preTime As Date = Now
-            Dim stopwatch As New Stopwatch()
+            savedTime = CType(wcKey.GetValue("savedTime", ""), String)
+            preTime = Now
             ' timelock is set while the clock is moved. The stopwatch measures the time spent
             ' at the saved time, so the clock is put back to preTime plus the elapsed time
             ' rather than to the stale preTime.
@@ -512,7 +516,6 @@ returnnone:
             End If
 
             ' Optin is forced on in the registry for the run and set back to False afterwards.
-            Dim origOptedIn As Boolean = _optedIn
             If Not origOptedIn Then
                 If isDebug Then debugMessage("temporarily setting Optin before running BRIVAZA", False)
                 optedIn = True
@@ -537,6 +540,11 @@ returnnone:
             End If
         Catch ex As Exception
             If isDebug Then debugMessage("Error running BRIVAZA: " & ex.Message, False)
+            If _optedIn <> origOptedIn Then optedIn = origOptedIn
+            If savedTime <> "" Then
+                SetDateTime.UpdateSystemTime(preTime.Add(stopwatch.Elapsed))
+                wcKey.SetValue("timelock", "False")
+            End If
             ESRunning = False
             Return False
         End Try
@@ -582,10 +590,11 @@ returnnone:
 
         'get warnings
         Dim warningsNode As XmlNode = entitlementXmlDoc.DocumentElement.SelectSingleNode("EsHeader/Warnings")
-        ' errorIds is rebuilt on each call, while warnings keeps entries from earlier calls.
+        ' errorIds and warnings are rebuilt on each call.
         ' Each warning node needs ErrorID, ErrorLevel and ErrorText children, or a
         ' NullReferenceException escapes.
         errorIds = ""
+        warnings.Clear()
         If Not warningsNode Is Nothing Then
             For Each warningNode As XmlNode In warningsNode.ChildNodes
                 Dim warn As New warning
@@ -604,9 +613,9 @@ returnnone:
         Dim wsdNode As XmlNode = entitlementXmlDoc.DocumentElement.SelectSingleNode("CombinedUnitEntitlement/OverallWarrantyStartDate")
         If wsdNode Is Nothing Then
             If isDebug Then debugMessage("OverallWarrantyStartDate doesn't exist", False)
-            ' Reports success without setting any date, so the caller keeps the default start
-            ' date.
-            Return True
+            ' Reports failure without setting any date, so the constructor falls back to the
+            ' registry WSD or the serial.
+            Return False
         End If
         warrantyStartDate = Date.Parse(wsdNode.InnerText)
 

@@ -78,16 +78,21 @@ Public Class WarrantyInfoTests
         Assert.Equal("DE", GetValue("LocalMachine", "Software\MellaDor\HPActiveSupport\GARRIRA", "Country"))
     End Sub
 
-    ' Without an entitlement XML the start date is the registry's WSD (years 2009 to 2019 only), else the serial's
-    ' manufacture week plus 90 days; an invalid serial is dropped and leaves a start date in year 1, which the checker
-' takes for unset ("invalid serial#", "invalid WSD/BOD").
+    ' Without an entitlement XML, or with one that has no start date, the start date is the registry's WSD (years 2009
+    ' to 2019 only), else the serial's manufacture week plus 90 days; an invalid serial is dropped and leaves a start
+    ' date in year 1, which the checker takes for unset ("invalid serial#", "invalid WSD/BOD").
     <Theory>
-    <InlineData("20140315", "", "2014-03-15", "5CD8123XQZ")>
-    <InlineData("20200101", "", "2008-06-23", "5CD8123XQZ")>
-    <InlineData("", "5CD8X", "0001-04-01", "")>
-    Public Sub StartDateWithoutEntitlementXml(ByVal wsd As String, ByVal simulatedSerial As String, ByVal startDate As String, ByVal serial As String)
+    <InlineData("20140315", "", "2014-03-15", "5CD8123XQZ", "")>
+    <InlineData("20200101", "", "2008-06-23", "5CD8123XQZ", "")>
+    <InlineData("", "5CD8X", "0001-04-01", "", "")>
+    <InlineData("20140315", "", "2014-03-15", "5CD8123XQZ", "<OverallWarrantyEndDate>2017-02-28</OverallWarrantyEndDate>")>
+    Public Sub StartDateWithoutEntitlementXml(ByVal wsd As String, ByVal simulatedSerial As String, ByVal startDate As String, ByVal serial As String, ByVal entitlement As String)
         SetValue("LocalMachine", WarrantyKey, "WSD", wsd)
         SetValue("LocalMachine", "Software\MellaDor\HPWarrantyChecker", "simulateSerial", simulatedSerial)
+        If entitlement <> "" Then
+            Directory.CreateDirectory(folder)
+            File.WriteAllText(folder & "Entitlement.xml", "<EsReply><CombinedUnitEntitlement>" & entitlement & "</CombinedUnitEntitlement></EsReply>")
+        End If
 
         Dim info = Run("en-us")
 
@@ -114,5 +119,16 @@ Public Class WarrantyInfoTests
         Assert.True(IO.File.Exists(folder & "Entitlement.xml"))
         Assert.Equal("20150301", GetValue("LocalMachine", WarrantyKey, "WSD"))
         Assert.Equal("0", GetValue("CurrentUser", UserKey, "Optin"))
+    End Sub
+
+    ' A query whose BRIVAZA.exe cannot be started fails and puts back the opt-in it forced on.
+    <Fact>
+    Public Sub FailedEntitlementQueryPutsBackTheOptin()
+        SetValue("CurrentUser", UserKey, "Optin", "0")
+        SetValue("LocalMachine", "Software\MellaDor\HPActiveSupport", "Path", root & "/app/")
+
+        Dim info = Run("en-us", query:=True)
+
+        Assert.Equal({"False", "False", "0"}, {info("query"), info("optedIn"), GetValue("CurrentUser", UserKey, "Optin")})
     End Sub
 End Class
