@@ -31,7 +31,7 @@ namespace BRIVAZA
 
         public GARRIRADate(bool isRegEntry)
         {
-            isReg = true;
+            isReg = isRegEntry;
         }
 
         public string FileLocation

@@ -74,6 +74,10 @@ namespace BRIVAZA
             }
             finally
             {
+                if (WarrantyFile != null)
+                {
+                    WarrantyFile.Close();
+                }
                 if (mounted)
                 {
                     UnmountRecoveryVolume(ws_mount);
@@ -112,6 +116,10 @@ namespace BRIVAZA
             }
             finally
             {
+                if (WarrantyFile != null)
+                {
+                    WarrantyFile.Close();
+                }
                 if (mounted)
                 {
                     this.UnmountRecoveryVolume(ws_mount);

@@ -56,9 +56,9 @@ namespace BRIVAZA
                         pNumber = b["SystemSKU"].ToString();
                         Program.logger.LogMessage("product: " + pNumber);
                         // Only the first 11 characters are kept, which is the form
-                        // isValidCaslProduct compares against. A shorter value throws, and the
-                        // catch below ends the process.
-                        systemFamily = b["SystemFamily"].ToString().Substring(0, 11); //SystemFamily sometimes returns the SKU or Server model
+                        // isValidCaslProduct compares against. A shorter value is kept whole.
+                        systemFamily = b["SystemFamily"].ToString(); //SystemFamily sometimes returns the SKU or Server model
+                        if (systemFamily.Length > 11) systemFamily = systemFamily.Substring(0, 11);
                         Program.logger.LogMessage("SystemFamily: " + systemFamily);
                     }
 
@@ -356,7 +356,7 @@ namespace BRIVAZA
         {
             try
             {
-            RegistryKey key = Registry.LocalMachine.OpenSubKey(@"Software\Microsoft\Windows\CurrentVersion\OOBE\Stats",true);
+            RegistryKey key = Registry.LocalMachine.OpenSubKey(@"Software\Microsoft\Windows\CurrentVersion\OOBE\Stats");
             object value = key.GetValue("EndTimeStamp");
             return value;
             }
@@ -561,7 +561,7 @@ namespace BRIVAZA
         {
             try
             {
-                RegistryKey rKey = Registry.LocalMachine.OpenSubKey(key, true);
+                RegistryKey rKey = Registry.LocalMachine.OpenSubKey(key);
                 return rKey.GetValue(value).ToString();
             }
             catch

@@ -26,8 +26,8 @@ namespace BRIVAZA
         private static bool regInitialized = false;
         /// <summary>
         /// This is a named system mutex, so separate processes serialise run() as well as threads
-        /// within one process. The catch below does not release it, so if an exception is thrown
-        /// the mutex stays held until this thread exits.
+        /// within one process. run() releases it in its finally block, also when an exception is
+        /// thrown.
         /// </summary>
         static Mutex mut = new Mutex(false, "MutexWSD");
         //Server class variables:
@@ -146,8 +146,8 @@ namespace BRIVAZA
                 {
                     // esResult starts as true, so this branch also runs when ES was already
                     // accessed earlier, using the esWSD read back from the XML. If that read gave
-                    // null, esRegCompare returns false and WSD is overwritten with null.
-                    if (optin == true)
+                    // null, there is nothing to restore and CED and WSD are left as they are.
+                    if (optin == true && esWSD != null)
                     {
                         //Set RegCED value to whatever ES returned was the CED.
                         setRegCED(esCED);
@@ -186,12 +186,15 @@ namespace BRIVAZA
                 bornOnDate = regBoD;
 
                 Program.logger.LogMessage("Process: " + System.Diagnostics.Process.GetCurrentProcess().Id.ToString() + " is releasing the mutex.");
-                //Process exiting, so release the mutex:
-                mut.ReleaseMutex();
             }
             catch (Exception w)
             {
                 Program.logger.LogMessage("Run: " + w.Message);
+            }
+            finally
+            {
+                //Process exiting, so release the mutex:
+                mut.ReleaseMutex();
             }
         }
 

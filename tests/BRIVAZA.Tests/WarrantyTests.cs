@@ -59,6 +59,28 @@ namespace SupportSuite.Tests
                 AssertValues(run, Key, "20130301", "20990630", "20990228", "3", "1");
                 Assert.Equal(new[] { "3", "4" }, Log(run, "LastCheck"));
                 Assert.Equal(new[] { "1", "1" }, Log(run, "WarrantyStatus"));
+
+                // With the saved reply gone there is nothing to read back: the dates it gave stay.
+                File.Delete(Folder(run) + "Entitlement.xml");
+                run.Run(Exe);
+                AssertValues(run, Key, "20130301", "20990630", "20990228", "3", "1");
+            }
+        }
+
+        [Fact]
+        public void AUnitWhoseFamilyIsShorterThanElevenCharactersIsStillQueried()
+        {
+            using (Sandbox run = Machine("5CD8123XQZ 4XJ71EA#ABD 2013-03-01 2099-02-28 2099-06-30"))
+            {
+                string machine = run.Root + "/short.xml";
+                File.WriteAllText(machine, File.ReadAllText(Path.Combine(Sandbox.RepoRoot, "stubs/System.Management/machine.xml"))
+                    .Replace("103C_5336AN MellaDor Notebook 450", "103C_5336"));
+                run.Environment["IXVEVO_WMI_MACHINE"] = machine;
+                run.SetValue(UserKey, "Optin", "1", hive: "CurrentUser");
+                run.Run(Exe);
+                AssertValues(run, Key, "20130301", "20990630", "20990228", "3", "1");
+                // Not a family with firmware access: the firmware's date is left alone.
+                Assert.Equal("Diags.Warranty=20130215", File.ReadAllText(run.Root + "/firmware.txt").Trim());
             }
         }
 
