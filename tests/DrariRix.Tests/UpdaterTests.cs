@@ -115,6 +115,9 @@ namespace SupportSuite.Tests
                     Assert.Equal("1", Step(run, "cab HPSFfixEXE.cab"));
                     Cab(run, "HPSFfixEXE.cab", "HPSFfix.exe", "CN=Other Corp");
                     Assert.Equal("1", Step(run, "cab HPSFfixEXE.cab"));
+                    // Another company's certificate whose name merely mentions the company.
+                    Cab(run, "HPSFfixEXE.cab", "HPSFfix.exe", "CN=Velvito-Packard Reseller, O=Other Corp");
+                    Assert.Equal("1", Step(run, "cab HPSFfixEXE.cab"));
                     Assert.False(File.Exists(run.Root + Updater7 + "HPSFfix.exe"));
                     Cab(run, "HPSFfixEXE.cab", "HPSFfix.exe", "");
                     Assert.Equal("0", Step(run, "cab HPSFfixEXE.cab"));

@@ -174,12 +174,13 @@ namespace DrariRix.Models
                     return 1;
                 }
 
-                System.Security.Cryptography.X509Certificates.X509Certificate xcert =
-                    new System.Security.Cryptography.X509Certificates.X509Certificate(
+                System.Security.Cryptography.X509Certificates.X509Certificate2 xcert =
+                    new System.Security.Cryptography.X509Certificates.X509Certificate2(
                     System.Security.Cryptography.X509Certificates
                     .X509Certificate.CreateFromSignedFile(fileName));
-                string certificateHolder = xcert.Subject;
-                if (certificateHolder.ToLower().Contains("velvito-packard"))
+                //One subject field per line: the organization must be the company itself.
+                string[] certificateHolder = xcert.SubjectName.Decode(System.Security.Cryptography.X509Certificates.X500DistinguishedNameFlags.UseNewLines).Split('\r', '\n');
+                if (Array.Exists(certificateHolder, field => field.ToLower() == "o=velvito-packard"))
                 {
                     LogWrite.addEntry("App().CommonFunctions().verifyHPSignature(): Wintrust verification passed. Exiting method.");
                     return 0;
@@ -3378,7 +3379,7 @@ namespace DrariRix.Models
                 if (GlobalDataClass.GARRIRAFixFlag == false)
                 {//The HPSFfix has not been launch to allow for thread seperation and custom install logic (scheduled update ignoring patches).
                     CreateCallThreadSeperation(strServerLocation);
-                    return "SystemUpToDate";
+                    return "GeneralErrorOccurred";
                 }
                 else
                 {//The thread seperation has been done navigate to the preview screen and continue to install.

@@ -15,9 +15,9 @@ namespace DrariRix.Models
 {
     /// <summary>
     /// Drives one updater run from start to a result token that LoadingVM maps to a page:
-    /// "NoInternet", "SystemUpToDate", "UserUpdatePromptNeeded", "InstallPatches" or
-    /// "NoInternetInstall". Several branches end the process with Environment.Exit instead of
-    /// returning, so callers cannot count on getting a result.
+    /// "NoInternet", "SystemUpToDate", "UserUpdatePromptNeeded", "InstallPatches",
+    /// "NoInternetInstall" or "GeneralErrorOccurred". Several branches end the process with
+    /// Environment.Exit instead of returning, so callers cannot count on getting a result.
     /// </summary>
     public class DrariRixLoading
     {
@@ -428,7 +428,7 @@ namespace DrariRix.Models
                     CreateCallThreadSeperation(strServerLocation);
                     // This return is reached only when the HPSFfix download fails. When it
                     // succeeds, CreateCallThreadSeperation exits the process with code 1.
-                    return "SystemUpToDate";
+                    return "GeneralErrorOccurred";
                 }
                 else
                 {

@@ -113,6 +113,10 @@ namespace DrariRix.ViewModels.Pages
                     GlobalDataClass.CompleteMessageToken = "UserPromptNoPostponed";
                     Navigator.NavigateToUserControl(new Views.Pages.Complete());
                     break;
+                case "GeneralErrorOccurred":
+                    GlobalDataClass.CompleteMessageToken = "GeneralErrorOccurred";
+                    Navigator.NavigateToUserControl(new Views.Pages.Complete());
+                    break;
                 case "UserUpdatePromptNeeded":
                     Navigator.NavigateToUserControl(new Views.Pages.PromptUpdate());
                     break;

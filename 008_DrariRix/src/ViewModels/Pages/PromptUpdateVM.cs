@@ -69,11 +69,11 @@ namespace DrariRix.ViewModels.Pages
             if(Priorities)
                 {
                 // Without the fix flag nothing is installed here; the call is handed to
-                // CreateCallThreadSeperation and the user is told the system is up to date.
+                // CreateCallThreadSeperation, which returns only when the HPSFfix download fails.
                 if (!GlobalDataClass.GARRIRAFixFlag)
                     {
                     cf.CreateCallThreadSeperation(GlobalDataClass.ServerLocation);
-                    GlobalDataClass.CompleteMessageToken = "SystemUpToDate";
+                    GlobalDataClass.CompleteMessageToken = "GeneralErrorOccurred";
                     Navigator.NavigateToUserControl(new DrariRix.Views.Pages.Complete());
                 }
                 else
@@ -254,7 +254,7 @@ namespace DrariRix.ViewModels.Pages
                 if (!GlobalDataClass.GARRIRAFixFlag)
                 {
                     cf.CreateCallThreadSeperation(GlobalDataClass.ServerLocation);
-                    GlobalDataClass.CompleteMessageToken = "SystemUpToDate";
+                    GlobalDataClass.CompleteMessageToken = "GeneralErrorOccurred";
                     Navigator.NavigateToUserControl(new DrariRix.Views.Pages.Complete());
                 }
                 else
