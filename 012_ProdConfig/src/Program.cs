@@ -33,6 +33,10 @@ namespace ProdConfig
             {
                 string str64RegPathLocalMachine = "Software\\" + str64RegPath + "MellaDor\\HPActiveSupport";
                 RegistryKey keyPKLocalMachineSFX = Registry.LocalMachine.OpenSubKey(str64RegPathLocalMachine, true);
+                if (keyPKLocalMachineSFX == null)
+                {
+                    keyPKLocalMachineSFX = Registry.LocalMachine.CreateSubKey(str64RegPathLocalMachine);
+                }
 
                 if (productLine == "6J")
                 {
@@ -86,9 +90,7 @@ namespace ProdConfig
                 string productNumber = GetProductNumber();
                 string sysID = GetSysID();
 
-                // Runs for every product line, not just "6J"; when the key opened above is
-                // missing, this throws, the outer catch turns it into false, and the SKU list is
-                // never applied.
+                // Runs for every product line, not just "6J".
                 if ((string)keyPKLocalMachineSFX.GetValue("ProductID", "") == "")
                 {
                     keyPKLocalMachineSFX.SetValue("ProductID", productNumber);
@@ -340,9 +342,7 @@ namespace ProdConfig
                     
                     string lowerRS = rsData.ToLower(); //put RS file in lower case letters
                     int sLoc = lowerRS.IndexOf(searchStr.ToLower()); //get index of our search string
-                    // A match at offset 0 is treated as not found, so a key on the very first line
-                    // of the file is ignored.
-                    if (sLoc > 0)//if we found it in the file
+                    if (sLoc >= 0)//if we found it in the file
                     {
                         // The value runs up to the next carriage return. A last line with no line
                         // break, or a file that uses only "\n", yields "".

@@ -25,6 +25,12 @@ namespace SupportSuite.Tests
                 Assert.Equal("Commercial", run.GetValue(Targeting, "Segment"));   // SysID match, then a later ProductID match wins
                 Assert.Equal("EMEA", run.GetValue(Targeting, "Region"));
                 Assert.Null(run.GetValue(Targeting, "Stale"));
+
+                // A machine without the product's key yet gets it with the identity and targeting.
+                Directory.Delete(Path.Combine(run.Root, "registry/LocalMachine/software/mellador/hpactivesupport"), true);
+                run.Run(Exe);
+                Assert.Equal("8537", run.GetValue(App, "SysID"));
+                Assert.Equal("Commercial", run.GetValue(Targeting, "Segment"));
             }
         }
 
