@@ -21,13 +21,16 @@ namespace SupportSuite.Tests
             Directory.CreateDirectory(dir);
             try
             {
-                // A ".cab" (ZIP) signed by the company, an unsigned PE and one signed by another subject.
+                // A ".cab" (ZIP) signed by the company, an unsigned PE, one signed by another subject and one by another
+                // company whose name merely mentions the company.
                 File.Copy(typeof(Validation).Assembly.Location, Path.Combine(dir, "unsigned.dll"));
                 File.Copy(typeof(Validation).Assembly.Location, Path.Combine(dir, "other.dll"));
-                Bash(dir, "echo text > a.txt && zip -q company.cab a.txt && " + sign + " company.cab && " + sign + " other.dll 'CN=Other Corp'");
+                File.Copy(typeof(Validation).Assembly.Location, Path.Combine(dir, "reseller.dll"));
+                Bash(dir, "echo text > a.txt && zip -q company.cab a.txt && " + sign + " company.cab && " + sign + " other.dll 'CN=Other Corp' && " + sign + " reseller.dll 'CN=Velvito-Packard Reseller, O=Other Corp'");
                 Assert.True(Validation.VerifyHPSignature(Path.Combine(dir, "company.cab")));
                 Assert.False(Validation.VerifyHPSignature(Path.Combine(dir, "unsigned.dll")));
                 Assert.False(Validation.VerifyHPSignature(Path.Combine(dir, "other.dll")));
+                Assert.False(Validation.VerifyHPSignature(Path.Combine(dir, "reseller.dll")));
             }
             finally
             {

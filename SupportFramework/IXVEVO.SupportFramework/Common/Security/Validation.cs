@@ -11,7 +11,7 @@ namespace IXVEVO.SupportFramework.Common.Security
     {
         /// <summary>
         /// True when the trust provider accepts the file's embedded Authenticode signature and the signer's
-        /// subject names the company (as DrariRix's verifyHPSignature).
+        /// organization is the company (as DrariRix's verifyHPSignature).
         /// </summary>
         public static bool VerifyHPSignature(string filePath)
         {
@@ -20,8 +20,9 @@ namespace IXVEVO.SupportFramework.Common.Security
                 if (WinTrust.VerifyEmbeddedSignature(filePath) == false)
                     return false;
 
-                X509Certificate xcert = new X509Certificate(X509Certificate.CreateFromSignedFile(filePath));
-                return xcert.Subject.ToLower().Contains("velvito-packard");
+                X509Certificate2 xcert = new X509Certificate2(X509Certificate.CreateFromSignedFile(filePath));
+                return Array.Exists(xcert.SubjectName.Decode(X500DistinguishedNameFlags.UseNewLines).Split('\r', '\n'),
+                    field => field.ToLower() == "o=velvito-packard");
             }
             catch (CryptographicException)
             {
