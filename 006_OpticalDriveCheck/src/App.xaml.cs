@@ -148,11 +148,12 @@ namespace OpticalDriveCheck
                 Model.csODDDiags.GetAutoplayConfiguration();
                 newDiag.CreateTempFiles();
             }
-            catch
+            catch (Exception ex)
             {
-                // Any exception anywhere in startup ends the process with code 0 and no window.
-                logger.LogMessage("Failure in startup.");
-                Environment.Exit(0);
+                // Any exception anywhere in startup is logged and ends the process with code 1 and
+                // no window.
+                logger.LogMessage("Failure in startup. " + ex);
+                Environment.Exit(1);
             }
 
         }

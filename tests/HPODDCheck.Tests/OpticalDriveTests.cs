@@ -1,4 +1,5 @@
 using System;
+using System.Diagnostics;
 using System.IO;
 using OpticalDriveCheck.Model;
 using Xunit;
@@ -33,6 +34,27 @@ namespace SupportSuite.Tests
             Assert.Equal("True 5 6", Subtests(true, true, false));         // blank rewritable disc: write, then erase
             Assert.Equal("True 5", Subtests(true, true, true));            // blank write-once disc: write only
             Assert.StartsWith("False", Subtests(true, false, false));      // blank disc the drive cannot write: no test
+        }
+
+        [Fact]
+        public void WindowsTroubleshooterStartsInTheSystemFolder()
+        {
+            // msdt.exe is the suite's logging stand-in on PATH. Mono turns a working folder's backslashes into
+            // slashes but for a last one, a plain name character here: the system folder is "<run>/w/system32\".
+            string run = Path.Combine(Path.GetTempPath(), "odd-run-" + Guid.NewGuid().ToString("N"));
+            Directory.CreateDirectory(run + "/w/system32\\");
+            Directory.CreateDirectory(run + "/bin");
+            string repo = AppDomain.CurrentDomain.BaseDirectory;
+            while (!File.Exists(Path.Combine(repo, "SupportSuite.slnx")))
+                repo = Path.GetDirectoryName(repo);
+            Process.Start("ln", "-s " + repo + "/stubs/programs/stand-in.sh " + run + "/bin/msdt.exe").WaitForExit();
+            Environment.SetEnvironmentVariable("PATH", run + "/bin:" + Environment.GetEnvironmentVariable("PATH"));
+            Environment.SetEnvironmentVariable("systemroot", run + "/w");
+            Environment.SetEnvironmentVariable("IXVEVO_STUB_LOG", run + "/stand-ins.log");
+            new csODDDiags().RunWindowsODDTroubleshooter();
+            string log = File.Exists(run + "/stand-ins.log") ? File.ReadAllText(run + "/stand-ins.log") : "";
+            Directory.Delete(run, true);
+            Assert.Equal("msdt.exe -id WindowsMediaPlayerDVDDiagnostic\n", log);
         }
 
         [Fact]

@@ -1046,13 +1046,13 @@ namespace OpticalDriveCheck.Model
 
                 if (errorCode != ODDDIAG_TEST_PASS)
                 {
+                    // Any write-test failure, timeout or launch problem sets bFailCondition,
+                    // and that skips the erase that follows.
+                    bFailCondition = true;
                     if (ODDInfo.Subtests[(int)ODDInfo.TestState].ErrorCode == ODDDIAG_TEST_PASS)
                     {
                         ODDInfo.Subtests[(int)ODDInfo.TestState].ErrorCode = errorCode;
                         ODDInfo.Subtests[(int)ODDInfo.TestState].bReportableError = true;
-                        // Any write-test failure, timeout or launch problem sets bFailCondition,
-                        // and that skips the erase that follows.
-                        bFailCondition = true;
                     }
 
                     if (ODDInfo.Subtests[(int)ODDInfo.TestState].bTimeout == true)
@@ -1239,9 +1239,8 @@ namespace OpticalDriveCheck.Model
                 if (discErase.IsRecorderSupported(recorder) && discErase.IsCurrentMediaSupported(recorder))
                 {
                     discErase.Recorder = recorder;
-                    // FullErase is false here as well, so this erase differs from EraseTest only
-                    // in its progress handler and worker.
-                    discErase.FullErase = false;
+                    // The full erase option: unlike EraseTest's quick erase, the whole disc is erased.
+                    discErase.FullErase = true;
                     discErase.ClientName = m_Client;
 
                     discErase.Update += new DiscFormat2Erase_EventHandler(discFullErase_Update);
@@ -2003,10 +2002,11 @@ namespace OpticalDriveCheck.Model
                         continue;
                     }
 
+                    // A recorder without a volume path has no drive letter to test, so it is skipped.
+                    if (discRecorder.VolumePathNames.Length == 0)
+                        continue;
                     strDrive = ((string)discRecorder.VolumePathNames.GetValue(0));
-                    // The volume path is cut to its first two characters, for example "D:". A
-                    // recorder without a volume path makes GetValue throw, and the whole detection
-                    // then returns false.
+                    // The volume path is cut to its first two characters, for example "D:".
                     driveLetter = strDrive.Remove(2);
 
                     // Only the first four recorders are kept, matching the size of ODDDrivesTest.
@@ -2046,16 +2046,23 @@ namespace OpticalDriveCheck.Model
             Process proc = new Process();
             proc.EnableRaisingEvents = false;
             // UseShellExecute does not expand environment variables in the working directory, so
-            // this path is taken literally.
-            proc.StartInfo.WorkingDirectory = "%systemroot%\\system32\\";
+            // they are expanded here.
+            proc.StartInfo.WorkingDirectory = Environment.ExpandEnvironmentVariables("%systemroot%\\system32\\");
             proc.StartInfo.FileName = "msdt.exe";
             proc.StartInfo.Arguments += "-id WindowsMediaPlayerDVDDiagnostic";
             proc.StartInfo.CreateNoWindow = true;
             proc.StartInfo.UseShellExecute = true;
             proc.StartInfo.RedirectStandardOutput = false;
     
-            proc.Start();
-            proc.WaitForExit();
+            try
+            {
+                proc.Start();
+                proc.WaitForExit();
+            }
+            catch
+            {
+                // No troubleshooter could be started; the caller goes on to the drive selection.
+            }
             proc.Close();
         }
 

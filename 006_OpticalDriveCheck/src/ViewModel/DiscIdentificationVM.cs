@@ -135,7 +135,7 @@ namespace OpticalDriveCheck.ViewModel
         }
 
         /// <summary>
-        /// Runs on a worker thread until NextHandler sets bExit. Property setters called from here
+        /// Runs on a worker thread until Back, Next or Erase sets bExit. Property setters called from here
         /// raise change notifications off the UI thread.
         /// </summary>
         private void bg_DoWork(object sender, DoWorkEventArgs e)
@@ -338,6 +338,18 @@ namespace OpticalDriveCheck.ViewModel
 
         private void BackHandler(Object sender)
         {
+            // The page is left: its polling loop and timer stop; the next visit starts its own.
+            bExit = true;
+            try
+            {
+                if (detectionTimer != null)
+                {
+                    detectionTimer.Stop();
+                    detectionTimer.Close();
+                    detectionTimer = null;
+                }
+            }
+            catch { }
             Navigator.NavigateToUserControl(new DiscInsert(),true);
         }
 
@@ -391,6 +403,19 @@ namespace OpticalDriveCheck.ViewModel
             // The warning overlay reads testType to decide which destructive operation it is
             // confirming.
             Application.Current.Properties["testType"] = "erase";
+            // As for Next, the polling loop and timer stop before the erase test; the warning's No
+            // shows this page again with a new loop.
+            bExit = true;
+            try
+            {
+                if (detectionTimer != null)
+                {
+                    detectionTimer.Stop();
+                    detectionTimer.Close();
+                    detectionTimer = null;
+                }
+            }
+            catch { }
             Navigator.SetOverlayContent(new WarningOverlay());
             Navigator.SetOverlayVisibility(true);
         }

@@ -66,6 +66,8 @@ namespace OpticalDriveCheck.ViewModel
         {
             //Restore Autoplay
             csODDDiags.RestoreAutoplaySetting();
+            // A stop or skip of an earlier run must not mark this run's results as unknown.
+            Application.Current.Properties["unknown"] = false;
 
             //Run the test in the background 
             testDiag.bgRunTest = new BackgroundWorker();
@@ -103,7 +105,9 @@ namespace OpticalDriveCheck.ViewModel
               testDiag.bgRunTest.RunWorkerCompleted -= bgRunDiags_RunWorkerCompleted;
               bg.DoWork -= bg_DoWork;
               bg.RunWorkerCompleted -= bg_RunWorkerCompleted;
-              Navigator.NavigateToUserControl(new Results(), true);
+              // A stopped test has shown Results already (StopButtonCommandHandler).
+              if (!((BackgroundWorker)sender).CancellationPending)
+                  Navigator.NavigateToUserControl(new Results(), true);
             }
           }
           catch
@@ -231,8 +235,8 @@ namespace OpticalDriveCheck.ViewModel
             {
                 new GARRIRAException(GARRIRAException.SeverityLevel.Critical, GARRIRAException.ExceptionType.General, ex);
             }
-            // Navigation happens right away, while bgRunDiags_RunWorkerCompleted may still fire
-            // later and navigate to Results a second time.
+            // Navigation happens right away; bgRunDiags_RunWorkerCompleted, which may still fire
+            // later, then does not navigate to Results a second time.
             Navigator.NavigateToUserControl(new Results());
         }
         #endregion

@@ -80,6 +80,9 @@ namespace OpticalDriveCheck.ViewModel
         {
             //Hide Overlay
             Navigator.SetOverlayVisibility(false);
+            // The disc identification page stopped polling the drive before this warning; a new
+            // page polls it again.
+            Navigator.NavigateToUserControl(new DiscIdentification(), true);
         }
 
         /// <summary>
