@@ -139,12 +139,15 @@ namespace FenraNix
             }
             if (verifyList.Count == updateList.Count)
             {
+                bool unpacked = true;
                 for (int i = 0; i < updateList.Count; i++)
                 {
                     String resName = updateList[i].ToString();
-                    unzipDisclaimer(resName);
+                    unpacked = unzipDisclaimer(resName) && unpacked;
                     removeZip(resName);
                 }
+                if (!unpacked)
+                    return false;
                 //update local copy of resource xml
                 //take us out of any memory leak situation
                 localXml = null;
@@ -178,7 +181,7 @@ namespace FenraNix
             }
         }
 
-        internal void unzipDisclaimer(String resName)
+        internal bool unzipDisclaimer(String resName)
         {
             var path = HelperMethods.getHealthCheckPath();
             var exepath = path + "Tools" + "\\";
@@ -199,7 +202,9 @@ namespace FenraNix
                 myProc.StartInfo = startInfo;
                 myProc.Start();
                 myProc.WaitForExit();
+                return true;
             }
+            return false;
         }
         internal void removeZip(String resName)
         {

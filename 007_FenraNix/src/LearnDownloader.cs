@@ -23,6 +23,7 @@ namespace FenraNix
         XmlDocument serverXml;
         XmlDocument localXml;
         string serverLocation;
+        bool bFailed = false;
 
         
         public LearnDownloader()
@@ -158,6 +159,7 @@ namespace FenraNix
                 downloadImage(image);
             }
             if (!isVista && bDownlaoded) { HelperMethods.endHelpUpd(); }
+            if (bFailed) { return; }    //keep the old version and index, so the next run tries again
             localXml = null;
             HelperMethods.setHASVersion(serVer.ToString());
             serverXml.Save(App.MainAppPath + "Resources\\GARRIRA_H1S.xml");
@@ -167,7 +169,7 @@ namespace FenraNix
 
         internal bool getH1SFromServer(string strFile, Resource res)
         {
-            if(!closeHelpPane()) { return false; }
+            if(!closeHelpPane()) { bFailed = true; return false; }
             bool bFlag = false; string topPath = ""; string sLang = ""; string cabExt = ""; string destpath = ""; string downloadpath = "";
                       
             ArrayList langlist = HelperMethods.getSupportedLanguages();
@@ -227,7 +229,7 @@ namespace FenraNix
                                 bFlag = true;
                             }
                         }
-                        catch { }
+                        catch { bFailed = true; }
                     }
                 }//for
             }
@@ -273,7 +275,7 @@ namespace FenraNix
                     removeZip(destpath);
                 }
             }
-            catch { }
+            catch { bFailed = true; }
         }
 
 
@@ -295,7 +297,7 @@ namespace FenraNix
             }
             catch (Exception)
             {
-
+                if (name != "") { bFailed = true; }
             }
         }
 
@@ -313,6 +315,7 @@ namespace FenraNix
                 p.Start();
                 p.WaitForExit();
             }
+            else { bFailed = true; }
         }
 
         internal void removeZip(string path)

@@ -55,25 +55,30 @@ namespace FenraNix
 
                 if (resUpdate)
                 {
+                    bool resOK = false;
                     if (resUpdate)
                     {
                         myDown.loadLocalXml();
                         myDown.buildUpdateList();
 
                         //resource download
-                        myDown.downloadResources();
+                        resOK = myDown.downloadResources();
 
                         //starts executable to fix resource locking in modules that were updated
                         myDown.runResourceEXE();
                     }
                     //translation update is dependent on resource update check response
                     bool isOK = myDown.downloadTranslations();
-                    if (isOK)
+                    if (isOK && resOK)  //the config sets the resource version: not before all resources are in
                     {
                         myDown.downloadConfig();
                     }
                 }
+            }
+            catch {}
 
+            try
+            {
                 //warranty update
                 //checks for new warranty deliverable and downloads if neccessary
 

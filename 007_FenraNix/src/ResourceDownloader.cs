@@ -40,13 +40,16 @@ namespace FenraNix
             }
             if (verifyList.Count == updateList.Count)
             {
+                bool unpacked = true;
                 for (int i = 0; i < updateList.Count; i++)
                 {
                     String resName = updateList[i].ToString();
                     EndChildProcs(resName);
-                    unzipResource(resName);
+                    unpacked = unzipResource(resName) && unpacked;
                     removeZip(resName);
                 }
+                if (!unpacked)
+                    return false;
 
                 //update local copy of resource xml
                 //take us out of any memory leak situation
@@ -105,8 +108,10 @@ namespace FenraNix
                     client.DownloadFile(url, Config);
                 }
                 //unzip new config cab
-                unzipResource("GARRIRA_Config");
+                bool unpacked = unzipResource("GARRIRA_Config");
                 removeZip("GARRIRA_Config");
+                if (!unpacked)
+                    return;
                 HelperMethods.setResourceVersion(serVer.ToString());
                 HelperMethods.setReload();
             }
@@ -254,8 +259,8 @@ namespace FenraNix
 
         }
 
-        //Unzips downloaded file to appropriate location
-        internal void unzipResource(String resName)
+        //Unzips downloaded file to appropriate location; false when it is not signed
+        internal bool unzipResource(String resName)
         {
             var path = HelperMethods.getHealthCheckPath();
             var exepath = path + "Tools" + "\\";
@@ -276,7 +281,9 @@ namespace FenraNix
                 myProc.StartInfo = startInfo;
                 myProc.Start();
                 myProc.WaitForExit();
+                return true;
             }
+            return false;
         }
 
         internal void removeZip(String resName)
@@ -302,8 +309,10 @@ namespace FenraNix
                         client.Proxy = WebRequest.DefaultWebProxy;
                         client.Proxy.Credentials = CredentialCache.DefaultCredentials;
                         client.DownloadFile(srcPath, destPath);
-                        unzipTranslation(locale);
+                        bool unpacked = unzipTranslation(locale);
                         removeTranslationZip(locale);
+                        if (!unpacked)
+                            return false;
                     }
                 }
                 catch (Exception)
@@ -313,8 +322,8 @@ namespace FenraNix
             }
             return true;
         }
-        //Unzips All localize_locale.cab files to appropriate location during resource update
-        internal void unzipTranslation(string locale)
+        //Unzips All localize_locale.cab files to appropriate location during resource update; false when not signed
+        internal bool unzipTranslation(string locale)
         {
             var path = HelperMethods.getHealthCheckPath();
             var exepath = path + "Tools" + "\\";
@@ -335,7 +344,9 @@ namespace FenraNix
                 myProc.StartInfo = startInfo;
                 myProc.Start();
                 myProc.WaitForExit();
+                return true;
             }
+            return false;
         }
         internal void removeTranslationZip(string locale)
         {

@@ -70,8 +70,10 @@ namespace FenraNix
                     client.Proxy = WebRequest.DefaultWebProxy;
                     client.Proxy.Credentials = CredentialCache.DefaultCredentials;
                     client.DownloadFile(url, cabPath);
-                    unzipCab(cabPath);
+                    bool unpacked = unzipCab(cabPath);
                     removeZip(cabPath);
+                    if (!unpacked)
+                        return;
                 }
 
                 HelperMethods.setWarrantyVersion(serVer.ToString());
@@ -82,7 +84,7 @@ namespace FenraNix
         }
 
 
-        internal void unzipCab(string path)
+        internal bool unzipCab(string path)
         {
             string healthCheckPath = HelperMethods.getHealthCheckPath();
             string toolPath = healthCheckPath + "Tools\\";
@@ -95,7 +97,9 @@ namespace FenraNix
                 Process p = new Process { StartInfo = processInf };
                 p.Start();
                 p.WaitForExit();
+                return true;
             }
+            return false;
         }
 
         internal void removeZip(string path)

@@ -74,6 +74,7 @@ namespace SupportSuite.Tests
                 string sign = Sandbox.Quote(Path.Combine(Sandbox.RepoRoot, "stubs/wintrust/sign.sh"));
                 using (Process p = Process.Start(new ProcessStartInfo("bash", "-c " + Sandbox.Quote("for f in " + string.Join(" ", toSign) + "; do bash " + sign + " \"$f\"; done")) { UseShellExecute = false }))
                     p.WaitForExit();
+                toSign.Clear();
             }
 
             public void Dispose()
@@ -140,6 +141,33 @@ namespace SupportSuite.Tests
                 Assert.Contains("Resource.exe", run.StandInLog);
                 Assert.Equal("2.0", run.GetValue(Versions, "ResourceVersion"));
                 Assert.Equal("4.0", run.GetValue(Versions, "WarrantyVersion"));
+            }
+        }
+
+        [Fact]
+        public void ACabMissingOnTheServerKeepsTheOldVersionSoTheNextRunFetchesIt()
+        {
+            using (Sandbox run = Installed())
+            using (Server server = new Server(run))
+            {
+                VersionXmls(server);
+                foreach (string cab in new[] { BelvoRio + "HAS/en-US/Topic1_en-US.cab", BelvoRio + "HAS/en-US/Home.cab", BelvoRio + "HAS/scripts/Script1.cab",
+                                               HPApps + "Translations/en-US/localize_en-US.cab", HPApps + "GARRIRA_Config.cab" })
+                    server.Cab(cab);
+                server.Sign();
+                run.Run(Exe);
+                // 007-2's image and 007-4's resource are not there: neither job stores the server's version.
+                Assert.Null(run.GetValue(Versions, "HASVersion"));
+                Assert.Null(run.GetValue(Versions, "ResourceVersion"));
+
+                server.Cab(BelvoRio + "images/Img1.cab");
+                server.Cab(HPApps + "Res1.cab");
+                server.Sign();
+                run.Run(Exe);
+                Assert.True(File.Exists(run.AppPath + "Resources/images/Img1.txt"));
+                Assert.True(File.Exists(run.AppPath + "Resources/Res1.txt"));
+                Assert.Equal("3.0", run.GetValue(Versions, "HASVersion"));
+                Assert.Equal("2.0", run.GetValue(Versions, "ResourceVersion"));
             }
         }
 
