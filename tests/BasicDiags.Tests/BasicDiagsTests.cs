@@ -46,6 +46,8 @@ namespace SupportSuite.Tests
                 Assert.Equal("Failed 3C1F07", RunCheck(run, "HPSystemBoardCheck", "cmos-diags ReportFailure 3C1F07\n"));
                 Assert.DoesNotContain("mbd-diags", run.StandInLog);
                 Assert.Equal("Failed 2E0C01", RunCheck(run, "HPSystemBoardCheck", "rtctimer-diags TestFailed 2E0C01\n"));
+                // A short code at the very end of the log.
+                Assert.Equal("Failed 7F", RunCheck(run, "HPSystemBoardCheck", "rtctimer-diags ReportFailure 7F\n"));
             }
         }
 

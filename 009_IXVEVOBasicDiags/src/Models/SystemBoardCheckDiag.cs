@@ -119,11 +119,10 @@ namespace IXVEVO.BasicDiags.Models
 
                         if (diagDefectCode.ToLower().Contains("reportfailure") == true)
                         {
-                            // Takes 20 characters from the start of "reportfailure" and drops its
-                            // 13 letters, leaving up to 7 characters of code, trimmed. A match
-                            // within 20 characters of the end of the log throws, and the catch
-                            // below reports it.
-                            diagDefectCode = diagDefectCode.Substring(diagDefectCode.ToLower().IndexOf("reportfailure"), 20).Substring(13).Trim();
+                            // Takes 20 characters from the start of "reportfailure" (padded when the
+                            // log ends sooner) and drops its 13 letters, leaving up to 7 characters
+                            // of code, trimmed.
+                            diagDefectCode = diagDefectCode.Substring(diagDefectCode.ToLower().IndexOf("reportfailure")).PadRight(20).Substring(13, 7).Trim();
                         }
 
                         if (diagDefectCode.ToLower().Contains("testfailed") == true)
@@ -131,7 +130,7 @@ namespace IXVEVO.BasicDiags.Models
                             // Runs on the text left by the step above if that matched. 17
                             // characters from "testfailed", minus its 10 letters, leaves up to 7
                             // characters of code.
-                            diagDefectCode = diagDefectCode.Substring(diagDefectCode.ToLower().IndexOf("testfailed"), 17).Substring(10).Trim();
+                            diagDefectCode = diagDefectCode.Substring(diagDefectCode.ToLower().IndexOf("testfailed")).PadRight(17).Substring(10, 7).Trim();
                         }
                     }
 
@@ -329,8 +328,7 @@ namespace IXVEVO.BasicDiags.Models
 
         public override void WriteLoggerMsg(string exMsg)
         {
-            // Only the product name is logged. The message passed in is not used.
-            logger.LogMessage("Error at: " + Forms.Application.ProductName);
+            logger.LogMessage("Error at: " + Forms.Application.ProductName + " " + exMsg);
         }
 
         public override string GetShortDiagCode()
