@@ -246,8 +246,7 @@ namespace IXVEVO.BasicDiags.Models
 
         public override void WriteLoggerMsg(string exMsg)
         {
-            // Only the product name is logged; the message passed in is not written.
-            logger.LogMessage("Error at: " + System.Windows.Forms.Application.ProductName);
+            logger.LogMessage("Error at: " + System.Windows.Forms.Application.ProductName + " " + exMsg);
         }
 
         #endregion
