@@ -12,8 +12,7 @@ namespace HardDriveCheck
         }
 
         /// <summary>
-        /// Creates HDDLog.txt in the current working directory. On failure the log stays null and
-        /// Message will throw.
+        /// Creates HDDLog.txt in the current working directory. On failure the log writes nowhere.
         /// </summary>
         public static void createLog()
         {
@@ -25,6 +24,7 @@ namespace HardDriveCheck
             }
             catch
             {
+                log = StreamWriter.Null;
                 System.Windows.Forms.MessageBox.Show("ex in debugLog");
             }
         }

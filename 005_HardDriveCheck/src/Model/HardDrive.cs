@@ -172,6 +172,7 @@ namespace HardDriveCheck.Model
                 p.StartInfo.CreateNoWindow = false;
                 p.StartInfo.UseShellExecute = false;
                 p.Start();
+                p.Dispose();
             }
             catch
             {

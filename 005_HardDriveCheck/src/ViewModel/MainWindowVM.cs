@@ -90,7 +90,7 @@ namespace HardDriveCheck.ViewModel
             }
             catch { }            
 
-            // Closing the log here assumes createLog succeeded whenever WRITE_DEBUG_FILES is set.
+            // createLog leaves a log whenever WRITE_DEBUG_FILES is set.
             if (testDiag.WRITE_DEBUG_FILES)
             {
                 debugLog.log.Close();
