@@ -207,6 +207,12 @@ namespace ContactTechnicalSupport.ViewModel
                 else
                 {
                     IsOverlayVisible = Visibility.Collapsed;
+
+                    //show the web browser again once it is ready
+                    if (!_windowContent.ShowAnimation)
+                    {
+                        _windowContent.ChatWebBrowser.Show();
+                    }
                 }
             }
         }
