@@ -21,6 +21,9 @@ namespace OpticalDriveCheck.ViewModel
         #region Private members
 
         private bool bTestComplete = false;
+        // Set by Stop, which shows Results itself. BackgroundWorker clears CancellationPending
+        // before it raises RunWorkerCompleted, so the completed handler reads this instead.
+        private bool bStopped = false;
 
         public BackgroundWorker bg;
 
@@ -106,7 +109,7 @@ namespace OpticalDriveCheck.ViewModel
               bg.DoWork -= bg_DoWork;
               bg.RunWorkerCompleted -= bg_RunWorkerCompleted;
               // A stopped test has shown Results already (StopButtonCommandHandler).
-              if (!((BackgroundWorker)sender).CancellationPending)
+              if (!bStopped)
                   Navigator.NavigateToUserControl(new Results(), true);
             }
           }
@@ -216,6 +219,7 @@ namespace OpticalDriveCheck.ViewModel
         {
             // CancelAsync only sets a flag. The external process is killed below so the worker's
             // DoWork can return.
+            bStopped = true;
             testDiag.bgRunTest.CancelAsync();
             // This flag is set only on a user stop; the Results screen can read it to tell a stop
             // apart from a normal finish.
