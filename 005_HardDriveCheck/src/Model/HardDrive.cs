@@ -45,7 +45,7 @@ namespace HardDriveCheck.Model
         /// </summary>
         public HardDrive(uint DriveNum)
         {
-            string translated_Drive_totExternalDrives;
+            string driveLabel;
 
             PhysDriveIndex = DriveNum;
 
@@ -66,12 +66,12 @@ namespace HardDriveCheck.Model
             if (totaldrives > 4)
                 totaldrives = 4;
 
-            translated_Drive_totExternalDrives = IXVEVO.SupportFramework.Localization.Translations.Instance.GetTranslationFromKey("STG_Drive");
+            driveLabel = IXVEVO.SupportFramework.Localization.Translations.Instance.GetTranslationFromKey("STG_Drive");
 
 			// Drops the last character of the "STG_Drive" translation before formatting, for
 			// example "Drive:" becomes "Drive", giving "Drive 0: <model>". An empty translation
 			// would make Substring throw.
-			drivedesctext = String.Format("{0} {1}: {2}",translated_Drive_totExternalDrives.Substring(0,translated_Drive_totExternalDrives.Length-1), testDiag.PhysicalDrives[PhysDriveIndex].DriveIndex, testDiag.PhysicalDrives[PhysDriveIndex].Model);
+			drivedesctext = String.Format("{0} {1}: {2}",driveLabel.Substring(0,driveLabel.Length-1), testDiag.PhysicalDrives[PhysDriveIndex].DriveIndex, testDiag.PhysicalDrives[PhysDriveIndex].Model);
 
 			// Only warrantable drives show the warranty ID; otherwise the label becomes "<Test
 			// Result>:" and the value stays null unless the unknown branch below sets it.
