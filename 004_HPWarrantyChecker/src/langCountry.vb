@@ -10,7 +10,7 @@ Public Class LangCountry
 
    Private Const GEO_NATION As Integer = 1
    Private Const GEO_LATITUDE As Integer = 2
-   Private Const GEO_Int32ITUDE As Integer = 3
+   Private Const GEO_LONGITUDE As Integer = 3
    Private Const GEO_ISO2 As Integer = 4
    Private Const GEO_ISO3 As Integer = 5
    Private Const GEO_RFC1766 As Integer = 6
