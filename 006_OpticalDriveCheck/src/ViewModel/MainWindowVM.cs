@@ -99,23 +99,23 @@ namespace OpticalDriveCheck.ViewModel
                     HCSettings.sendReportData("BranoFen", "204");
                 else if (testDiag.ODDDrivesTest[testDiag.DriveSelected].isMediaBlank && !testDiag.ODDDrivesTest[testDiag.DriveSelected].isMediaWriteSupported) // Blank media with non-write supported drive
                     HCSettings.sendReportData("BranoFen", "205");
-                else if (testDiag.ODDDrivesTest[testDiag.DriveSelected].readErrorWarningCode == 0xFFFFFFFDu || testDiag.ODDDrivesTest[testDiag.DriveSelected].writeErrorWarningCode == 0xFFFFFFFDu)
+                else if (testDiag.ODDDrivesTest[testDiag.DriveSelected].readErrorWarningCode == csODDDiags.START_PROCESS_ERROR || testDiag.ODDDrivesTest[testDiag.DriveSelected].writeErrorWarningCode == csODDDiags.START_PROCESS_ERROR)
                     HCSettings.sendReportData("BranoFen", "101");
-                else if (testDiag.SubtestEnable[6] && testDiag.ODDDrivesTest[testDiag.DriveSelected].Subtests[6].bTimeout)
+                else if (testDiag.SubtestEnable[(int)csODDDiags.ODD_PROGRESS_TYPES.ODD_PROGRESS_ERASE] && testDiag.ODDDrivesTest[testDiag.DriveSelected].Subtests[(int)csODDDiags.ODD_PROGRESS_TYPES.ODD_PROGRESS_ERASE].bTimeout)
                     HCSettings.sendReportData("BranoFen", "201");
-                else if ((testDiag.SubtestEnable[2] && testDiag.ODDDrivesTest[testDiag.DriveSelected].Subtests[2].bTimeout) || (testDiag.SubtestEnable[3] && testDiag.ODDDrivesTest[testDiag.DriveSelected].Subtests[3].bTimeout) || (testDiag.SubtestEnable[4] && testDiag.ODDDrivesTest[testDiag.DriveSelected].Subtests[4].bTimeout))
+                else if ((testDiag.SubtestEnable[(int)csODDDiags.ODD_PROGRESS_TYPES.ODD_PROGRESS_SEQ_READ_BEGIN] && testDiag.ODDDrivesTest[testDiag.DriveSelected].Subtests[(int)csODDDiags.ODD_PROGRESS_TYPES.ODD_PROGRESS_SEQ_READ_BEGIN].bTimeout) || (testDiag.SubtestEnable[(int)csODDDiags.ODD_PROGRESS_TYPES.ODD_PROGRESS_SEQ_READ_END] && testDiag.ODDDrivesTest[testDiag.DriveSelected].Subtests[(int)csODDDiags.ODD_PROGRESS_TYPES.ODD_PROGRESS_SEQ_READ_END].bTimeout) || (testDiag.SubtestEnable[(int)csODDDiags.ODD_PROGRESS_TYPES.ODD_PROGRESS_RANDOM_READ] && testDiag.ODDDrivesTest[testDiag.DriveSelected].Subtests[(int)csODDDiags.ODD_PROGRESS_TYPES.ODD_PROGRESS_RANDOM_READ].bTimeout))
                     HCSettings.sendReportData("BranoFen", "202");
-                else if (testDiag.SubtestEnable[5] && testDiag.ODDDrivesTest[testDiag.DriveSelected].Subtests[5].bTimeout)
+                else if (testDiag.SubtestEnable[(int)csODDDiags.ODD_PROGRESS_TYPES.ODD_PROGRESS_OPTICAL_WRC] && testDiag.ODDDrivesTest[testDiag.DriveSelected].Subtests[(int)csODDDiags.ODD_PROGRESS_TYPES.ODD_PROGRESS_OPTICAL_WRC].bTimeout)
                     HCSettings.sendReportData("BranoFen", "203");
-                else if (testDiag.ODDDrivesTest[testDiag.DriveSelected].readErrorWarningCode == 0xFFFFFFFCu)
+                else if (testDiag.ODDDrivesTest[testDiag.DriveSelected].readErrorWarningCode == csODDDiags.PROCESS_TERMINATED)
                     HCSettings.sendReportData("BranoFen", "102");
-                else if (testDiag.ODDDrivesTest[testDiag.DriveSelected].writeErrorWarningCode == 0xFFFFFFFCu)
+                else if (testDiag.ODDDrivesTest[testDiag.DriveSelected].writeErrorWarningCode == csODDDiags.PROCESS_TERMINATED)
                     HCSettings.sendReportData("BranoFen", "103");
-                else if (testDiag.ODDDrivesTest[testDiag.DriveSelected].readErrorWarningCode == 0xFFFFFFF0u)
+                else if (testDiag.ODDDrivesTest[testDiag.DriveSelected].readErrorWarningCode == csODDDiags.UNKNOWN_EXCEPTION)
                     HCSettings.sendReportData("BranoFen", "104");
-                else if (testDiag.ODDDrivesTest[testDiag.DriveSelected].writeErrorWarningCode == 0xFFFFFFF0u)
+                else if (testDiag.ODDDrivesTest[testDiag.DriveSelected].writeErrorWarningCode == csODDDiags.UNKNOWN_EXCEPTION)
                     HCSettings.sendReportData("BranoFen", "105");
-                else if (testDiag.ODDDrivesTest[testDiag.DriveSelected].eraseErrorCode == 0xFFFFFFFBu)
+                else if (testDiag.ODDDrivesTest[testDiag.DriveSelected].eraseErrorCode == csODDDiags.ERASE_EXCEPTION)
                     HCSettings.sendReportData("BranoFen", "106");
                 else
                     HCSettings.sendReportData("BranoFen", "0");
