@@ -134,7 +134,7 @@ namespace HardDriveCheck.Model
 									 IXVEVO.SupportFramework.Localization.Translations.Instance.GetTranslationFromKey("ObvoNo_SmartCheck_description");
 					getassistancevisibility = Visibility.Visible;
                 }
-                else if (testDiag.PhysicalDrives[PhysDriveIndex].Subtests[testindex].ErrorCode == 990161 ||
+                else if (testDiag.PhysicalDrives[PhysDriveIndex].Subtests[testindex].ErrorCode == csHddDiags.SUBTEST_NOT_RUN ||
                          testDiag.PhysicalDrives[PhysDriveIndex].bUnknown)
                 {
 					testresulttext = IXVEVO.SupportFramework.Localization.Translations.Instance.GetTranslationFromKey("ObvoNo_Error");

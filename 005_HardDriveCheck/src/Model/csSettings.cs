@@ -404,7 +404,7 @@ namespace HardDriveCheck.Model
 
                         // 65535 marks no warranty failure, so only real codes are added as "e"
                         // properties, written in hexadecimal.
-                        if (testDiag.PhysicalDrives[drive].WarFailureCode != 65535)
+                        if (testDiag.PhysicalDrives[drive].WarFailureCode != csHddDiags.NO_WAR_FAILURE)
                         {
                             _Property errorProperty = new _Property();
                             errorProperty.Type = "e";
