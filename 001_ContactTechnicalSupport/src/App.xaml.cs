@@ -78,8 +78,8 @@ namespace ContactTechnicalSupport
 
             // The start time is kept for the usage report sent on exit.
             _appStartTime = DateTime.Now;
-            string idealcontact = e.Args[0];
-            switch (idealcontact)
+            string mode = e.Args[0];
+            switch (mode)
             {
                 //'ContactTechnicalSupport /ValidateSessions'
                 case "/ValidateSessions":
@@ -230,9 +230,9 @@ namespace ContactTechnicalSupport
 
         private void LoadTranslationFile()
         {
-            XmlDataProvider x = App.Current.FindResource("GARRIRA_Trans") as XmlDataProvider;
-            x.Document = new Translations().TranslationsDoc;
-            x.XPath = "LOCALIZATION";
+            XmlDataProvider translationProvider = App.Current.FindResource("GARRIRA_Trans") as XmlDataProvider;
+            translationProvider.Document = new Translations().TranslationsDoc;
+            translationProvider.XPath = "LOCALIZATION";
         }
 
         /// <summary>
