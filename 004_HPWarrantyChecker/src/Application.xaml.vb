@@ -217,7 +217,7 @@ Partial Public Class Application
         Next
 
         'Now remove the Warranty Checker scheduled task in case its there
-        taskCreator.removeTask("WarrantyChecker")
+        TaskCreator.removeTask("WarrantyChecker")
         ' A stored "terminated" flag ends every later run here. This happens after the main task
         ' has been removed and before any new task is registered. ResetTermination is the only
         ' shown code that clears the flag.
@@ -373,7 +373,7 @@ Partial Public Class Application
                     End If
 
                     'remove task since user interacted
-                    taskCreator.removeTask("WarrantyChecker_backup")
+                    TaskCreator.removeTask("WarrantyChecker_backup")
                 End If
             End If
         End If
@@ -2272,7 +2272,7 @@ Partial Public Class Application
 
         If Not Me.wcKey Is Nothing Then
             ' Read here, before any task is registered in Startup.
-            taskCreator.disableIdleSetting = CType(Me.wcKey.GetValue("disableIdleSetting", "False"), Boolean)
+            TaskCreator.disableIdleSetting = CType(Me.wcKey.GetValue("disableIdleSetting", "False"), Boolean)
         End If
 
     End Sub
