@@ -367,7 +367,7 @@ namespace OpticalDriveCheck.Model
                                 // 2048 − 1. For example, 4 MiB used gives sector 2047. The result
                                 // is 0 if the drive is not ready. If the drive letter is not
                                 // found, the value from earlier is kept.
-                                LastAccessibleSectorAdd = ((DI.TotalSize - DI.TotalFreeSpace) / 2048) - 1;
+                                LastAccessibleSectorAdd = ((DI.TotalSize - DI.TotalFreeSpace) / BytesPerSector) - 1;
                             }
                             else
                             {

@@ -215,7 +215,7 @@ namespace OpticalDriveCheck.ViewModel
             if (!bNextButtonVisible)
             {
                 NextVisibility = Visibility.Hidden;
-                if (iMediaErrorCnt >= 3) // Give Get Assistance button.
+                if (iMediaErrorCnt >= csODDDiags.STRIKE_COUNT) // Give Get Assistance button.
                 {
                     GetAssistVisibility = Visibility.Visible;
                 }

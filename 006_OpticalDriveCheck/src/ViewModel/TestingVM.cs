@@ -137,7 +137,7 @@ namespace OpticalDriveCheck.ViewModel
                         int estPct, timeRemaining;
                         // Elapsed time is measured from the start of Subtests[1], so that
                         // subtest's TimeStart must be set before TestState moves past zero.
-                        int timeElapsed = (int)(DateTime.Now.Subtract(testDiag.ODDDrivesTest[testDiag.DriveSelected].Subtests[1].TimeStart)).TotalSeconds;
+                        int timeElapsed = (int)(DateTime.Now.Subtract(testDiag.ODDDrivesTest[testDiag.DriveSelected].Subtests[(int)csODDDiags.ODD_PROGRESS_TYPES.ODD_PROGRESS_PRETEST].TimeStart)).TotalSeconds;
                         timeRemaining = testDiag.ODDDrivesTest[testDiag.DriveSelected].EstTotalTime - timeElapsed;
                         // Integer percentage of the estimated total, e.g. 30 s elapsed of an
                         // estimate of 120 s gives 25. EstTotalTime must not be zero here or this
