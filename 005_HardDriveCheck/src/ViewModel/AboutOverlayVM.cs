@@ -38,8 +38,7 @@ namespace HardDriveCheck.ViewModel
         {
             // Only the translated "Version" label is set here; the number itself is in
             // VersionText.
-            string versionBold = Translations.Instance.GetTranslationFromKey("GLB_Version");
-            VersionBold = versionBold;
+            VersionBold = Translations.Instance.GetTranslationFromKey("GLB_Version");
         }
 
         private void CreateHeadingText()
