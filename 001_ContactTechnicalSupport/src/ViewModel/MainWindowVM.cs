@@ -42,11 +42,11 @@ namespace ContactTechnicalSupport.ViewModel
 
         public MainWindowVM(ContactTechnicalSupport contactCore, bool quickSession)
         {
-            bool readVal;
+            bool createdNew;
             // An event named in the Global namespace is shared across sessions. It is opened if it
             // already exists, otherwise it is created unsignalled. AutoReset releases one waiter
             // per Set.
-            _mainWindowHandle = new EventWaitHandle(false, EventResetMode.AutoReset, "Global\\ContactMainWindowEvent", out readVal);
+            _mainWindowHandle = new EventWaitHandle(false, EventResetMode.AutoReset, "Global\\ContactMainWindowEvent", out createdNew);
 
             _contactCore = contactCore;
 
@@ -116,8 +116,8 @@ namespace ContactTechnicalSupport.ViewModel
                     WindowContent = new ConnectVM(this);
                     break;
                 case ContactPage.Exception:
-                    ExceptionVM mInstance = new ExceptionVM(this);
-                    Navigator.SetOverlayContent(new Controls.Exception{DataContext = mInstance});
+                    ExceptionVM exceptionVM = new ExceptionVM(this);
+                    Navigator.SetOverlayContent(new Controls.Exception{DataContext = exceptionVM});
                     Navigator.SetOverlayVisibility(true);
                     break;
             }
