@@ -481,7 +481,7 @@ Partial Public Class Application
                         ' Without an overall end date, expiry is taken as BOD plus the assumed
                         ' 730-day base period. For example, with a grace period of 0 the checker
                         ' stops from day 730 after BOD.
-                        If DateDiff(DateInterval.Day, Me.warrantyInfoObj.warrantyStartDate, Now) >= (730 + Me.gracePeriodDaysAfterExpiry) Then
+                        If DateDiff(DateInterval.Day, Me.warrantyInfoObj.warrantyStartDate, Now) >= (assumedBaseWarrantyPeriod + Me.gracePeriodDaysAfterExpiry) Then
                             If isDebug Then
                                 debugLog.debugMessage(assumedBaseWarrantyPeriod.ToString + "days from BOD + grace period of " + Me.gracePeriodDaysAfterExpiry.ToString + "days", False)
                             End If
@@ -947,7 +947,7 @@ Partial Public Class Application
                 End If
 
                 currentInWarrantyStatus = InWarrantyStatus.Day4AfterBOD 'Default value initialized for 4 days from BOD
-            ElseIf daysAfterBOD < 34 Then  'Between 14 and 33 days(HardCoded) from 4/70 days from BOD
+            ElseIf daysAfterBOD < daysAfterBODFor3rdReminder Then  'Between 14 and 33 days(HardCoded) from 4/70 days from BOD
                 'Case 2.b: If you are between 4/70 days past BOD and 29/30 days prior to next reminder date (D+29(34-5)), launch status window with 2 additional buttons and set reminder task and quit
                 'On reminder day: Launch warranty check again, repeat link up to case2.b
                 If isDebug Then
