@@ -427,7 +427,7 @@ namespace OpticalDriveCheck.ViewModel
             // Sample codes are used in order, one per click. When the index reaches the array
             // length it wraps to 0, so the 11th click shows the first entry again. The trailing 0
             // matches no branch and opens the fallback guide.
-            uint[] erasuredebug = {4294967292, 3232367359, 3232367109, 3232367106, 3232367107, 3232367118, 3232367113, 3232368905, 2158627078, 0};
+            uint[] erasuredebug = {OpticalDriveCheck.Model.csODDDiags.PROCESS_TERMINATED, 3232367359, 3232367109, 3232367106, 3232367107, 3232367118, 3232367113, 3232368905, 2158627078, 0};
             uint usErrorCode = 0;
             if (bDebugMode == true)
             {
@@ -443,7 +443,7 @@ namespace OpticalDriveCheck.ViewModel
             // stored code matching an earlier branch takes precedence over the sample code.
             if(testDiag.ODDDrivesTest[testDiag.DriveSelected].bEraseError || bDebugMode == true)
             {
-                    if (testDiag.ODDDrivesTest[testDiag.DriveSelected].eraseErrorCode == 4294967292 || usErrorCode == 4294967292)
+                    if (testDiag.ODDDrivesTest[testDiag.DriveSelected].eraseErrorCode == OpticalDriveCheck.Model.csODDDiags.PROCESS_TERMINATED || usErrorCode == OpticalDriveCheck.Model.csODDDiags.PROCESS_TERMINATED)
                     {
                         HCSettings.launchSolutionViewer("BranoFenRead01", HCSettings.getAppPath() + "\\MAML");
                     }
@@ -490,7 +490,7 @@ namespace OpticalDriveCheck.ViewModel
         {
             // This works like the erase list. With nine entries, the tenth click wraps to the
             // first, and the final 0 reaches the fallback guide.
-            uint[] readdebug = { 4294967292, 160357, 660403, 990161, 990451, 990452, 990506, 995000, 0 };
+            uint[] readdebug = { OpticalDriveCheck.Model.csODDDiags.PROCESS_TERMINATED, 160357, 660403, 990161, 990451, 990452, 990506, 995000, 0 };
             uint usErrorCode = 0;
             if (bDebugMode == true)
             {
@@ -507,7 +507,7 @@ namespace OpticalDriveCheck.ViewModel
             testDiag.ODDDrivesTest[testDiag.DriveSelected].bReadWarning ||
             bDebugMode == true)
             {
-                    if (testDiag.ODDDrivesTest[testDiag.DriveSelected].readErrorWarningCode == 4294967292 || usErrorCode == 4294967292)
+                    if (testDiag.ODDDrivesTest[testDiag.DriveSelected].readErrorWarningCode == OpticalDriveCheck.Model.csODDDiags.PROCESS_TERMINATED || usErrorCode == OpticalDriveCheck.Model.csODDDiags.PROCESS_TERMINATED)
                     {
                         HCSettings.launchSolutionViewer("BranoFenRead01", HCSettings.getAppPath() + "\\MAML");
                     }
@@ -550,7 +550,7 @@ namespace OpticalDriveCheck.ViewModel
         {
             // This is the same cycling scheme with eleven entries. 995145 is not in this list, so
             // debug cycling never reaches BranoFenWrite11.
-            uint[] writedebug = { 4294967292, 160357, 160503, 160604, 501005, 663636, 990161, 990460, 990608, 990609, 0 };
+            uint[] writedebug = { OpticalDriveCheck.Model.csODDDiags.PROCESS_TERMINATED, 160357, 160503, 160604, 501005, 663636, 990161, 990460, 990608, 990609, 0 };
             uint usErrorCode = 0;
             if (bDebugMode == true)
             {
@@ -568,7 +568,7 @@ namespace OpticalDriveCheck.ViewModel
             testDiag.ODDDrivesTest[testDiag.DriveSelected].bWriteWarning ||
             bDebugMode == true)
             {
-                    if (testDiag.ODDDrivesTest[testDiag.DriveSelected].writeErrorWarningCode == 4294967292 || usErrorCode == 4294967292)
+                    if (testDiag.ODDDrivesTest[testDiag.DriveSelected].writeErrorWarningCode == OpticalDriveCheck.Model.csODDDiags.PROCESS_TERMINATED || usErrorCode == OpticalDriveCheck.Model.csODDDiags.PROCESS_TERMINATED)
                     {
                         HCSettings.launchSolutionViewer("BranoFenWrite01", HCSettings.getAppPath() + "\\MAML");
                     }
