@@ -123,8 +123,8 @@ namespace DrariRix.Models
                 LogWrite.addEntry("App().CommonFunctions().isInternetConnected(): Entering method.");
                 bool isNetConnected = false;
                 LogWrite.addEntry("App().CommonFunctions().isInternetConnected(): isNetConnected initialized to false.");
-                NetworkListManager isInternetConnected = new NetworkListManager();
-                isNetConnected = isInternetConnected.IsConnectedToInternet;
+                NetworkListManager nlm = new NetworkListManager();
+                isNetConnected = nlm.IsConnectedToInternet;
                 LogWrite.addEntry("App().CommonFunctions().isInternetConnected(): isNetConnected = " + isNetConnected.ToString());
 
                 return isNetConnected;
@@ -144,8 +144,8 @@ namespace DrariRix.Models
                 LogWrite.addEntry("App().CommonFunctions().isInternetConnected(): Entering method.");
                 bool isNetConnected = false;
                 LogWrite.addEntry("App().CommonFunctions().isInternetConnected(): isNetConnected initialized to false.");
-                NetworkListManager isInternetConnected = new NetworkListManager();
-                isNetConnected = isInternetConnected.IsConnectedToInternet;
+                NetworkListManager nlm = new NetworkListManager();
+                isNetConnected = nlm.IsConnectedToInternet;
                 LogWrite.addEntry("App().CommonFunctions().isInternetConnected(): isNetConnected = " + isNetConnected.ToString());
                 return isNetConnected;
             }
@@ -375,14 +375,14 @@ namespace DrariRix.Models
         }
 
         //This method terminates a process by name and by force is desired.
-        internal bool killProcess(string sName, bool forecfully)
+        internal bool killProcess(string sName, bool forcefully)
         {
             try
             {
                 var process = new System.Diagnostics.Process();
                 process.StartInfo.FileName = "taskkill";
                 string sArgs = "/IM " + sName;
-                if (forecfully == true)
+                if (forcefully == true)
                 {
                     sArgs += " /T /F";
                 }
@@ -925,7 +925,7 @@ namespace DrariRix.Models
                         //Get detected Patches to confirm and log.
                         string strDetectXMLfilePath = strDrariRixPath + "HPSFdetect.xml";
                         //Get applicable Patches.
-                        string[] str2ListPatches = BuildDetectionStringArray(strDetectXMLfilePath);
+                        string[] strListPatches = BuildDetectionStringArray(strDetectXMLfilePath);
 
                         //Load xml file containing detection results.
                         XmlDocument xDoc = new XmlDocument();
@@ -2834,10 +2834,10 @@ namespace DrariRix.Models
                 LogWrite.addEntry("App().CommonFunctions().CreateTaskGeneral(): strTaskFlag = " + strTaskFlag.ToString());
                 LogWrite.addEntry("App().CommonFunctions().CreateTaskGeneral(): boolIsSilent = " + boolIsSilent.ToString());
 
-                DateTime strStart = getLocalizedDate();
+                DateTime dtStart = getLocalizedDate();
                 Scheduler scheduler = new Scheduler();
-                strStart = strStart.AddHours(-1);
-                string strLocalizedDate = getLocalizedDateString(strStart);
+                dtStart = dtStart.AddHours(-1);
+                string strLocalizedDate = getLocalizedDateString(dtStart);
                 scheduler.createTask(true, strTaskName, strTaskPath, strTaskDescription, strLocalizedDate, 0, TaskScheduler._TASK_TRIGGER_TYPE2.TASK_TRIGGER_LOGON,
             strFilePath, strTaskFlag);
                 return 0;
@@ -2866,15 +2866,15 @@ namespace DrariRix.Models
                 if (GARRIRAUpdateTaskExists == false)
                 {
                     LogWrite.addEntry("App().CommonFunctions().CheckCreateDrariRixTask(): No scheduled task found creating task.");
-                    DateTime strStart = getLocalizedDate();
-                    strStart = strStart.AddDays(-1);
-                    Random intRand = new Random();
-                    int intHour = intRand.Next(7, 22); //Between 7 and 21.
-                    strStart = strStart.AddHours(intHour - strStart.Hour);
+                    DateTime dtStart = getLocalizedDate();
+                    dtStart = dtStart.AddDays(-1);
+                    Random rand = new Random();
+                    int intHour = rand.Next(7, 22); //Between 7 and 21.
+                    dtStart = dtStart.AddHours(intHour - dtStart.Hour);
                     string strDescription = "Check for updates to HP Support Assistant";
                     var strFilePath = strDrariRixPath + "DrariRix.exe";
                     var strTaskFlag = "/draririx";
-                    string strLocalizedDate = getLocalizedDateString(strStart);
+                    string strLocalizedDate = getLocalizedDateString(dtStart);
                     LogWrite.addEntry("App().CommonFunctions().CreateTaskGeneral(): strDescription = " + strDescription.ToString());
                     LogWrite.addEntry("App().CommonFunctions().CreateTaskGeneral(): strFilePath = " + strFilePath.ToString());
                     LogWrite.addEntry("App().CommonFunctions().CreateTaskGeneral(): strStart = " + strLocalizedDate.ToString());
@@ -2901,8 +2901,8 @@ namespace DrariRix.Models
                 if (System.Threading.Thread.CurrentThread.CurrentCulture.ToString().StartsWith("ar"))
                 {
                     var tempDateTime = Convert.ToDateTime(DateTime.Now);
-                    System.Globalization.DateTimeFormatInfo ukTimeFormat = new System.Globalization.CultureInfo("en-US", false).DateTimeFormat;
-                    formattedDateTime = Convert.ToDateTime(new DateTime(tempDateTime.Year, tempDateTime.Month, tempDateTime.Day, tempDateTime.Hour, tempDateTime.Minute, tempDateTime.Second), ukTimeFormat);
+                    System.Globalization.DateTimeFormatInfo usTimeFormat = new System.Globalization.CultureInfo("en-US", false).DateTimeFormat;
+                    formattedDateTime = Convert.ToDateTime(new DateTime(tempDateTime.Year, tempDateTime.Month, tempDateTime.Day, tempDateTime.Hour, tempDateTime.Minute, tempDateTime.Second), usTimeFormat);
                     LogWrite.addEntry("App().CommonFunctions().getLocalizedDate(): FormattedDateTime = " + formattedDateTime.ToString());
                     return formattedDateTime;
                 }
@@ -2927,8 +2927,8 @@ namespace DrariRix.Models
                 LogWrite.addEntry("App().CommonFunctions().getLocalizedDateString(): Entering method.");
                 if (System.Threading.Thread.CurrentThread.CurrentCulture.ToString().StartsWith("ar"))
                 {
-                    System.Globalization.DateTimeFormatInfo ukTimeFormat = new System.Globalization.CultureInfo("en-US", false).DateTimeFormat;
-                    strResult = dt.ToString("yyyy-MM-ddTHH:mm:ss", ukTimeFormat);
+                    System.Globalization.DateTimeFormatInfo usTimeFormat = new System.Globalization.CultureInfo("en-US", false).DateTimeFormat;
+                    strResult = dt.ToString("yyyy-MM-ddTHH:mm:ss", usTimeFormat);
                     LogWrite.addEntry("App().CommonFunctions().getLocalizedDateString(): strResult = " + strResult);
                     return strResult;
                 }
@@ -3083,14 +3083,14 @@ namespace DrariRix.Models
             {
                 LogWrite.addEntry("App().CommonFunctions().AddFileSecurity(): Entering method.");
                 LogWrite.addEntry("App().CommonFunctions().AddFileSecurity(): FileName = " + FileName);
-                System.Security.Principal.SecurityIdentifier systemSid = new System.Security.Principal.SecurityIdentifier(System.Security.Principal.WellKnownSidType.BuiltinUsersSid, null);
+                System.Security.Principal.SecurityIdentifier usersSid = new System.Security.Principal.SecurityIdentifier(System.Security.Principal.WellKnownSidType.BuiltinUsersSid, null);
 
                 if (File.Exists(FileName))
                 {
                     LogWrite.addEntry("App().CommonFunctions().AddFileSecurity(): FileName, " + FileName + ", exists.");
                     FileInfo fi = new FileInfo(FileName);
                     System.Security.AccessControl.FileSecurity acl = fi.GetAccessControl();
-                    acl.AddAccessRule(new System.Security.AccessControl.FileSystemAccessRule(systemSid, System.Security.AccessControl.FileSystemRights.FullControl, System.Security.AccessControl.AccessControlType.Allow));
+                    acl.AddAccessRule(new System.Security.AccessControl.FileSystemAccessRule(usersSid, System.Security.AccessControl.FileSystemRights.FullControl, System.Security.AccessControl.AccessControlType.Allow));
                     fi.SetAccessControl(acl);
                     LogWrite.addEntry("App().CommonFunctions().AddFileSecurity(): SUCCESS! Exiting method.");
                     return 0;
