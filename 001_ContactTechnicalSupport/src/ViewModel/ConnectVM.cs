@@ -77,9 +77,9 @@ namespace ContactTechnicalSupport.ViewModel
                 _showInfo = Visibility.Collapsed;
             }
             
-            App a = App.Current as App;
+            App app = App.Current as App;
             // Building this page is what prepares the hidden chat window.
-            a.PrepareChatWindow();
+            app.PrepareChatWindow();
         }
         #endregion
 

@@ -65,9 +65,9 @@ namespace ContactTechnicalSupport.ViewModel
             }
 
             _mainWindow.ContactCore.RegisterRemoteAssist();
-            App a = App.Current as App;
+            App app = App.Current as App;
             // Set before loading, so exit unregisters even when loading fails or is stopped.
-            a.RemoteAssistRegistered = true;
+            app.RemoteAssistRegistered = true;
             bool result = _mainWindow.ContactCore.LoadRemoteAssistance();
 
             if (_stopEvent.WaitOne(0))
