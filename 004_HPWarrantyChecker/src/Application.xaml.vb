@@ -137,7 +137,7 @@ Partial Public Class Application
             ConnectivityCheck.appRef = Me
             debugLog.debugFlagRegkeyPath = warrantyCheckerRegKeyPath
             If isDebug Then
-                debugLog.debugMessage("============Begin " + productName + " v" + System.Windows.Forms.Application.ProductVersion.ToString + "============", False)
+                debugLog.debugMessage("============Begin " + productName + " v" + System.Windows.Forms.Application.ProductVersion + "============", False)
             End If
             Me.warrantyInfoObj = New warrantyInfo(DORDALIORegKeyPath + "GARRIRA\Warranty\", Me.wcKey, productLine, True)
         End If
@@ -181,7 +181,7 @@ Partial Public Class Application
         ConnectivityCheck.appRef = Me
         debugLog.debugFlagRegkeyPath = warrantyCheckerRegKeyPath
         If isDebug Then
-            debugLog.debugMessage("============Begin " + productName + " v" + System.Windows.Forms.Application.ProductVersion.ToString + "============", False)
+            debugLog.debugMessage("============Begin " + productName + " v" + System.Windows.Forms.Application.ProductVersion + "============", False)
         End If
         ' metricsObj is created before any Shutdown call below because Shutdown still raises Exit,
         ' and Application_Exit always calls postMetrics, even for a second instance or a
@@ -290,7 +290,7 @@ Partial Public Class Application
                 If result Then
                     'set 'install' registry value to true
                     Me.wcKey.SetValue("install", "True")
-                    Me.wcKey.SetValue("version", System.Windows.Forms.Application.ProductVersion.ToString)
+                    Me.wcKey.SetValue("version", System.Windows.Forms.Application.ProductVersion)
                     Me.wcKey.SetValue("scheduledTask", "InitialTask")
                     Me.wcKey.SetValue("reminderCount", "0")
                     Me.wcKey.SetValue("lastCampaign", "0")
@@ -1805,7 +1805,7 @@ Partial Public Class Application
     ''' </summary>
     Private Sub localizeUI()
         'Localization of all text misc stuff
-        langCountryForTranslationXml = CType(Me.getLangCountryCodeForTranslationXML(warrantyInfoObj.countryCode, warrantyInfoObj.languageCode), String)
+        langCountryForTranslationXml = CType(getLangCountryCodeForTranslationXML(warrantyInfoObj.countryCode, warrantyInfoObj.languageCode), String)
 
 
         If Me.currentWindow Is Nothing Then 'During optin, dont go beyond this line
@@ -2088,7 +2088,7 @@ Partial Public Class Application
             Me.lastReminderStartDayAfterExpiry = 30
         ElseIf Me.warrantyInfoObj.region = "NA" Then
             Me.gracePeriodDaysAfterExpiry = 240
-            Me.lastReminderStartDayAfterExpiry = Me.lastDaysAfterBODFor3rdReminder
+            Me.lastReminderStartDayAfterExpiry = lastDaysAfterBODFor3rdReminder
         ElseIf IsAPJCountryForPostWarranty() Then
             Me.gracePeriodDaysAfterExpiry = 30
             ' A start day of 0 makes the end date itself the last-reminder period.
