@@ -226,7 +226,6 @@ namespace DrariRix.Models
                         bool isDone = exe.WaitForExit(2400000);
                         if (isDone)
                         {
-                            var codePass = exe.ExitCode;
                             Application.Current.Properties["IssueResult"] = exe.ExitCode.ToString();
                             int intNum = exe.ExitCode;
                             logMessage = "App().CommonFunctions().launchSP(): Patch Install finished. Return code = " + intNum;
@@ -290,7 +289,6 @@ namespace DrariRix.Models
                         bool isDone = exe.WaitForExit(2400000);
                         if (isDone)
                         {
-                            var codePass = exe.ExitCode;
                             int intNum = exe.ExitCode;
                             logMessage = "App().CommonFunctions().launchEXE(): Patch Install finished. Return code = " + intNum;
                             LogWrite.addEntry(logMessage);
@@ -1230,8 +1228,7 @@ namespace DrariRix.Models
             catch (Exception e)
             {
                 LogWrite.addEntry("App().CommonFunctions().ReturnXMLNodeValueByNodeReference(): Catch statement = " + e.Message);
-                Version FileVersionXML = new Version(0, 0, 0, 0);
-                return FileVersionXML;
+                return new Version(0, 0, 0, 0);
             }
         }//ReturnXMLNodeValue
 
@@ -1275,8 +1272,7 @@ namespace DrariRix.Models
             catch (Exception e)
             {
                 LogWrite.addEntry("App().CommonFunctions().ReturnRetryInfoFromXMLNode(): Catch statement = " + e.Message);
-                int intAttempts = 0;
-                return intAttempts;
+                return 0;
             }
         }//ReturnRetryInfoFromXMLNode Method.
 
@@ -2773,8 +2769,7 @@ namespace DrariRix.Models
             try
             {
                 DORDALIOCommunicator dordalioComm = new DORDALIOCommunicator();
-                bool isIdle = dordalioComm.IsIdle();
-                return isIdle;
+                return dordalioComm.IsIdle();
             }
             catch
             {
@@ -2958,7 +2953,6 @@ namespace DrariRix.Models
                 foreach (System.Management.ManagementObject obj in objCollection)
                 {
                     strCombinedUserNameDomain = obj["UserName"].ToString();
-                    strCombinedUserNameDomain.LastIndexOf('\\');
                     strUserName = strCombinedUserNameDomain.Substring(strCombinedUserNameDomain.LastIndexOf('\\') + 1);
                     LogWrite.addEntry("App().CommonFunctions().getUsername(): strUserName = " + strUserName);
                     return strUserName;
@@ -3275,8 +3269,7 @@ namespace DrariRix.Models
             try
             {
                 RegistryKey sk1 = Microsoft.Win32.Registry.LocalMachine.OpenSubKey(@"SOFTWARE\Microsoft\Windows\CurrentVersion\Explorer\Shell Folders");
-                object o = sk1.GetValue("Common Programs");
-                return (string)o;
+                return (string)sk1.GetValue("Common Programs");
             }
             catch
             {
