@@ -46,7 +46,7 @@ namespace ContactTechnicalSupport.ViewModel
         /// <summary>
         /// Runs off the UI thread; page changes go back through the dispatcher.
         /// </summary>
-        public void TransferThreadProc(object nextHandler)
+        public void TransferThreadProc(object state)
         {
             if (_quickSession)
             {
@@ -134,13 +134,13 @@ namespace ContactTechnicalSupport.ViewModel
         /// </summary>
         private bool SetQuickSessionType()
         {
-            var tmpConOption = _mainWindow.ContactCore.LoadContactOptions();
-            if (tmpConOption == null)
+            var contactOptions = _mainWindow.ContactCore.LoadContactOptions();
+            if (contactOptions == null)
             {
                 return false;
             }
 
-            foreach (ServiceProperties item in tmpConOption)
+            foreach (ServiceProperties item in contactOptions)
             {
                 if (item.Type == ContactCore.CONTACT_RAVOICE)
                 {
