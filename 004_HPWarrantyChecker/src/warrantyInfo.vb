@@ -712,7 +712,6 @@ returnnone:
         If Not pd Is Nothing Then
             productDesc = pd.InnerText
             Dim ProductDescriptionLower As String = productDesc.ToLower()
-            Dim temp As New Microsoft.VisualBasic.Collection
             If isDebug Then debugMessage("parsing category xml", False)
             Dim XMLPath As String = System.Windows.Forms.Application.ExecutablePath.Substring(0, System.Windows.Forms.Application.ExecutablePath.LastIndexOf(Path.DirectorySeparatorChar))
 
