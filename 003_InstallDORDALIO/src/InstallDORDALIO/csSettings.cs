@@ -229,7 +229,6 @@ namespace InstallDORDALIO
         {
             try
             {
-                Thread thread = Thread.CurrentThread;
                 CultureInfo ci = CultureInfo.CurrentUICulture;
                 string xmlLCode = ci.Name.ToLower();
                 if (xmlLCode.Length > 1)
@@ -663,20 +662,20 @@ namespace InstallDORDALIO
         {
             get
             {
-                string strRunDate = string.Empty;
+                string strFrequency = string.Empty;
                 try
                 {
                     if (Registry.LocalMachine.OpenSubKey("Software\\" + str64RegPath + "MellaDor\\HPActiveSupport\\GARRIRA\\Tune-up") != null)
                     {
                         RegistryKey rkopt = Registry.LocalMachine.OpenSubKey("Software\\" + str64RegPath + "MellaDor\\HPActiveSupport\\GARRIRA\\Tune-up");
                         Object val = rkopt.GetValue("Frequency", "");
-                        strRunDate = (string)val;
+                        strFrequency = (string)val;
                     }
                 }
                 catch
                 {
                 }
-                return strRunDate;
+                return strFrequency;
             }
         }
 
@@ -1158,59 +1157,59 @@ namespace InstallDORDALIO
         {
             try
             {
-                RegistryKey hpsafocusKey = Registry.ClassesRoot.OpenSubKey(UrlProtocol, true);
-                if (hpsafocusKey == null)
+                RegistryKey protocolKey = Registry.ClassesRoot.OpenSubKey(UrlProtocol, true);
+                if (protocolKey == null)
                 {
-                    hpsafocusKey = Registry.ClassesRoot.CreateSubKey(UrlProtocol);
+                    protocolKey = Registry.ClassesRoot.CreateSubKey(UrlProtocol);
                 }
                 //set registry keys for proper addressing of the hpsafocus protocol
-                hpsafocusKey.SetValue("", "URL: " + UrlProtocol + " Protocol");
-                hpsafocusKey.SetValue("URL Protocol", "");
-                hpsafocusKey = hpsafocusKey.CreateSubKey(@"shell\open\command");
-                hpsafocusKey.SetValue("", "\"" + exePath + "\" \"%1\"");
+                protocolKey.SetValue("", "URL: " + UrlProtocol + " Protocol");
+                protocolKey.SetValue("URL Protocol", "");
+                protocolKey = protocolKey.CreateSubKey(@"shell\open\command");
+                protocolKey.SetValue("", "\"" + exePath + "\" \"%1\"");
 
-                if (hpsafocusKey != null)
+                if (protocolKey != null)
                 {
-                    hpsafocusKey.Close();
+                    protocolKey.Close();
                 }
 
                 //Keep the Open File Warning Dialog
-                disableOpenWarning("Software\\Microsoft\\Internet Explorer\\ProtocolExecute\\"+UrlProtocol);
+                enableOpenWarning("Software\\Microsoft\\Internet Explorer\\ProtocolExecute\\"+UrlProtocol);
                 if (is64Bit)
-                    disableOpenWarning("Software\\Wow6432Node\\Microsoft\\Internet Explorer\\ProtocolExecute\\" + UrlProtocol);
+                    enableOpenWarning("Software\\Wow6432Node\\Microsoft\\Internet Explorer\\ProtocolExecute\\" + UrlProtocol);
 
                 //Ask the user before a low-rights page launches the program
-                disableSecurityWarning("Software\\Microsoft\\Internet Explorer\\Low Rights\\ElevationPolicy\\4DDD5300-D063-473A-9D82-96B009619DA5", exePath);
+                setElevationPolicy("Software\\Microsoft\\Internet Explorer\\Low Rights\\ElevationPolicy\\4DDD5300-D063-473A-9D82-96B009619DA5", exePath);
                 if (is64Bit)
-                    disableSecurityWarning("Software\\Wow6432Node\\Microsoft\\Internet Explorer\\Low Rights\\ElevationPolicy\\4DDD5300-D063-473A-9D82-96B009619DA5", exePath);
+                    setElevationPolicy("Software\\Wow6432Node\\Microsoft\\Internet Explorer\\Low Rights\\ElevationPolicy\\4DDD5300-D063-473A-9D82-96B009619DA5", exePath);
             }
             catch(Exception ex)
             {
                 Program.sbInstall.AppendLine("RegisterUrlProtocol error: " + ex.Message);
             }
         }
-        private void disableOpenWarning(string regPath)
+        private void enableOpenWarning(string regPath)
         {
-            RegistryKey hpsafocusKey = Registry.LocalMachine.OpenSubKey(regPath, true);
-            if (hpsafocusKey == null)
+            RegistryKey key = Registry.LocalMachine.OpenSubKey(regPath, true);
+            if (key == null)
             {
-                hpsafocusKey = Registry.LocalMachine.CreateSubKey(regPath);
+                key = Registry.LocalMachine.CreateSubKey(regPath);
             }
-            hpsafocusKey.SetValue("WarnOnOpen", 1, RegistryValueKind.DWord);
+            key.SetValue("WarnOnOpen", 1, RegistryValueKind.DWord);
         }
 
-        private void disableSecurityWarning(string regPath, string exePath)
+        private void setElevationPolicy(string regPath, string exePath)
         {
-            RegistryKey hpsafocusKey = Registry.LocalMachine.OpenSubKey(regPath, true);
-            if (hpsafocusKey == null)
+            RegistryKey key = Registry.LocalMachine.OpenSubKey(regPath, true);
+            if (key == null)
             {
-                hpsafocusKey = Registry.LocalMachine.CreateSubKey(regPath);
+                key = Registry.LocalMachine.CreateSubKey(regPath);
             }
             string name = exePath.Substring(exePath.LastIndexOf(@"\") + 1);
             string path = exePath.Substring(0, exePath.LastIndexOf(@"\"));
-            hpsafocusKey.SetValue("AppName", name);
-            hpsafocusKey.SetValue("AppPath", path);
-            hpsafocusKey.SetValue("Policy", 2, RegistryValueKind.DWord);
+            key.SetValue("AppName", name);
+            key.SetValue("AppPath", path);
+            key.SetValue("Policy", 2, RegistryValueKind.DWord);
         }
         #endregion
     }
