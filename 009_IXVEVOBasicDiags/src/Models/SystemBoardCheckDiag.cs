@@ -52,9 +52,7 @@ namespace IXVEVO.BasicDiags.Models
         /// </summary>
         public override int GetDiagDuration()
         {
-            int duration = 0;
-            duration = 85000;
-            return duration;
+            return 85000;
         }
 
         public void RunSystemBoardCheck()
