@@ -365,7 +365,7 @@ namespace DrariRix.Models
                 LogWrite.addEntry("App.StartUp() Patch check section: Entering section.");
                 // A non-empty list means updates were found. An empty list leads to the up-to-date
                 // path, which sets Pending to "0".
-                if (((GlobalDataClass.strArrayGARRIRADetectObjectList.Length > 0)))
+                if (GlobalDataClass.strArrayGARRIRADetectObjectList.Length > 0)
                 {
                     LogWrite.addEntry("App.StartUp() Updates or patches detected: Entering section.");
 
@@ -433,8 +433,8 @@ namespace DrariRix.Models
                 else
                 {
                     //Check Internet connection
-                    bool boolInternetConnectedG = cf.checkInternet();
-                    if (boolInternetConnectedG == false)
+                    bool boolInternetConnected = cf.checkInternet();
+                    if (boolInternetConnected == false)
                     {
                         LogWrite.addEntry("DrariRixLoading(): Not connected to Internet.");
                         return "NoInternetInstall";

@@ -4,7 +4,7 @@ namespace DrariRix.Models
     /// The default texts live in static fields, so a set on one instance changes the text for every
     /// instance. The constructor fills them only when they are null.
     /// </summary>
-    public class Translations : object
+    public class Translations
     {
         private static string defaultitle;
         private static string defaultloadingtext;
