@@ -32,9 +32,9 @@ namespace ContactTechnicalSupport.ViewModel
             // Named global, auto-reset event: any process that signals this name closes this
             // window, and each signal wakes one wait and then resets.
             _chatWindowHandle = new EventWaitHandle(false, EventResetMode.AutoReset, @"Global\ContactChatWindowEvent", out createdNew);
-            // A timeout of -1 waits forever, and passing false keeps the registration active, so
+            // The wait never times out, and passing false keeps the registration active, so
             // the callback runs on every signal, not just the first.
-            ThreadPool.RegisterWaitForSingleObject(_chatWindowHandle, new WaitOrTimerCallback(ChatWindowCallback), null, -1, false);
+            ThreadPool.RegisterWaitForSingleObject(_chatWindowHandle, new WaitOrTimerCallback(ChatWindowCallback), null, Timeout.Infinite, false);
 
             _contactCore = contactCore;
             _newSession = newSession;
