@@ -328,10 +328,10 @@ Partial Public Class Application
         ' but metrics are still posted below.
         If Not Me.windowsEnding Then 'Dont clean up after oneself if you are ending because windows is ending
             If Not statusWindow Is Nothing Then
-                ' Only a close made through the window's own actions (userCosing) reschedules,
+                ' Only a close made through the window's own actions (userClosing) reschedules,
                 ' terminates or counts the reminder. Any other close falls through to posting
                 ' metrics.
-                If Me.statusWindow.userCosing Then
+                If Me.statusWindow.userClosing Then
                     If isDebug Then
                         debugLog.debugMessage("App exit: statusWindow.userChoice= " + Me.statusWindow.userChoice.ToString, False)
                     End If
@@ -726,17 +726,17 @@ Partial Public Class Application
                 localizeUI()
                 metricsObj.AddTracking(1)
                 Me.optInDialog.ShowDialog()
-                ' The userCosing test below runs after the opt-out test. When both hold, "User
+                ' The userClosing test below runs after the opt-out test. When both hold, "User
                 ' closed optIn window" replaces "User opted out".
                 If Me.optInDialog.optDontSendData.IsChecked Then
                     terminationReason = "User opted out"
-                ElseIf Me.optInDialog.chkAlwaysUse.IsChecked AndAlso Me.optInDialog.userCosing Then
+                ElseIf Me.optInDialog.chkAlwaysUse.IsChecked AndAlso Me.optInDialog.userClosing Then
                     ' optedIn is set only when the box is ticked and the dialog was closed through
                     ' its own action. Otherwise the dialog is shown again on a later run.
                     Me.warrantyInfoObj.optedIn = True
                 End If
 
-                If Not Me.optInDialog.userCosing Then
+                If Not Me.optInDialog.userClosing Then
                     terminationReason = "User closed optIn window"
                     metricsObj.AddTracking(48)
                 End If
@@ -2477,10 +2477,10 @@ Partial Public Class Application
                         'If user says no thanks only - no more launch or remind later - we can launch other upsell windows if alternate phone number link is clicked. we distinguish between nothanks from self count and then later from other time param using this flag
                 End Select
 
-                ' userCosing must be set before Close so Application_Exit treats the close as a
+                ' userClosing must be set before Close so Application_Exit treats the close as a
                 ' user choice. The reminder task is already set, so LaunchAndContinue adds no
                 ' rescheduling there.
-                Me.statusWindow.userCosing = True
+                Me.statusWindow.userClosing = True
                 If selectedChoice = InWarrantyOptions.NoThanksDontRemindMe Then
                     Me.statusWindow.userChoice = ReminderStatus.reminderUserAction.NoThanks
                 Else

@@ -7,7 +7,7 @@ Imports System.Management
 Partial Public Class OptIn
     Inherits System.Windows.Window
 
-    Public userCosing As Boolean = False
+    Public userClosing As Boolean = False
     Private baseWidth As Double
     Dim app As HPWarrantyChecker.Application
 
@@ -40,7 +40,7 @@ Partial Public Class OptIn
             End If
         End If
         ' Set before Close so it is already True while the window closes.
-        Me.userCosing = True
+        Me.userClosing = True
         Me.Close()
     End Sub
 

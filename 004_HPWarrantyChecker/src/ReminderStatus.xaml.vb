@@ -1,6 +1,6 @@
 ''' <summary>
 ''' The warranty status and reminder window. Its links and buttons call the application's actions,
-''' and the way it was closed is left in userCosing and userChoice for Application_Exit.
+''' and the way it was closed is left in userClosing and userChoice for Application_Exit.
 ''' </summary>
 Partial Public Class ReminderStatus
     Inherits System.Windows.Window
@@ -13,7 +13,7 @@ Partial Public Class ReminderStatus
         CrossButton
     End Enum
 
-    Public userCosing As Boolean = False
+    Public userClosing As Boolean = False
     Public userChoice As reminderUserAction
     Dim app As HPWarrantyChecker.Application
 
@@ -23,15 +23,15 @@ Partial Public Class ReminderStatus
     End Sub
 
     Private Sub closeWithChoice(ByVal choice As reminderUserAction)
-        Me.userCosing = True
+        Me.userClosing = True
         Me.userChoice = choice
         Me.Close()
     End Sub
 
     ' A close that none of the window's own actions started is Alt+F4.
     Private Sub ReminderStatus_Closing(ByVal sender As Object, ByVal e As System.ComponentModel.CancelEventArgs) Handles Me.Closing
-        If Not Me.userCosing Then
-            Me.userCosing = True
+        If Not Me.userClosing Then
+            Me.userClosing = True
             Me.userChoice = reminderUserAction.AltF4
         End If
     End Sub
