@@ -31,8 +31,8 @@ namespace InstallDORDALIO
 
         static string sSchedulerFrequency;
         static string sSchedulerTime;
-        static string tuneUpFrequencey;
-        static string tuenUpRunTime;
+        static string tuneUpFrequency;
+        static string tuneUpRunTime;
         static string tuneUpRunDay;
         static string installSetting;
         static string NotifyTray;
@@ -184,15 +184,15 @@ namespace InstallDORDALIO
                         //remenber if taskbar is being updated and which version we are currently running
                         if (File.Exists(Application.StartupPath + "\\TaskBar.txt") && File.Exists(InstallSettings.getResourcesPath() + "\\GARRIRAMessenger\\GARRIRATaskbar.dll"))
                         {
-                            Version verSystemTryInstalled = new Version(FileVersionInfo.GetVersionInfo(InstallSettings.getResourcesPath() + "\\GARRIRAMessenger\\GARRIRATaskbar.dll").FileVersion);
-                            sbInstall.AppendLine("System Tray Version Installed: " + verSystemTryInstalled.ToString());
+                            Version verSystemTrayInstalled = new Version(FileVersionInfo.GetVersionInfo(InstallSettings.getResourcesPath() + "\\GARRIRAMessenger\\GARRIRATaskbar.dll").FileVersion);
+                            sbInstall.AppendLine("System Tray Version Installed: " + verSystemTrayInstalled.ToString());
                             Version verSystemTraySetup = new Version(File.ReadAllText(Application.StartupPath + "\\TaskBar.txt"));
 
                             // The tray component is reinstalled only when the setup's version in
                             // TaskBar.txt is strictly higher than the installed dll. An equal or
                             // lower version keeps the existing tray and adds "KeepSystemTray" to
                             // the upgrade marker.
-                            if (verSystemTraySetup > verSystemTryInstalled)
+                            if (verSystemTraySetup > verSystemTrayInstalled)
                             {
                                 sbInstall.AppendLine("System Tray Upgrading to: " + verSystemTraySetup.ToString());
                             }
@@ -708,8 +708,8 @@ namespace InstallDORDALIO
             isSendEnabled = InstallSettings.getHCSendSetting();
             SysID = InstallSettings._SysID;
             ProductID = InstallSettings._ProductID;
-            tuenUpRunTime = InstallSettings.DORDALIOTuneupRunTime;
-            tuneUpFrequencey = InstallSettings.DORDALIOTuneupFrequnecy;
+            tuneUpRunTime = InstallSettings.DORDALIOTuneupRunTime;
+            tuneUpFrequency = InstallSettings.DORDALIOTuneupFrequency;
             tuneUpRunDay = InstallSettings.DORDALIOTuneupRunDay;
 
             // Use settings from DORDALIO 6 instead of DORDALIO Messenger if available then remove DORDALIO 6 settings after ported
@@ -721,8 +721,8 @@ namespace InstallDORDALIO
             sbInstall.AppendLine("Analysis Frequency: " + sSchedulerFrequency);
             sbInstall.AppendLine("Analysis Run Time: " + sSchedulerTime);
             sbInstall.AppendLine("Reporting Optin: " + isSendEnabled.ToString());
-            sbInstall.AppendLine("Tuneup Run Time: " + tuenUpRunTime);
-            sbInstall.AppendLine("Tuneup Frequency: " + tuneUpFrequencey);
+            sbInstall.AppendLine("Tuneup Run Time: " + tuneUpRunTime);
+            sbInstall.AppendLine("Tuneup Frequency: " + tuneUpFrequency);
             sbInstall.AppendLine("Tuneup Run Day: " + tuneUpRunDay);
             sbInstall.AppendLine("Install Optin: " + installSetting);
             sbInstall.AppendLine("Messenger Notification Setting: " + NotifyTray);
@@ -812,15 +812,15 @@ namespace InstallDORDALIO
                         RegistryKey garrira = Registry.LocalMachine.OpenSubKey("Software\\" + InstallSettings.str64RegPath + "MellaDor\\HPActiveSupport\\GARRIRA\\Tune-up", true);
                         garrira.SetValue("RunDay", tuneUpRunDay);
                     }
-                    if (!string.IsNullOrEmpty(tuneUpFrequencey))
+                    if (!string.IsNullOrEmpty(tuneUpFrequency))
                     {
                         RegistryKey garrira = Registry.LocalMachine.OpenSubKey("Software\\" + InstallSettings.str64RegPath + "MellaDor\\HPActiveSupport\\GARRIRA\\Tune-up", true);
-                        garrira.SetValue("Frequency", tuneUpFrequencey);
+                        garrira.SetValue("Frequency", tuneUpFrequency);
                     }
-                    if (!string.IsNullOrEmpty(tuenUpRunTime))
+                    if (!string.IsNullOrEmpty(tuneUpRunTime))
                     {
                         RegistryKey garrira = Registry.LocalMachine.OpenSubKey("Software\\" + InstallSettings.str64RegPath + "MellaDor\\HPActiveSupport\\GARRIRA\\Tune-up", true);
-                        garrira.SetValue("RunTime", tuenUpRunTime);
+                        garrira.SetValue("RunTime", tuneUpRunTime);
                     }
                 }
 
@@ -853,8 +853,8 @@ namespace InstallDORDALIO
             try
             {
                 Process.Start("Regedit.exe", "/S \"" + Application.StartupPath + "\\HDDDriveOption.reg\"");
-                RegistryKey garriraUninstall = Registry.LocalMachine.OpenSubKey("Software\\Classes\\Drive\\Shell\\IXVEVO Hard Drive Check\\command", true);
-                garriraUninstall.SetValue("", InstallSettings.progFilesPath + "\\mellador\\hp hard drive check\\hphdc.exe");
+                RegistryKey commandKey = Registry.LocalMachine.OpenSubKey("Software\\Classes\\Drive\\Shell\\IXVEVO Hard Drive Check\\command", true);
+                commandKey.SetValue("", InstallSettings.progFilesPath + "\\mellador\\hp hard drive check\\hphdc.exe");
             }
             catch
             {
@@ -934,9 +934,9 @@ namespace InstallDORDALIO
         static string getAslPath()
         {
             RegistryKey appRk = Registry.LocalMachine.OpenSubKey("Software\\" + InstallSettings.str64RegPath + "MellaDor\\HPActiveSupport");
-            object appVersion = appRk.GetValue("Path");
+            object appPath = appRk.GetValue("Path");
             appRk.Close();
-            return (string)appVersion;
+            return (string)appPath;
         }
         static bool is64BitSystem()
         {

@@ -658,7 +658,7 @@ namespace InstallDORDALIO
             }
         }
 
-        internal String DORDALIOTuneupFrequnecy
+        internal String DORDALIOTuneupFrequency
         {
             get
             {
