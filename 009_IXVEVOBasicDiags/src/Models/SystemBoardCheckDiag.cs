@@ -211,16 +211,16 @@ namespace IXVEVO.BasicDiags.Models
             return ret;
         }
 
-        public static int RunSysTest(string testName, string inParams, string resultNum)
+        public static int RunSysTest(string testName, string inParams, string output)
         {
-            // Assigning to resultNum changes only the local copy, so the caller's result field
+            // Assigning to output changes only the local copy, so the caller's result field
             // stays empty. The output is only logged and scanned here.
-            resultNum = RunDiagTest(testName, inParams);
-            BasicDiagsTestLog.WriteLogMessage(resultNum);
+            output = RunDiagTest(testName, inParams);
+            BasicDiagsTestLog.WriteLogMessage(output);
 
             // Any output holding either marker, in any case, counts as a fail. Other output, empty
             // output included, counts as a pass.
-            if (resultNum.ToLower().Contains("testfailed") || resultNum.ToLower().Contains("reportfailure"))
+            if (output.ToLower().Contains("testfailed") || output.ToLower().Contains("reportfailure"))
             {
                 return -1;
             }
