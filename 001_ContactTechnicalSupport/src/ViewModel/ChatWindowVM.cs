@@ -180,7 +180,7 @@ namespace ContactTechnicalSupport.ViewModel
             {
                 System.Windows.Application.Current.MainWindow.Close();
                 
-            }), new object[0]);
+            }));
         }
 
         #region Overlay
