@@ -194,19 +194,19 @@ Public Class warrantyInfo
         Dim GARRIRAUserPath As String = "Software\MellaDor\GARRIRA\Warranty"
         Try
             If Not DORDALIOWarrantyRegKeyPath Is Nothing Then
-                Dim HPSFlmregKey As String = ""
+                Dim HPSFLMRegKeyPath As String = ""
                 ' icmconnector will pass in \dordalio\warranty\, hpsaconfigurationmanager in LocalMachine will pass \dordalio\warranty, and tracker will pass  \dordalio\warranty\settings
                 If DORDALIOWarrantyRegKeyPath.EndsWith("Warranty\") Then
                     ' Drops the last segment, so "A\DORDALIO\Warranty\" gives "A\DORDALIO". Only this
                     ' form opens DORDALIOWarrantyRegKey. With any other path that key stays
                     ' Nothing, and the start date comes from the BOD/serial decode.
-                    HPSFlmregKey = DORDALIOWarrantyRegKeyPath.Substring(0, DORDALIOWarrantyRegKeyPath.LastIndexOf("\", DORDALIOWarrantyRegKeyPath.Length - 2))
+                    HPSFLMRegKeyPath = DORDALIOWarrantyRegKeyPath.Substring(0, DORDALIOWarrantyRegKeyPath.LastIndexOf("\", DORDALIOWarrantyRegKeyPath.Length - 2))
                     DORDALIOWarrantyRegKey = Registry.LocalMachine.OpenSubKey(DORDALIOWarrantyRegKeyPath, True)
                 Else
                     ' "GARRIRA\" is appended with no separator added.
-                    HPSFlmregKey = DORDALIOWarrantyRegKeyPath & "GARRIRA\"
+                    HPSFLMRegKeyPath = DORDALIOWarrantyRegKeyPath & "GARRIRA\"
                 End If
-                Me.HPSFLMRegKey = Registry.LocalMachine.OpenSubKey(HPSFlmregKey, True)
+                Me.HPSFLMRegKey = Registry.LocalMachine.OpenSubKey(HPSFLMRegKeyPath, True)
 
             End If
         Catch ex As Exception
