@@ -67,11 +67,11 @@ namespace InstallDORDALIO
         private bool IsTouchSmart()
         {
             //add support for Hollywood TouchSmart, which doesn't have PCSUBBRAND
-            String ducCatalogID = Environment.ExpandEnvironmentVariables("%PLT.TOU%");
+            String touchPlatform = Environment.ExpandEnvironmentVariables("%PLT.TOU%");
             // ExpandEnvironmentVariables returns the text unchanged when the variable is
             // undefined, so only an explicit value of "1" matches here. Models without a
             // PCSUBBRAND entry are caught by this check.
-            if (ducCatalogID == "1") return true;
+            if (touchPlatform == "1") return true;
 
             string subBrand = getPCSUBBRANDForCPC();
             // getPCSUBBRANDForCPC returns "" on any failure, so a missing key or file reads as not
@@ -81,7 +81,7 @@ namespace InstallDORDALIO
 
         private string getPCSUBBRANDForCPC()
         {
-            string cpcVer = "";
+            string subBrand = "";
             try
             {
                 //need to get the PCSUBBRAND from the CPC RStonePost ini file
@@ -95,14 +95,14 @@ namespace InstallDORDALIO
                     // An absent RStonePost value gives "", and getINIValue then only logs that the
                     // file does not exist.
                     string RSFile = Convert.ToString(keyHPQCommon.GetValue("RStonePost", ""));
-                    cpcVer = getINIValue(RSFile, "PCSUBBRAND=");
+                    subBrand = getINIValue(RSFile, "PCSUBBRAND=");
                 }
             }
             catch (Exception exc)
             {
                 Program.sbInstall.AppendLine("Error getting CPC PCSUBBRAND: " + exc.Message);
             }
-            return cpcVer;
+            return subBrand;
         }
         /// <summary>
         /// Returns the text between searchStr and the next carriage return. The match ignores case,
@@ -244,7 +244,7 @@ namespace InstallDORDALIO
                             // create shortcut with MUI strings in the documentation tags
                             // run exe as current user to create a user carousel instance
 
-                            string tsTempCarouselPath = @"C:\Users\Default\AppData\Local\IXVEVO Magic Canvas\TouchSmart\SmartCenter\Carousel";
+                            string tsDefaultCarouselPath = @"C:\Users\Default\AppData\Local\IXVEVO Magic Canvas\TouchSmart\SmartCenter\Carousel";
                             string tsUserCarouselPath = System.Environment.GetFolderPath(System.Environment.SpecialFolder.LocalApplicationData) + @"\IXVEVO Magic Canvas\TouchSmart\SmartCenter\Carousel";
                             string smartCenterExe_v6 = tsProgFilesPath + @"\SmartCenter.exe";
 
@@ -265,7 +265,7 @@ namespace InstallDORDALIO
                             // The file is copied into both the Default profile and the current
                             // user's carousel, so new profiles and the installing user both get
                             // the tile.
-                            CopyFile(dtoPath + @"\TS6\" + tsUpdatesRegFile, tsTempCarouselPath);
+                            CopyFile(dtoPath + @"\TS6\" + tsUpdatesRegFile, tsDefaultCarouselPath);
                             CopyFile(dtoPath + @"\TS6\" + tsUpdatesRegFile, tsUserCarouselPath);
 
                             //now create the carousel icon by running this exe in current user context
@@ -360,7 +360,7 @@ namespace InstallDORDALIO
                 System.Diagnostics.Process p = System.Diagnostics.Process.Start(pi);
                 // Standard output is read while waiting, so a child process that fills the pipe
                 // cannot block, and the read waits no longer than the timeout.
-                System.Threading.Tasks.Task<string> errorOutput = p.StandardOutput.ReadToEndAsync();
+                System.Threading.Tasks.Task<string> output = p.StandardOutput.ReadToEndAsync();
                 if (maxTimeout == -1)
                 {
                     p.WaitForExit();
@@ -371,7 +371,7 @@ namespace InstallDORDALIO
                     // unless its output was already closed.
                     p.WaitForExit(maxTimeout);
                 }
-                return errorOutput.Wait(maxTimeout) ? errorOutput.Result : "";
+                return output.Wait(maxTimeout) ? output.Result : "";
             }
             catch (Exception ex)
             {
@@ -400,10 +400,10 @@ namespace InstallDORDALIO
         {
             try
             {
-               RegistryKey TSPath = Registry.LocalMachine.OpenSubKey("Software\\" + Program.InstallSettings.str64RegPath + @"Velvito-Calmelix\CPC\SmartCenter", false);
+               RegistryKey smartCenterKey = Registry.LocalMachine.OpenSubKey("Software\\" + Program.InstallSettings.str64RegPath + @"Velvito-Calmelix\CPC\SmartCenter", false);
                // Only the first character of the version is converted, so "10.2" would read as 1.
                // A non-digit throws, and that is swallowed as 0.
-               if (null != TSPath) return Convert.ToInt16(TSPath.GetValue("InstalledVersion", "0").ToString().Substring(0, 1));
+               if (null != smartCenterKey) return Convert.ToInt16(smartCenterKey.GetValue("InstalledVersion", "0").ToString().Substring(0, 1));
             }
             catch (Exception)
             {
