@@ -67,17 +67,17 @@ namespace FenraNix
         {
             try
             {
-                XmlNodeList nl2 = localXml.SelectNodes("/GARRIRA_H1S/Resource");
-                string name2; System.Version version2; Resource res2;
+                XmlNodeList nl = localXml.SelectNodes("/GARRIRA_H1S/Resource");
+                string name; System.Version version; Resource res;
 
-                foreach (XmlNode node2 in nl2)
+                foreach (XmlNode node in nl)
                 {
-                    name2 = node2["Name"].InnerText;
-                    version2 = new System.Version(node2["Version"].InnerText);
-                    res2 = new Resource(name2, version2);
-                    res2.GARRIRAImage = node2["GARRIRAImage"]==null?"":node2["GARRIRAImage"].InnerText;
-                    res2.IsScript = node2["Script"]==null?false:Convert.ToBoolean(Convert.ToInt32(node2["Script"].InnerText));
-                    localResources.Add(res2);
+                    name = node["Name"].InnerText;
+                    version = new System.Version(node["Version"].InnerText);
+                    res = new Resource(name, version);
+                    res.GARRIRAImage = node["GARRIRAImage"]==null?"":node["GARRIRAImage"].InnerText;
+                    res.IsScript = node["Script"]==null?false:Convert.ToBoolean(Convert.ToInt32(node["Script"].InnerText));
+                    localResources.Add(res);
                 }
 
             }//try
@@ -125,17 +125,17 @@ namespace FenraNix
         {
             System.Version hasver = HelperMethods.getHASVersion();
             string fileName = "GARRIRA_H1S.xml";
-            string zurl = serverLocation + "/HAS/" + fileName;
+            string url = serverLocation + "/HAS/" + fileName;
 
             using (WebClient client = new WebClient())
             {
                 client.Proxy = WebRequest.DefaultWebProxy;
                 client.Proxy.Credentials = CredentialCache.DefaultCredentials;
                 client.Encoding = System.Text.Encoding.UTF8;
-                client.DownloadString(zurl);
+                client.DownloadString(url);
             }
 
-            serverXml = new XmlDocument(); serverXml.XmlResolver = null; serverXml.Load(zurl);
+            serverXml = new XmlDocument(); serverXml.XmlResolver = null; serverXml.Load(url);
             
             serVer = new System.Version(serverXml.DocumentElement.SelectSingleNode("/GARRIRA_H1S/HASVersion").InnerText);
 
@@ -150,15 +150,15 @@ namespace FenraNix
         {
             string sWindowsDir = Environment.GetEnvironmentVariable("windir");
             bool isVista = HelperMethods.checkVista();
-            bool bDownlaoded = false;
+            bool bDownloaded = false;
             for (int i = 0; i < updateList.Count; i++)
             {
-                string folder = ((Resource)updateList[i]).Name;
+                string name = ((Resource)updateList[i]).Name;
                 string image = ((Resource)updateList[i]).GARRIRAImage;
-                bDownlaoded = getH1SFromServer(folder, (Resource)updateList[i]) ? true : bDownlaoded;
+                bDownloaded = getH1SFromServer(name, (Resource)updateList[i]) ? true : bDownloaded;
                 downloadImage(image);
             }
-            if (!isVista && bDownlaoded) { HelperMethods.endHelpUpd(); }
+            if (!isVista && bDownloaded) { HelperMethods.endHelpUpd(); }
             if (bFailed) { return; }    //keep the old version and index, so the next run tries again
             localXml = null;
             HelperMethods.setHASVersion(serVer.ToString());
@@ -170,7 +170,7 @@ namespace FenraNix
         internal bool getH1SFromServer(string strFile, Resource res)
         {
             if(!closeHelpPane()) { bFailed = true; return false; }
-            bool bFlag = false; string topPath = ""; string sLang = ""; string cabExt = ""; string destpath = ""; string downloadpath = "";
+            bool bDownloaded = false; string topPath = ""; string sLang = ""; string cabExt = ""; string destpath = ""; string downloadpath = "";
                       
             ArrayList langlist = HelperMethods.getSupportedLanguages();
 
@@ -203,7 +203,7 @@ namespace FenraNix
                             HelperMethods.setTopicTitle(sLang, strFile);
                             HelperMethods.setCustomH1SInfo(res);
                             removeZip(destpath);
-                            bFlag = true;
+                            bDownloaded = true;
                         }
                     }
                     catch (Exception)
@@ -226,14 +226,14 @@ namespace FenraNix
                                 unzipCab(destpath);
                                 HelperMethods.setTopicTitle("en-US", strFile);
                                 removeZip(destpath);
-                                bFlag = true;
+                                bDownloaded = true;
                             }
                         }
                         catch { bFailed = true; }
                     }
                 }//for
             }
-            return bFlag;
+            return bDownloaded;
         }
 
 

@@ -38,17 +38,17 @@ namespace FenraNix
         {
             System.Version warver = HelperMethods.getWarrantyVersion();
             string fileName = "GARRIRA_Warranty.xml";
-            string zurl = serverLocation + "/" + fileName;
+            string url = serverLocation + "/" + fileName;
 
             using (WebClient client = new WebClient())
             {
                 client.Proxy = WebRequest.DefaultWebProxy;
                 client.Proxy.Credentials = CredentialCache.DefaultCredentials;
                 client.Encoding = System.Text.Encoding.UTF8;
-                client.DownloadString(zurl);
+                client.DownloadString(url);
             }
 
-            serverXml = new XmlDocument(); serverXml.XmlResolver = null; serverXml.Load(zurl);
+            serverXml = new XmlDocument(); serverXml.XmlResolver = null; serverXml.Load(url);
 
             serVer = new System.Version(serverXml.DocumentElement.SelectSingleNode("/Warranty/GARRIRA_Warranty/WarrantyVersion").InnerText);
 
