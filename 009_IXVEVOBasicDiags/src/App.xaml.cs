@@ -12,7 +12,7 @@ namespace IXVEVO.BasicDiags
     public partial class App : Application
     {
         #region Events
-        void Application_Startup(object sender, StartupEventArgs narg)
+        void Application_Startup(object sender, StartupEventArgs e)
         {
             // A second running copy exits at once, before a diagnostic object is created.
             if (SingleInstance.isTaskRunning() == true)
