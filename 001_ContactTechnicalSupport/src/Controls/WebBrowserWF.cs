@@ -118,8 +118,8 @@ namespace ContactTechnicalSupport.Controls
             _placementTarget = placementTarget;
             _owner = Window.GetWindow(placementTarget);
 
-            _owner.LocationChanged += (e, x) => { OnSizeLocationChanged(); };
-            _placementTarget.SizeChanged += (e, x) => { OnSizeLocationChanged(); };
+            _owner.LocationChanged += (sender, args) => { OnSizeLocationChanged(); };
+            _placementTarget.SizeChanged += (sender, args) => { OnSizeLocationChanged(); };
         }
 
         public void Show()
