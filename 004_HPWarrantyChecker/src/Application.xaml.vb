@@ -533,7 +533,7 @@ Partial Public Class Application
                             ' An empty reason means the opt-in went through. "postpone" and the
                             ' user's refusals skip the entitlement query.
                             If terminationReason = "" Then
-                                Dim thread As New dummy
+                                Dim dummyWindow As New dummy
 
                                 'Show the wait screen
                                 updateStatusWindow(StatusType.WaitLoading)
@@ -571,7 +571,7 @@ Partial Public Class Application
                                         debugLog.debugMessage("no internet", False)
                                     End If
                                 End If
-                                thread = Nothing
+                                dummyWindow = Nothing
                             End If
                         Else 'Less than 4 days from BOD
                             setReminderAfterBOD(Me.daysAfterBODFor1stReminder, "OptInTask")
@@ -1848,19 +1848,19 @@ Partial Public Class Application
 
             If Not nodes Is Nothing Then
                 For Each child As XmlNode In nodes.ChildNodes
-                    Dim uiTextKey As Object = Nothing
+                    Dim uiTextElement As Object = Nothing
                     ' A node "txtX_US" fills control "txtX" for the US. Both "txtX" and "txtX_US"
                     ' write the same control, so the later node in the file wins. Removing three
                     ' characters matches the suffix only for two-letter country codes.
                     If child.Name.EndsWith(countrySuffix) Then
-                        uiTextKey = currentWindow.FindName(child.Name.Substring(0, child.Name.Length - 3))
+                        uiTextElement = currentWindow.FindName(child.Name.Substring(0, child.Name.Length - 3))
                     Else
-                        uiTextKey = currentWindow.FindName(child.Name)
+                        uiTextElement = currentWindow.FindName(child.Name)
                     End If
 
                     ' Late-bound assignment, so any named element found must expose Text.
-                    If Not uiTextKey Is Nothing Then 'only if control is found on statuswindow
-                        uiTextKey.Text = child.InnerText
+                    If Not uiTextElement Is Nothing Then 'only if control is found on statuswindow
+                        uiTextElement.Text = child.InnerText
                     End If
                 Next
 

@@ -76,9 +76,9 @@ Partial Public Class OptIn
             app.metricsObj.AddTracking(44)
         End If
         Try
-            Dim fullProcessName As New System.Diagnostics.ProcessStartInfo("control.exe")
-            fullProcessName.Arguments = ("intl.cpl,,1")
-            System.Diagnostics.Process.Start(fullProcessName)
+            Dim countrySettingsStartInfo As New System.Diagnostics.ProcessStartInfo("control.exe")
+            countrySettingsStartInfo.Arguments = ("intl.cpl,,1")
+            System.Diagnostics.Process.Start(countrySettingsStartInfo)
         Catch ex As Exception
 
         End Try
