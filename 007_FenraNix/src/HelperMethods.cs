@@ -84,7 +84,7 @@ namespace FenraNix
             {
                 bool linkFlag = false;
                 string topPath = Environment.GetEnvironmentVariable("systemroot");
-                string locale = languages[i].ToString();
+                string locale = languages[i];
                 string myHttpWebRequestPath = dlServerPath + "/Translations/" + locale + "/localize_" + locale + ".cab";
                 HttpWebRequest myHttpWebRequest = (HttpWebRequest)WebRequest.Create(myHttpWebRequestPath);
                 myHttpWebRequest.KeepAlive = false;
@@ -247,8 +247,7 @@ namespace FenraNix
             {
                 RegistryKey rKey = Registry.LocalMachine.OpenSubKey("Software\\" + IXVEVO.SupportFramework.Common.AppProperties.SharedCommon.Set64BitPath() + "MellaDor\\CPSS");
                 object rValue = rKey.GetValue("ServerName");
-                string serv = (string)rValue;
-                return serv;
+                return (string)rValue;
             }
             catch { return ""; }
         }
