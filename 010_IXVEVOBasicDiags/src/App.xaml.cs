@@ -12,8 +12,6 @@ namespace IXVEVO.BasicDiags
     {
         private void Application_Startup(object sender, StartupEventArgs e)
         {
-            //Step 0
-
             if (SingleInstance.isTaskRunning())
             {
                 // A second copy exits before the diagnostic object is created, so only one
@@ -21,7 +19,6 @@ namespace IXVEVO.BasicDiags
                 System.Environment.Exit(0);
             }
 
-            //Step 2
             TvTunerCheckDiag diagHelper = new TvTunerCheckDiag();
             // Stored under "diagObj" before the startup window opens, so the window can pick up
             // the diagnostic by that key.
