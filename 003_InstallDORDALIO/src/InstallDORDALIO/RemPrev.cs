@@ -437,8 +437,8 @@ namespace InstallDORDALIO
                                 return false;
                             }
                         }
-                        installTasks a = new installTasks();
-                        a.RegisterDll(upgradeFile);
+                        installTasks tasks = new installTasks();
+                        tasks.RegisterDll(upgradeFile);
                     }
                 }
                 else
