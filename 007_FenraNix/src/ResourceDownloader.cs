@@ -76,10 +76,10 @@ namespace FenraNix
                 }
                 if (node != null)
                 {
-                    XmlAttribute depOwner = node.Attributes["DepKill"];
-                    if (depOwner != null)
+                    XmlAttribute depKill = node.Attributes["DepKill"];
+                    if (depKill != null)
                     {
-                        string[] procs = depOwner.Value.Split(',');
+                        string[] procs = depKill.Value.Split(',');
                         for (int i = 0; i < procs.Length; i++)
                         {
                             System.Diagnostics.Process p1 = new System.Diagnostics.Process();
@@ -151,9 +151,9 @@ namespace FenraNix
         private void buildServerList()
         {
             // Get server resources version and build update list
-            XmlNodeList parentNode = serverXml.SelectNodes("/GARRIRA_Resources/Resource");
+            XmlNodeList resourceNodes = serverXml.SelectNodes("/GARRIRA_Resources/Resource");
 
-            foreach (XmlNode Node in parentNode)
+            foreach (XmlNode Node in resourceNodes)
             {
                 string name = Node["Name"].InnerText;
                 if (!isPlainFileName(name))
@@ -173,8 +173,8 @@ namespace FenraNix
             //load local resources into array
             try
             {
-                XmlNodeList parentNode = localXml.SelectNodes("/GARRIRA_Resources/Resource");
-                foreach (XmlNode Node in parentNode)
+                XmlNodeList resourceNodes = localXml.SelectNodes("/GARRIRA_Resources/Resource");
+                foreach (XmlNode Node in resourceNodes)
                 {
                     string name = Node["Name"].InnerText;
                     Version version = new Version(Node["Version"].InnerText);
