@@ -36,9 +36,9 @@ namespace FenraNix
         private void buildServerList()
         {
             // Get server resources version and build update list
-            XmlNodeList parentNode = serverXml.SelectNodes("/GARRIRA_Disc/Disclaimer");
+            XmlNodeList disclaimerNodes = serverXml.SelectNodes("/GARRIRA_Disc/Disclaimer");
 
-            foreach (XmlNode Node in parentNode)
+            foreach (XmlNode Node in disclaimerNodes)
             {
                 string name = Node["Name"].InnerText;
                 if (!isPlainFileName(name))
@@ -59,8 +59,8 @@ namespace FenraNix
             //load local disclaimers into array
             try
             {
-                XmlNodeList parentNode = localXml.SelectNodes("/GARRIRA_Disc/Disclaimer");
-                foreach (XmlNode Node in parentNode)
+                XmlNodeList disclaimerNodes = localXml.SelectNodes("/GARRIRA_Disc/Disclaimer");
+                foreach (XmlNode Node in disclaimerNodes)
                 {
                     string name = Node["Name"].InnerText;
                     Version version = new Version(Node["Version"].InnerText);
