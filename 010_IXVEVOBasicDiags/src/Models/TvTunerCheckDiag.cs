@@ -57,9 +57,7 @@ namespace IXVEVO.BasicDiags.Models
 
         public override int GetDiagDuration()
         {
-            int iDiagDuration = 0;
-            iDiagDuration = 5000;
-            return iDiagDuration;
+            return 5000;
         }
 
         #endregion
@@ -241,7 +239,7 @@ namespace IXVEVO.BasicDiags.Models
         #region Exceptions & Logger
         public override void IssueGarriraException(Exception exMsg)
         {
-            GARRIRAException Ex = new GARRIRAException(GARRIRAException.SeverityLevel.Medium, GARRIRAException.ExceptionType.General, exMsg);
+            new GARRIRAException(GARRIRAException.SeverityLevel.Medium, GARRIRAException.ExceptionType.General, exMsg);
         }
 
         public override void WriteLoggerMsg(string exMsg)
