@@ -19,9 +19,9 @@ Partial Public Class CopyButton
     Public Shared ReadOnly TextProperty As DependencyProperty = DependencyProperty.Register("Text", GetType(String), GetType(UserControl), New PropertyMetadata(AddressOf TextPropertyChanged))
 
     Private Shared Sub TextPropertyChanged(d As DependencyObject, e As DependencyPropertyChangedEventArgs)
-        Dim obj = CType(d, CopyButton)
+        Dim button = CType(d, CopyButton)
         ' Mirrors the bound value into the TextBlock; a null value clears it.
-        obj.CopyText.Text = CType(e.NewValue, String)
+        button.CopyText.Text = CType(e.NewValue, String)
     End Sub
 
     ''' <summary>
