@@ -49,25 +49,25 @@ internal class HelpAndSupport
     /// </summary>
     public static void CleanupHSC()
     {
-        string key = @"Software\Microsoft\Assistance\Client\1.0\Namespaces\OEM";
-        string task_keyEsc = key + @"\TopicProperties\\mshelp://help/?id=escalation";
-        string task_keyHome = key + @"\TopicProperties\\mshelp://help/?id=home";
-        string task_dir = Environment.GetEnvironmentVariable("SystemRoot") + @"\Help\OEM";
+        string baseKeyPath = @"Software\Microsoft\Assistance\Client\1.0\Namespaces\OEM";
+        string EscKeyPath = baseKeyPath + @"\TopicProperties\\mshelp://help/?id=escalation";
+        string HomePageKeyPath = baseKeyPath + @"\TopicProperties\\mshelp://help/?id=home";
+        string OEMFolder = Environment.GetEnvironmentVariable("SystemRoot") + @"\Help\OEM";
         // Opened writable because subkeys are deleted through it; if the OEM key is absent this is
         // null and each delete lands in the catch below.
-        RegistryKey regkey = Registry.LocalMachine.OpenSubKey(key, true);
+        RegistryKey baseKey = Registry.LocalMachine.OpenSubKey(baseKeyPath, true);
         bool bHasHomePage = false, bHasEscPage = false;
         // A missing Help\OEM folder has no folders to remove.
-        foreach (string dir in Directory.Exists(task_dir) ? Directory.GetDirectories(task_dir) : new string[0])
+        foreach (string dir in Directory.Exists(OEMFolder) ? Directory.GetDirectories(OEMFolder) : new string[0])
         {
-            string task_oemHelpSubDir = Path.GetFileName(dir);
+            string childName = Path.GetFileName(dir);
             // The scripts folder is always kept, whatever it contains.
-            if(task_oemHelpSubDir.ToLower() == "scripts") continue;
+            if(childName.ToLower() == "scripts") continue;
             if (Directory.GetFiles(dir, "*.h1s").Length == 0)
             {
                 try
                 {
-                    sbInstall.AppendLine("Removing OEM folder and reg key for " + task_oemHelpSubDir);
+                    sbInstall.AppendLine("Removing OEM folder and reg key for " + childName);
                     // The registry delete below still runs when the folder delete fails, so the
                     // key can be gone while files remain.
                     Directory.Delete(dir, true);
@@ -78,11 +78,11 @@ internal class HelpAndSupport
                 }
                 try
                 {
-                    regkey.DeleteSubKeyTree(task_oemHelpSubDir);
+                    baseKey.DeleteSubKeyTree(childName);
                 }
                 catch (Exception e)
                 {
-                    sbInstall.AppendLine("Error removing key: " + key + @"\" + task_oemHelpSubDir + ": " + e.Message);
+                    sbInstall.AppendLine("Error removing key: " + baseKeyPath + @"\" + childName + ": " + e.Message);
                 }
             }
             else
@@ -99,11 +99,11 @@ internal class HelpAndSupport
             sbInstall.AppendLine("Removing home page key");
             try
             {
-                Registry.LocalMachine.DeleteSubKeyTree(task_keyHome);
+                Registry.LocalMachine.DeleteSubKeyTree(HomePageKeyPath);
             }
             catch (Exception e)
             {
-                sbInstall.AppendLine("Error removing key: " + task_keyHome + ": " + e.Message);
+                sbInstall.AppendLine("Error removing key: " + HomePageKeyPath + ": " + e.Message);
             }
         }
 
@@ -112,14 +112,14 @@ internal class HelpAndSupport
             sbInstall.AppendLine("Removing escalation page key");
             try
             {
-                Registry.LocalMachine.DeleteSubKeyTree(task_keyEsc);
+                Registry.LocalMachine.DeleteSubKeyTree(EscKeyPath);
             }
             catch (Exception e)
             {
-                sbInstall.AppendLine("Error removing key: " + task_keyEsc + ": " + e.Message);
+                sbInstall.AppendLine("Error removing key: " + EscKeyPath + ": " + e.Message);
             }
         }
-        if (regkey != null) regkey.Close();
+        if (baseKey != null) baseKey.Close();
     }
 
     public static void SetNewEscPageKeys()
@@ -129,26 +129,26 @@ internal class HelpAndSupport
             //For Win7/8, we are registering a new location for the custom escalation page,
             //to get around the 'loading' page issue that Help and Support Uses for
             //all escalation pages.
-            RegistryKey OHPKey = Registry.LocalMachine.OpenSubKey(OEMKeyPath, true);
+            RegistryKey escKey = Registry.LocalMachine.OpenSubKey(OEMKeyPath, true);
             // CreateSubKey builds any missing parent keys, so the writes below have a key even on
             // a fresh system.
-            if (OHPKey == null) OHPKey = Registry.LocalMachine.CreateSubKey(OEMKeyPath);
+            if (escKey == null) escKey = Registry.LocalMachine.CreateSubKey(OEMKeyPath);
 
             //Don't re-write this value if it's already there.
-            string inValue = (string)OHPKey.GetValue(@"RedirectUrl", "");
+            string inValue = (string)escKey.GetValue(@"RedirectUrl", "");
             // A missing value reads as "" through the default, so both values are written only
             // when RedirectUrl is absent or empty.
             if (inValue == "")
             {
                 sbInstall.AppendLine("Setting esc page keys");
-                OHPKey.SetValue(@"RedirectUrl", @"mshelp://OEM/?id=hp.psg.escalation");
-                OHPKey.SetValue(@"CSS", @"mshelp://OEM/?id=hp.psg.csescalation");
+                escKey.SetValue(@"RedirectUrl", @"mshelp://OEM/?id=hp.psg.escalation");
+                escKey.SetValue(@"CSS", @"mshelp://OEM/?id=hp.psg.csescalation");
             }
             else
             {
                 sbInstall.AppendLine("Esc page key is already set to " + inValue);
             }
-            OHPKey.Close();
+            escKey.Close();
         }
         catch (Exception ex)
         {
