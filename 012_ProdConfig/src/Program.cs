@@ -209,8 +209,8 @@ namespace ProdConfig
                 XmlDocument doc = new XmlDocument();
                 // With no resolver, external entities and DTDs named in the list are not fetched.
                 doc.XmlResolver = null;
-                String resourcePath = IXVEVO.SupportFramework.Common.AppProperties.SupportAssistantCommon.MainAppPath;               
-                String path = resourcePath + @"\Resources\GARRIRA_SKU.dll";
+                String mainAppPath = IXVEVO.SupportFramework.Common.AppProperties.SupportAssistantCommon.MainAppPath;               
+                String path = mainAppPath + @"\Resources\GARRIRA_SKU.dll";
                 bool Successful=false;
 
                 if (File.Exists(path))
@@ -225,10 +225,10 @@ namespace ProdConfig
                          if (assembly != null)
                          {
                                 using (Stream stream = assembly.GetManifestResourceStream("GARRIRA_SKU.GARRIRA_SKU.xml"))
-                                using (StreamReader sw = new StreamReader(stream))
+                                using (StreamReader reader = new StreamReader(stream))
                                 {
-                                    doc.LoadXml(sw.ReadToEnd());
-                                    sw.Close();
+                                    doc.LoadXml(reader.ReadToEnd());
+                                    reader.Close();
                                     stream.Close();
                                     Successful=true;
                                 }
@@ -298,7 +298,7 @@ namespace ProdConfig
         /// </summary>
         private static string getPCSUBBRANDForCPC()
         {
-            string cpcrs = "";
+            string subBrand = "";
 
             try
             {
@@ -306,10 +306,10 @@ namespace ProdConfig
                 RegistryKey rs_key = Registry.Users.OpenSubKey(@".DEFAULT\Software\Microsoft\Windows\CurrentVersion\Explorer\Shell Folders\IXVEVO\HPQware", false);
                 if (rs_key == null) //if we didn't find the key (for our user)
                 {
-                    return cpcrs; //leave this as an empty string.
+                    return subBrand; //leave this as an empty string.
                 }
                 string userProductIni = Convert.ToString(rs_key.GetValue("RStonePost", "")); //get path from reg
-                cpcrs = getINIValue(userProductIni, "PCSUBBRAND="); //grab value of PCSUBBRAND, used for determining TS
+                subBrand = getINIValue(userProductIni, "PCSUBBRAND="); //grab value of PCSUBBRAND, used for determining TS
 
             }
             catch (Exception ex)
@@ -317,7 +317,7 @@ namespace ProdConfig
 
             }
 
-            return cpcrs;
+            return subBrand;
         }
 
         /// <summary>
