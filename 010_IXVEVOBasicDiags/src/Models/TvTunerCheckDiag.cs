@@ -200,12 +200,12 @@ namespace IXVEVO.BasicDiags.Models
         /// Any output containing "fail" in any letter case counts as a failure; all other output,
         /// including empty, counts as a pass.
         /// </summary>
-        public static BasicDiagsResultsData.ResultType RunTVTunerTest(string testName, string inParams, string resultNum)
+        public static BasicDiagsResultsData.ResultType RunTVTunerTest(string testName, string inParams, string output)
         {
-            resultNum = RunDiagTest(testName, inParams);
-            BasicDiagsTestLog.WriteLogMessage(resultNum);
+            output = RunDiagTest(testName, inParams);
+            BasicDiagsTestLog.WriteLogMessage(output);
 
-            if (resultNum.ToLower().Contains("fail"))
+            if (output.ToLower().Contains("fail"))
             { return BasicDiagsResultsData.ResultType.Failed; }
 
             return BasicDiagsResultsData.ResultType.Passed;
