@@ -152,7 +152,7 @@ namespace UninstallDORDALIO
                 deleteRegKeys(isUpgrade);
 
                 sbInstall.AppendLine("Deleting run once keys");
-                removeASL.deleteRunOnceKeys();
+                removeASL.deleteRunKeys();
 
                 sbInstall.AppendLine("Deleting shortcuts");
                 removeASL.deleteShortCuts();

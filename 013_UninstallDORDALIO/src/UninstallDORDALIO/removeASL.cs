@@ -27,12 +27,12 @@ namespace UninstallDORDALIO
 
                 // If the Common Programs lookup fails, the base is an empty string and the
                 // shortcut paths become relative to the current directory.
-                string strProgramFiles = getStartUpPath() + "\\IXVEVO\\";
+                string startMenuFolder = getStartUpPath() + "\\IXVEVO\\";
                 foreach(XmlNode childNode in xDoc.DocumentElement.SelectSingleNode("HPBC").ChildNodes)
                 {
                     string strName = childNode.InnerText;
 
-                    string strValueToDelete = strProgramFiles + strName + ".lnk";
+                    string strValueToDelete = startMenuFolder + strName + ".lnk";
                     if (File.Exists(strValueToDelete))
                     {
                         File.Delete(strValueToDelete);
@@ -42,7 +42,7 @@ namespace UninstallDORDALIO
                 {
                     string strName = childNode.InnerText;
 
-                    string strValueToDelete = strProgramFiles + strName + ".lnk";
+                    string strValueToDelete = startMenuFolder + strName + ".lnk";
                     if (File.Exists(strValueToDelete))
                     {
                         File.Delete(strValueToDelete);
@@ -52,7 +52,7 @@ namespace UninstallDORDALIO
                 {
                     string strName = childNode.InnerText;
 
-                    string strValueToDelete = strProgramFiles + strName + ".lnk";
+                    string strValueToDelete = startMenuFolder + strName + ".lnk";
                     if (File.Exists(strValueToDelete))
                     {
                         File.Delete(strValueToDelete);
@@ -62,7 +62,7 @@ namespace UninstallDORDALIO
                 {
                     string strName = childNode.InnerText;
 
-                    string strValueToDelete = strProgramFiles + strName + ".lnk";
+                    string strValueToDelete = startMenuFolder + strName + ".lnk";
                     if (File.Exists(strValueToDelete))
                     {
                         File.Delete(strValueToDelete);
@@ -92,22 +92,22 @@ namespace UninstallDORDALIO
 
         }
 
-        internal static void deleteRunOnceKeys()
+        internal static void deleteRunKeys()
         {
             try
             {
-                // Despite the variable names, the key opened is Run, not RunOnce. On 32-bit
+                // The key opened is Run, not RunOnce. On 32-bit
                 // Windows the Wow6432Node key is missing, so the second OpenSubKey returns null
                 // and the catch ends the method quietly.
-                RegistryKey runOnceKeyHost = Registry.LocalMachine.OpenSubKey(@"Software\Microsoft\Windows\CurrentVersion\Run", true);
-                if (runOnceKeyHost.GetValue("IXVEVO Health Check Scheduler", null) != null)
-                    runOnceKeyHost.DeleteValue("IXVEVO Health Check Scheduler");
-                runOnceKeyHost.Close();
+                RegistryKey runKey = Registry.LocalMachine.OpenSubKey(@"Software\Microsoft\Windows\CurrentVersion\Run", true);
+                if (runKey.GetValue("IXVEVO Health Check Scheduler", null) != null)
+                    runKey.DeleteValue("IXVEVO Health Check Scheduler");
+                runKey.Close();
 
-                RegistryKey runOnceKeyGuest = Registry.LocalMachine.OpenSubKey(@"Software\Wow6432Node\Microsoft\Windows\CurrentVersion\Run", true);
-                if (runOnceKeyGuest.GetValue("IXVEVO Health Check Scheduler", null) != null)
-                    runOnceKeyGuest.DeleteValue("IXVEVO Health Check Scheduler");
-                runOnceKeyGuest.Close();
+                RegistryKey wowRunKey = Registry.LocalMachine.OpenSubKey(@"Software\Wow6432Node\Microsoft\Windows\CurrentVersion\Run", true);
+                if (wowRunKey.GetValue("IXVEVO Health Check Scheduler", null) != null)
+                    wowRunKey.DeleteValue("IXVEVO Health Check Scheduler");
+                wowRunKey.Close();
             }
             catch { }
         }
