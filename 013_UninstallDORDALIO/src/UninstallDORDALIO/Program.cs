@@ -340,8 +340,8 @@ namespace UninstallDORDALIO
                 {
                     if (Registry.LocalMachine.OpenSubKey(@"SOFTWARE\" + UninstallSettings.str64RegPath + @"Microsoft\Windows\CurrentVersion\Uninstall\InstallShield Uninstall Information\" + strProductCode) != null)
                     {
-                        RegistryKey rkDORDALIO = Registry.LocalMachine.OpenSubKey(@"SOFTWARE\" + UninstallSettings.str64RegPath + @"Microsoft\Windows\CurrentVersion\Uninstall\InstallShield Uninstall Information", true);
-                        rkDORDALIO.DeleteSubKey(strProductCode);
+                        RegistryKey installShieldKey = Registry.LocalMachine.OpenSubKey(@"SOFTWARE\" + UninstallSettings.str64RegPath + @"Microsoft\Windows\CurrentVersion\Uninstall\InstallShield Uninstall Information", true);
+                        installShieldKey.DeleteSubKey(strProductCode);
                     }
 
                     string strPrgFiles = Environment.GetEnvironmentVariable("programfiles");

@@ -122,16 +122,16 @@ namespace UninstallDORDALIO
             {
                 if (RemoveSystemTray)
                 {
-                    csSettings structSetting = new csSettings();
+                    csSettings settings = new csSettings();
 
                     // Get File Version
-                    Version ResVersion = new Version(structSetting.getAppVersion());
+                    Version appVersion = new Version(settings.getAppVersion());
 
                     // Only remove taskbar for version greater than 5
-                    if (ResVersion.Major > 5)
+                    if (appVersion.Major > 5)
                     {
                         // Check if taskbar was installed
-                        if (ResVersion.Major == 6)
+                        if (appVersion.Major == 6)
                         {
                             // Kill it first and wait before calling uninstallation
                             KillProcess("GARRIRAMsgr.exe");
@@ -143,15 +143,15 @@ namespace UninstallDORDALIO
                         Process pProgram = new Process();
                         ProcessStartInfo startHideTaskBar = new ProcessStartInfo();
 
-                        if (ResVersion.Major == 7)
+                        if (appVersion.Major == 7)
                         {
                             // Version 7 resolves the path through Program.UninstallSettings, while
                             // version 6 uses the local csSettings instance.
                             startHideTaskBar.FileName = Program.UninstallSettings.getMainAppPath() + "GARRIRA.exe";
                         }
-                        else if (ResVersion.Major == 6)
+                        else if (appVersion.Major == 6)
                         {
-                            startHideTaskBar.FileName = structSetting.getMainAppPath() + @"Resources\GARRIRAMessenger\GARRIRAMsgr.exe";
+                            startHideTaskBar.FileName = settings.getMainAppPath() + @"Resources\GARRIRAMessenger\GARRIRAMsgr.exe";
                         }
 
                         startHideTaskBar.Arguments = "/hidetaskbar";
@@ -384,7 +384,6 @@ namespace UninstallDORDALIO
             //Get Current Culture
             try
             {
-                Thread objThread = Thread.CurrentThread;
                 System.Globalization.CultureInfo objCulture = System.Globalization.CultureInfo.CurrentUICulture;
                 String lang_id = objCulture.Name.ToLower();
 
