@@ -75,7 +75,7 @@ namespace BRIVAZA
 
                 if (ASLInstalled)
                 {
-                    this.writeDateASLInstalled();
+                    this.readDateASLInstalled();
                 }
                 else
                 {
@@ -115,7 +115,7 @@ namespace BRIVAZA
             }
 		}
 
-        private void writeDateASLInstalled()
+        private void readDateASLInstalled()
         {
             ServiceInterface si = new ServiceInterface();
             String dvalue = si.readMount(extractMountFolder(fileLocation));
