@@ -86,10 +86,10 @@ namespace BRIVAZA
         {
             try
             {
-                ManagementScope msSqlScope = new ManagementScope(@"\\localhost\root\" + nSpace);
-                ObjectQuery msSqlQuery = new ObjectQuery(query);
-                ManagementObjectSearcher msSqlSearcher = new ManagementObjectSearcher(msSqlScope, msSqlQuery);
-                ManagementObjectCollection objCol = msSqlSearcher.Get();
+                ManagementScope scope = new ManagementScope(@"\\localhost\root\" + nSpace);
+                ObjectQuery wmiQuery = new ObjectQuery(query);
+                ManagementObjectSearcher searcher = new ManagementObjectSearcher(scope, wmiQuery);
+                ManagementObjectCollection objCol = searcher.Get();
                 return objCol;
             }
             catch
@@ -703,8 +703,8 @@ namespace BRIVAZA
                         XmlDocument xDoc = new XmlDocument();
                         xDoc.XmlResolver = null;
                         xDoc.Load(xmlLocation);
-                        XmlNode cedDate = xDoc.SelectSingleNode("/EsReply/CombinedUnitEntitlement/OverallWarrantyStartDate");
-                        return cedDate.InnerText.Replace("-", "");
+                        XmlNode startDate = xDoc.SelectSingleNode("/EsReply/CombinedUnitEntitlement/OverallWarrantyStartDate");
+                        return startDate.InnerText.Replace("-", "");
                     }
                     catch
                     {
@@ -751,8 +751,8 @@ namespace BRIVAZA
                 xDoc.XmlResolver = null;
                 xDoc.Load(new StringReader(xmlData));
 
-                XmlNode cedDate = xDoc.SelectSingleNode("/EsReply/CombinedUnitEntitlement/OverallWarrantyStartDate");
-                String temp = cedDate.InnerText.Replace("-","");
+                XmlNode startDate = xDoc.SelectSingleNode("/EsReply/CombinedUnitEntitlement/OverallWarrantyStartDate");
+                String temp = startDate.InnerText.Replace("-","");
                 return temp;
             }
             catch
@@ -833,16 +833,16 @@ namespace BRIVAZA
 
             if (isValid) //if it's in proper format, check against serial number manufacture date + 180 days
             {
-                String temp2 = getSNManufactureDate();
+                String manufactureDate = getSNManufactureDate();
                 // With no manufacture date there is nothing to compare against, so only the format
                 // check applies.
-                if (temp2.Equals("00000000")) //do nothing, just return true
+                if (manufactureDate.Equals("00000000")) //do nothing, just return true
                 {
                     return isValid;
                 }
 
                 GARRIRADate SNManDate = new GARRIRADate();
-                SNManDate.setDate(temp2);
+                SNManDate.setDate(manufactureDate);
 
                 GARRIRADate test = new GARRIRADate();
                 test.setDate(text);
@@ -945,8 +945,8 @@ namespace BRIVAZA
         /// </summary>
         public static string getCurrentDate()
         {
-            DateTime test = Convert.ToDateTime(DateTime.Now,new CultureInfo("en-US"));
-            String temp = test.ToString("yyyyMMdd", new CultureInfo("en-US"));
+            DateTime now = Convert.ToDateTime(DateTime.Now,new CultureInfo("en-US"));
+            String temp = now.ToString("yyyyMMdd", new CultureInfo("en-US"));
             return temp;
         }
 
@@ -973,8 +973,8 @@ namespace BRIVAZA
                     XmlDocument xDoc = new XmlDocument();
                     xDoc.XmlResolver = null;
                     xDoc.Load(xmlLocation);
-                    XmlNode cedDate = xDoc.SelectSingleNode("/EsReply/CombinedUnitEntitlement/OverallWarrantyEndDate");
-                    return cedDate.InnerText;
+                    XmlNode endDate = xDoc.SelectSingleNode("/EsReply/CombinedUnitEntitlement/OverallWarrantyEndDate");
+                    return endDate.InnerText;
                 }
                 catch
                 {
