@@ -256,12 +256,12 @@ namespace BRIVAZA
             // Create a ManagementObjectSearcher to query for all volumes
             ManagementObjectSearcher vols =
                 new ManagementObjectSearcher("Select * from Win32_Volume");
-            ManagementObjectCollection vars = vols.Get();
+            ManagementObjectCollection volumes = vols.Get();
 
-            foreach (ManagementObject RecVol in vars)
+            foreach (ManagementObject volume in volumes)
             {
 
-                PropertyDataCollection props = RecVol.Properties;
+                PropertyDataCollection props = volume.Properties;
 
                 string label = props["Label"].Value == null ? null
                     : props["Label"].Value.ToString();

@@ -32,21 +32,21 @@ namespace BRIVAZA
             this.RECVOLPATH = "\\" + mountFolder + "_mountBRIVAZA\\";
             // Create a ManagementObjectSearcher to query for all volumes
             ManagementObjectSearcher vols = new ManagementObjectSearcher("Select * from Win32_Volume");
-            ManagementObjectCollection vars = vols.Get();
+            ManagementObjectCollection volumes = vols.Get();
 
 
             // Keeps the last volume with no drive letter whose label matches. A labelled volume
             // that already has a letter is skipped, and if none matches, RecVol stays null and
             // every operation does nothing.
-            foreach (ManagementObject RecVol in vars)
+            foreach (ManagementObject volume in volumes)
             {
-                PropertyDataCollection props = RecVol.Properties;
+                PropertyDataCollection props = volume.Properties;
                 string label = props["Label"].Value == null ? null : props["Label"].Value.ToString();
                 string driveLetter = props["DriveLetter"].Value == null ? null : props["DriveLetter"].Value.ToString();
 
                 if (driveLetter == null && label != null && label.Equals(mountFolder, StringComparison.CurrentCultureIgnoreCase))
                 {
-                    this.RecVol = RecVol;
+                    this.RecVol = volume;
                 }
             }
         }
