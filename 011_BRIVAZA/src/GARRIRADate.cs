@@ -364,8 +364,7 @@ namespace BRIVAZA
         private String extractMountFolder(String folderName)
         {
             int start = 3; // C:\\<mountFolder>_mountBRIVAZA...
-            String result = folderName.Substring(start, folderName.IndexOf("_mountBRIVAZA") - start);
-            return result;
+            return folderName.Substring(start, folderName.IndexOf("_mountBRIVAZA") - start);
         }
     }
 }

@@ -161,11 +161,9 @@ namespace BRIVAZA
             if (this.RecVol == null) return false;
 
             Directory.CreateDirectory(mountPoint);
-            bool result;
             string tmp = mountPoint.EndsWith("\\") ? mountPoint : mountPoint + "\\";
             string strDevId = this.RecVol.Properties["DeviceID"].Value.ToString();
-            result = SetVolumeMountPoint(tmp, strDevId);
-            return result;
+            return SetVolumeMountPoint(tmp, strDevId);
         }
 
         /// <summary>

@@ -89,8 +89,7 @@ namespace BRIVAZA
                 ManagementScope scope = new ManagementScope(@"\\localhost\root\" + nSpace);
                 ObjectQuery wmiQuery = new ObjectQuery(query);
                 ManagementObjectSearcher searcher = new ManagementObjectSearcher(scope, wmiQuery);
-                ManagementObjectCollection objCol = searcher.Get();
-                return objCol;
+                return searcher.Get();
             }
             catch
             {
@@ -752,8 +751,7 @@ namespace BRIVAZA
                 xDoc.Load(new StringReader(xmlData));
 
                 XmlNode startDate = xDoc.SelectSingleNode("/EsReply/CombinedUnitEntitlement/OverallWarrantyStartDate");
-                String temp = startDate.InnerText.Replace("-","");
-                return temp;
+                return startDate.InnerText.Replace("-","");
             }
             catch
             {
@@ -770,8 +768,7 @@ namespace BRIVAZA
                 xDoc.Load(new StringReader(xmlData));
 
                 XmlNode cedDate = xDoc.SelectSingleNode("/EsReply/CombinedUnitEntitlement/OverallContractEndDate");
-                String temp = cedDate.InnerText.Replace("-", "");
-                return temp;
+                return cedDate.InnerText.Replace("-", "");
             }
             catch
             {
@@ -910,8 +907,7 @@ namespace BRIVAZA
         /// </summary>
         public static int extractWeeks(string sn)
         {
-            int weekCount = Convert.ToInt32(sn.Substring(4, 2));
-            return weekCount;
+            return Convert.ToInt32(sn.Substring(4, 2));
         }
 
         internal static string getRegPath()
@@ -946,8 +942,7 @@ namespace BRIVAZA
         public static string getCurrentDate()
         {
             DateTime now = Convert.ToDateTime(DateTime.Now,new CultureInfo("en-US"));
-            String temp = now.ToString("yyyyMMdd", new CultureInfo("en-US"));
-            return temp;
+            return now.ToString("yyyyMMdd", new CultureInfo("en-US"));
         }
 
         /// <summary>
